@@ -1,0 +1,3 @@
+Public Class JsonErrorResponseBrowswerExtension
+  Public Property [error] As String
+End Class
