@@ -35,7 +35,7 @@ Partial Public Class Common
         Dim GenericField9Values() As String = {"", "", "", "", "", "", "", ""}
         Dim GenericField10Values() As String = {"", "", "", "", "", "", "", ""}
 
-        Using SQLConn2 = New SqlClient.SqlConnection(Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+        Using SQLConn2 = New SqlClient.SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
             SQLConn2.Open()
 
 

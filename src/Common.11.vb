@@ -168,7 +168,7 @@ Partial Public Class Common
                     Dim FlagAPICallMethod1 As Boolean = CBool(APICallMethods(1))
                     Dim FlagAPICallMethod2 As Boolean = CBool(APICallMethods(2))
                     Dim FlagAPICallMethod3 As Boolean = CBool(APICallMethods(3))
-                    ' ExcludeNotes controls the df value further down, not the Notes field,
+                    ' ExcludeNotes controls the Password value further down, not the Notes field,
                     ' which is always copied.
                     Dim ExcludeNotes As Boolean = CBool(APICallMethods(4))
                     Dim ExcludeGenericFields As Boolean = CBool(APICallMethods(5)) ' index 5 = Call will not return any of the Generic Fields values
@@ -402,17 +402,17 @@ Partial Public Class Common
                             If ExcludeNotes = False Then
                                 ' The password is decrypted and then passed through
                                 ' ComputeHash with the caller's HashType before being returned
-                                ' as df.
-                                oSearchPasswordsResults.df = ComputeHash(ExtractPasswordValue("Passwords", "PasswordID", sqlData("PasswordID"), "Password", AES_Decrypt(CheckNullByte(sqlData("Password")))), HashType)
+                                ' as Password.
+                                oSearchPasswordsResults.Password = ComputeHash(ExtractPasswordValue("Passwords", "PasswordID", sqlData("PasswordID"), "Password", AES_Decrypt(CheckNullByte(sqlData("Password")))), HashType)
                             Else
-                                oSearchPasswordsResults.df = ""
+                                oSearchPasswordsResults.Password = ""
                             End If
 
                             ' This check is to determine if we exclude the password record in the output, via the API call, as from PWDSv8.6 it is no longer mandatory to always return the Password
                             If ExcludePassword = True Then
-                                ' ExcludePassword is applied after df is set, so it blanks df
+                                ' ExcludePassword is applied after Password is set, so it blanks Password
                                 ' regardless of ExcludeNotes.
-                                oSearchPasswordsResults.df = ""
+                                oSearchPasswordsResults.Password = ""
                             End If
 
                             ' A null ExpiryDate gives an empty string. Otherwise the date is

@@ -511,7 +511,7 @@ Partial Public Class Common
                 ' later description wins. "iso-2022-jp" therefore gives "Japanese (JIS-Allow 1
                 ' byte Kana - SO/SI)".
                 For Each CodePage1 As CodePage In CodePages
-                    If CodePage1.Name = CodePage Then
+                    If CodePage1.CodePage = CodePage Then
                         strCodePageName = CodePage1.Description
                     End If
                 Next

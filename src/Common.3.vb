@@ -287,7 +287,7 @@ Partial Public Class Common
                         mySiteLocation = myDataReader("SiteLocation").ToString
                     End If
 
-                    myPasswordList = New PasswordList : myPasswordList.PasswordListID = myDataReader("PasswordListID") : myPasswordList.dg = myDataReader("PasswordList").ToString : myPasswordList.Description = myDataReader("Description").ToString : myPasswordList.ImageFileName = myDataReader("ImageFileName").ToString : myPasswordList.Guide = myDataReader("Guide").ToString : myPasswordList.AllowExport = myDataReader("AllowExport").ToString : myPasswordList.PrivatePasswordList = myDataReader("PrivatePasswordList").ToString : myPasswordList.TimeBasedAccessRequired = myDataReader("TimeBasedAccessRequired").ToString
+                    myPasswordList = New PasswordList : myPasswordList.PasswordListID = myDataReader("PasswordListID") : myPasswordList.PasswordList = myDataReader("PasswordList").ToString : myPasswordList.Description = myDataReader("Description").ToString : myPasswordList.ImageFileName = myDataReader("ImageFileName").ToString : myPasswordList.Guide = myDataReader("Guide").ToString : myPasswordList.AllowExport = myDataReader("AllowExport").ToString : myPasswordList.PrivatePasswordList = myDataReader("PrivatePasswordList").ToString : myPasswordList.TimeBasedAccessRequired = myDataReader("TimeBasedAccessRequired").ToString
                     myPasswordList.NoApprovers = myDataReader("NoApprovers").ToString
                     myPasswordList.DisableNotifications = myDataReader("DisableNotifications").ToString
                     myPasswordList.PasswordStrengthPolicyID = myDataReader("PasswordStrengthPolicyID").ToString

@@ -242,12 +242,12 @@ Partial Public Class Common
                     _Password.Notes = _SqlDataReader("Notes").ToString()
                     _Password.URL = _SqlDataReader("URL").ToString()
 
-                    ' df is set only when ExcludePassword is False; otherwise it keeps its
+                    ' Password is set only when ExcludePassword is False; otherwise it keeps its
                     ' default. The stored bytes go through CheckNullByte and AES_Decrypt, then
                     ' through ExtractPasswordValue. Only the ComputeHash result for the
                     ' caller's HashType is kept, so the decrypted value itself is not placed
                     ' on the Password object.
-                    If ExcludePassword = False Then _Password.df = Passwordstate.Crypto.ComputeHash(ExtractPasswordValue("Passwords", "PasswordID", _SqlDataReader("PasswordID"), "Password", Passwordstate.Crypto.AES_Decrypt(CheckNullByte(_SqlDataReader("Password")))), HashType)
+                    If ExcludePassword = False Then _Password.Password = Passwordstate.Crypto.ComputeHash(ExtractPasswordValue("Passwords", "PasswordID", _SqlDataReader("PasswordID"), "Password", Passwordstate.Crypto.AES_Decrypt(CheckNullByte(_SqlDataReader("Password")))), HashType)
 
                     ' Same null rule as the generic fields: a null ExpiryDate is sent as "",
                     ' and any other value as a short date in the site culture.

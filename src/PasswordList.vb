@@ -1,5 +1,5 @@
 ''' <summary>
-''' Newtonsoft.Json maps each property by its exact name, so renaming any property, dg included,
+''' Newtonsoft.Json maps each property by its exact name, so renaming any property
 ''' changes the JSON field clients send or receive.
 ''' </summary>
 Public Class PasswordList
@@ -8,7 +8,7 @@ Public Class PasswordList
     ''' indistinguishable from explicit values.
     ''' </summary>
     Property PasswordListID As Integer
-    Property dg As String
+    Property PasswordList As String
     Property Description As String
     Property ImageFileName As String
     Property Guide As String

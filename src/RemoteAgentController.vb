@@ -613,7 +613,7 @@ Public Class RemoteAgentController
         Do While objDataReader.Read()
           Dim AgentReturnValue As New OperatingSystem()
           AgentReturnValue.OperatingSystemID = CInt(objDataReader("OperatingSystemID").ToString())
-          AgentReturnValue.de = objDataReader("OperatingSystem").ToString()
+          AgentReturnValue.OperatingSystem = objDataReader("OperatingSystem").ToString()
           AgentReturnValue.HostTypeID = CInt(objDataReader("HostTypeID").ToString())
           AgentReturnValue.ADAttribute = objDataReader("ADAttribute").ToString()
           ReturnValue.Add(AgentReturnValue)

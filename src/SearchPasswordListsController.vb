@@ -73,7 +73,7 @@ Public Class SearchPasswordListsController
             sReason = Request.Headers.GetValues("Reason").FirstOrDefault
         End If
 
-        Using Conn As New SqlClient.SqlConnection(Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+        Using Conn As New SqlClient.SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
             Conn.Open()
 
             Dim Cmd As New SqlClient.SqlCommand

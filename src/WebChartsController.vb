@@ -586,7 +586,7 @@ Public Class WebChartsController
                 HomePageChart.Value = 0
                 HomePageChart.QueryType = ActivityType
                 items.Add(HomePageChart)
-                LastDateMonth = DateAdd(DateInterval.Month, -1, LastDateMonth).ToString()
+                LastDateMonth = DateAdd(DateInterval.Month, -1, CDate(LastDateMonth)).ToString()
             Next
 
 
@@ -677,7 +677,7 @@ Public Class WebChartsController
                 HomePageChart.Value = 0
                 HomePageChart.QueryType = ActivityType
                 items.Add(HomePageChart)
-                LastDateMonth = DateAdd(DateInterval.Month, -1, LastDateMonth).ToString()
+                LastDateMonth = DateAdd(DateInterval.Month, -1, CDate(LastDateMonth)).ToString()
             Next
 
 
@@ -826,7 +826,7 @@ Public Class WebChartsController
                     ChartUsersVsEnrolled.Value = 0
                     ChartUsersVsEnrolled.QueryType = "Enrolled Users"
                     items.Add(ChartUsersVsEnrolled)
-                    LastDateMonth = DateAdd(DateInterval.Month, -1, LastDateMonth).ToString()
+                    LastDateMonth = DateAdd(DateInterval.Month, -1, CDate(LastDateMonth)).ToString()
                 Next
 
                 LastDateMonth = GetCurrentDateTime().Year & "-" & GetCurrentDateTime().Month & "-" & DateTime.DaysInMonth(GetCurrentDateTime().Year, GetCurrentDateTime().Month)
@@ -840,7 +840,7 @@ Public Class WebChartsController
                     ChartUsersVsEnrolled.Value = 0
                     ChartUsersVsEnrolled.QueryType = "Total Users"
                     items.Add(ChartUsersVsEnrolled)
-                    LastDateMonth = DateAdd(DateInterval.Month, -1, LastDateMonth).ToString()
+                    LastDateMonth = DateAdd(DateInterval.Month, -1, CDate(LastDateMonth)).ToString()
                 Next
 
                 If oleDBReader.HasRows Then
@@ -997,7 +997,7 @@ Public Class WebChartsController
                     ChartUsersVsEnrolled.Value = 0
                     ChartUsersVsEnrolled.QueryType = "Portal Unlocks"
                     items.Add(ChartUsersVsEnrolled)
-                    LastDateMonth = DateAdd(DateInterval.Month, -1, LastDateMonth).ToString()
+                    LastDateMonth = DateAdd(DateInterval.Month, -1, CDate(LastDateMonth)).ToString()
                 Next
 
                 LastDateMonth = GetCurrentDateTime().Year & "-" & GetCurrentDateTime().Month & "-" & DateTime.DaysInMonth(GetCurrentDateTime().Year, GetCurrentDateTime().Month)
@@ -1011,7 +1011,7 @@ Public Class WebChartsController
                     ChartUsersVsEnrolled.Value = 0
                     ChartUsersVsEnrolled.QueryType = "Admin Unlocks"
                     items.Add(ChartUsersVsEnrolled)
-                    LastDateMonth = DateAdd(DateInterval.Month, -1, LastDateMonth).ToString()
+                    LastDateMonth = DateAdd(DateInterval.Month, -1, CDate(LastDateMonth)).ToString()
                 Next
 
                 If oleDBReader.HasRows Then
@@ -1168,7 +1168,7 @@ Public Class WebChartsController
                     ChartUsersVsEnrolled.Value = 0
                     ChartUsersVsEnrolled.QueryType = "Portal Resets"
                     items.Add(ChartUsersVsEnrolled)
-                    LastDateMonth = DateAdd(DateInterval.Month, -1, LastDateMonth).ToString()
+                    LastDateMonth = DateAdd(DateInterval.Month, -1, CDate(LastDateMonth)).ToString()
                 Next
 
                 LastDateMonth = GetCurrentDateTime().Year & "-" & GetCurrentDateTime().Month & "-" & DateTime.DaysInMonth(GetCurrentDateTime().Year, GetCurrentDateTime().Month)
@@ -1182,7 +1182,7 @@ Public Class WebChartsController
                     ChartUsersVsEnrolled.Value = 0
                     ChartUsersVsEnrolled.QueryType = "Admin Resets"
                     items.Add(ChartUsersVsEnrolled)
-                    LastDateMonth = DateAdd(DateInterval.Month, -1, LastDateMonth).ToString()
+                    LastDateMonth = DateAdd(DateInterval.Month, -1, CDate(LastDateMonth)).ToString()
                 Next
 
                 If oleDBReader.HasRows Then
@@ -1323,7 +1323,7 @@ Public Class WebChartsController
                     ChartUsersVsEnrolled.Value = 0
                     ChartUsersVsEnrolled.QueryType = "Enrolled Users"
                     items.Add(ChartUsersVsEnrolled)
-                    LastDateMonth = DateAdd(DateInterval.Month, -1, LastDateMonth).ToString()
+                    LastDateMonth = DateAdd(DateInterval.Month, -1, CDate(LastDateMonth)).ToString()
                 Next
 
                 If oleDBReader.HasRows Then
@@ -1457,7 +1457,7 @@ Public Class WebChartsController
                     ChartUsersVsEnrolled.Value = 0
                     ChartUsersVsEnrolled.QueryType = "Portal Unlocks"
                     items.Add(ChartUsersVsEnrolled)
-                    LastDateMonth = DateAdd(DateInterval.Month, -1, LastDateMonth).ToString()
+                    LastDateMonth = DateAdd(DateInterval.Month, -1, CDate(LastDateMonth)).ToString()
                 Next
 
                 If oleDBReader.HasRows Then
@@ -1591,7 +1591,7 @@ Public Class WebChartsController
                     ChartUsersVsEnrolled.Value = 0
                     ChartUsersVsEnrolled.QueryType = "Admin Unlocks"
                     items.Add(ChartUsersVsEnrolled)
-                    LastDateMonth = DateAdd(DateInterval.Month, -1, LastDateMonth).ToString()
+                    LastDateMonth = DateAdd(DateInterval.Month, -1, CDate(LastDateMonth)).ToString()
                 Next
 
                 If oleDBReader.HasRows Then
@@ -1725,7 +1725,7 @@ Public Class WebChartsController
                     ChartUsersVsEnrolled.Value = 0
                     ChartUsersVsEnrolled.QueryType = "Portal Resets"
                     items.Add(ChartUsersVsEnrolled)
-                    LastDateMonth = DateAdd(DateInterval.Month, -1, LastDateMonth).ToString()
+                    LastDateMonth = DateAdd(DateInterval.Month, -1, CDate(LastDateMonth)).ToString()
                 Next
 
                 If oleDBReader.HasRows Then
@@ -1859,7 +1859,7 @@ Public Class WebChartsController
                     ChartUsersVsEnrolled.Value = 0
                     ChartUsersVsEnrolled.QueryType = "Admin Resets"
                     items.Add(ChartUsersVsEnrolled)
-                    LastDateMonth = DateAdd(DateInterval.Month, -1, LastDateMonth).ToString()
+                    LastDateMonth = DateAdd(DateInterval.Month, -1, CDate(LastDateMonth)).ToString()
                 Next
 
                 If oleDBReader.HasRows Then

@@ -530,7 +530,7 @@ Public Class Crypto
 
     End Function
 
-    Public Shared Function AES_Decrypt_Agent(myByte As Byte(), EncryptionKey) As String
+    Public Shared Function AES_Decrypt_Agent(myByte As Byte(), EncryptionKey As Object) As String
 
         Dim DecryptedBytes = ""
 

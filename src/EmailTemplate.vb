@@ -1,0 +1,4 @@
+Public Class EmailTemplate
+    Public Property EmailSubject As String
+    Public Property EmailBody As String
+End Class

@@ -1,0 +1,3 @@
+Public Class GeneratePassword
+    Public Property Password As String
+End Class

@@ -1,0 +1,1 @@
+<%@ Application Inherits="PasswordstateAPI.WebApiApplication" Language="C#" %>

@@ -1,0 +1,4 @@
+Public Class PasswordStrengthChart
+    Public Property StrengthType As String
+    Public Property Value As Integer
+End Class

@@ -1,0 +1,58 @@
+#!/usr/bin/env bash
+# Starts the program on this machine and stays up until stopped (Ctrl+C):
+# the SQL Server stand-in (stubs/SqlServer; a new database from src/App_Data when none),
+# fastcgi-mono-server4 with src/ as the web root, and nginx on 127.0.0.1.
+# Settings: HTTP_PORT (default 8080), FASTCGI_PORT (9000), DATA_DIR (.data); the SQL Server port is
+# the one in src/Web.config's connection string.
+set -euo pipefail
+cd "$(dirname "$0")"
+ROOT=$(pwd)
+HTTP_PORT=${HTTP_PORT:-8080}
+FASTCGI_PORT=${FASTCGI_PORT:-9000}
+DATA_DIR=${DATA_DIR:-$ROOT/.data}
+SQL_PORT=$(grep -o 'Data Source=127.0.0.1,[0-9]*' src/Web.config | cut -d, -f2)
+export MONO_IOMAP=all
+mkdir -p "$DATA_DIR/nginx"
+
+dotnet build stubs/SqlServer -v q -nologo >"$DATA_DIR/build.log" 2>&1 || { cat "$DATA_DIR/build.log"; exit 1; }
+dotnet build src -v q -nologo >>"$DATA_DIR/build.log" 2>&1 || { cat "$DATA_DIR/build.log"; exit 1; }
+
+pids=()
+trap 'kill "${pids[@]}" 2>/dev/null; wait' EXIT INT TERM
+
+mono stubs/SqlServer/bin/SqlServer.exe --port "$SQL_PORT" --db "$DATA_DIR/passwordstate.db" \
+    --schema src/App_Data/Schema.sql >"$DATA_DIR/sqlserver.log" 2>&1 &
+pids+=($!)
+for _ in $(seq 100); do grep -q listening "$DATA_DIR/sqlserver.log" && break; sleep 0.2; done
+
+fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:"$FASTCGI_PORT" \
+    >"$DATA_DIR/fastcgi.log" 2>&1 &
+pids+=($!)
+
+cat >"$DATA_DIR/nginx/nginx.conf" <<CONF
+daemon off;
+worker_processes 1;
+pid $DATA_DIR/nginx/nginx.pid;
+error_log $DATA_DIR/nginx/error.log;
+events {}
+http {
+    access_log off;
+    client_body_temp_path $DATA_DIR/nginx/body;
+    fastcgi_temp_path $DATA_DIR/nginx/fastcgi;
+    client_max_body_size 100m;
+    server {
+        listen 127.0.0.1:$HTTP_PORT;
+        root $ROOT/src;
+        location / {
+            include /etc/nginx/fastcgi_params;
+            fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
+            fastcgi_param PATH_INFO "";
+            fastcgi_pass 127.0.0.1:$FASTCGI_PORT;
+        }
+    }
+}
+CONF
+nginx -c "$DATA_DIR/nginx/nginx.conf" &
+pids+=($!)
+echo "Started: http://127.0.0.1:$HTTP_PORT/"
+wait -n
