@@ -15,7 +15,7 @@ for _ in $(seq 300); do
     sleep 1
 done
 export PASSWORDSTATE_URL="http://127.0.0.1:$HTTP_PORT/"
-runner=$(find ~/.nuget/packages/xunit.runner.console/2.9.3/tools -name xunit.console.exe | sort | tail -1)
+runner=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 mono "$runner" tests/bin/PasswordstateAPI.Tests.dll -noshadow -parallel none -xml "$DATA_DIR/results.xml"
 kill $start_pid; wait $start_pid 2>/dev/null
 python3 - "$DATA_DIR/results.xml" <<'PY'

@@ -1,0 +1,66 @@
+Imports System.Configuration
+Imports System.Data.SqlClient
+Imports System.Net
+Imports System.Text
+
+''' <summary>
+''' Reaches the program that tests/run.sh started: HTTP calls to its API, and SQL through the SQL
+''' Server stand-in on the program's own connection string. The first use joins the encryption keys
+''' as the program does at start and gives SystemSettings a system-wide API key.
+''' </summary>
+Public Module Api
+    Public ReadOnly BaseUrl As String = If(Environment.GetEnvironmentVariable("PASSWORDSTATE_URL"), "http://127.0.0.1:8080/")
+    Public Const SystemKey As String = "systemwidekey123"
+    Private ReadOnly Client As New HttpClient() With {.BaseAddress = New Uri(BaseUrl), .Timeout = TimeSpan.FromMinutes(5)}
+    Private Ready As Boolean
+
+    Public Sub Init()
+        If Ready Then Return
+        Passwordstate.Crypto.JoinSplitSecrets()
+        Exec("UPDATE [SystemSettings] SET APIKey = @k", "@k", Passwordstate.Crypto.AES_Encrypt("GodMode¿" & SystemKey))
+        Ready = True
+    End Sub
+
+    Public Function Send(method As String, url As String, Optional json As String = Nothing, Optional headers As Dictionary(Of String, String) = Nothing) As HttpResponseMessage
+        Init()
+        Dim request As New HttpRequestMessage(New HttpMethod(method), url)
+        If json IsNot Nothing Then request.Content = New StringContent(json, Encoding.UTF8, "application/json")
+        If headers IsNot Nothing Then
+            For Each h In headers
+                request.Headers.TryAddWithoutValidation(h.Key, h.Value)
+            Next
+        End If
+        Return Client.SendAsync(request).Result
+    End Function
+
+    Public Function Body(response As HttpResponseMessage) As String
+        Return response.Content.ReadAsStringAsync().Result
+    End Function
+
+    Public Function Connect() As SqlConnection
+        Dim connection As New SqlConnection(ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+        connection.Open()
+        Return connection
+    End Function
+
+    ''' <summary>Runs SQL with name/value parameter pairs and returns the first column of the first row.</summary>
+    Public Function Exec(sql As String, ParamArray nameValues() As Object) As Object
+        Using connection = Connect(), command As New SqlCommand(sql, connection)
+            For i = 0 To nameValues.Length - 1 Step 2
+                command.Parameters.AddWithValue(CStr(nameValues(i)), If(nameValues(i + 1), DBNull.Value))
+            Next
+            Return command.ExecuteScalar()
+        End Using
+    End Function
+
+    Public Function Query(sql As String, ParamArray nameValues() As Object) As DataTable
+        Using connection = Connect(), command As New SqlCommand(sql, connection)
+            For i = 0 To nameValues.Length - 1 Step 2
+                command.Parameters.AddWithValue(CStr(nameValues(i)), If(nameValues(i + 1), DBNull.Value))
+            Next
+            Dim table As New DataTable()
+            table.Load(command.ExecuteReader())
+            Return table
+        End Using
+    End Function
+End Module
