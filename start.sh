@@ -12,6 +12,9 @@ FASTCGI_PORT=${FASTCGI_PORT:-9000}
 DATA_DIR=${DATA_DIR:-$ROOT/.data}
 SQL_PORT=$(grep -o 'Data Source=127.0.0.1,[0-9]*' src/Web.config | cut -d, -f2)
 export MONO_IOMAP=all
+# The code keeps encrypted bytes in strings through Encoding.Default, which must keep every byte as
+# Windows' ANSI code page does: Mono takes Windows-1252 from this locale (README's install line).
+export LANG=en_US.ISO-8859-1 LC_ALL=en_US.ISO-8859-1
 mkdir -p "$DATA_DIR/nginx"
 
 dotnet build stubs/SqlServer -v q -nologo >"$DATA_DIR/build.log" 2>&1 || { cat "$DATA_DIR/build.log"; exit 1; }

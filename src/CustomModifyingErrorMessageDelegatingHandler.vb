@@ -14,8 +14,11 @@ Public Class CustomModifyingErrorMessageDelegatingHandler
     Inherits DelegatingHandler
 
     Protected Overrides Function SendAsync(request As HttpRequestMessage, cancellationToken As CancellationToken) As Task(Of HttpResponseMessage)
+        ' Mono does not flow HttpContext.Current into the continuation; AddAuditing reads it.
+        Dim context As System.Web.HttpContext = System.Web.HttpContext.Current
         Return MyBase.SendAsync(request, cancellationToken).ContinueWith(
         Function(responseToCompleteTask)
+            System.Web.HttpContext.Current = context
             Dim response As HttpResponseMessage = responseToCompleteTask.Result
             Dim newResponse As HttpResponseMessage = Nothing
             Dim newContent As String = ""
@@ -37,7 +40,7 @@ Public Class CustomModifyingErrorMessageDelegatingHandler
                                 newContent = newContent + errors.Values.ElementAtOrDefault(x).ToString() + ", "
                             Else
                                 ' Only return the error message if it is a single line of text.
-                                If errors.Values.ElementAtOrDefault(x).ToString().IndexOf(vbCr) = -1 Or errors.Values.ElementAtOrDefault(x).ToString().IndexOf(vbCrLf) = -1 Then
+                                If errors.Values.ElementAtOrDefault(x).ToString().IndexOf(vbCr) = -1 And errors.Values.ElementAtOrDefault(x).ToString().IndexOf(vbLf) = -1 Then
                                     newContent = newContent + errors.Values.ElementAtOrDefault(x).ToString() + ", "
                                 End If
                             End If

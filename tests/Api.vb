@@ -16,7 +16,12 @@ Public Module Api
 
     Public Sub Init()
         If Ready Then Return
-        Passwordstate.Crypto.JoinSplitSecrets()
+        ' The program joins its keys from Web.config's and SystemSettings' shares at start
+        ' (Crypto.JoinSplitSecrets, which needs a hosted web configuration); the tests join the same shares.
+        Dim shares = Query("SELECT Secret3, Secret4 FROM [SystemSettings]").Rows(0)
+        Dim appSettings = ConfigurationManager.AppSettings
+        SystemSettings.EncryptionKey = Passwordstate.Crypto.ToHexBytes(Moserware.Security.Cryptography.SecretCombiner.Combine(appSettings("Secret1") & vbCrLf & shares("Secret3")).RecoveredTextString)
+        SystemSettings.HMACKey = Passwordstate.Crypto.ToHexBytes(Moserware.Security.Cryptography.SecretCombiner.Combine(appSettings("Secret2") & vbCrLf & shares("Secret4")).RecoveredTextString)
         Exec("UPDATE [SystemSettings] SET APIKey = @k", "@k", Passwordstate.Crypto.AES_Encrypt("GodMode¿" & SystemKey))
         Ready = True
     End Sub

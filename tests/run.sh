@@ -3,7 +3,7 @@
 # runs the xunit tests under Mono and ends with the line "N passed, N failed".
 set -uo pipefail
 cd "$(dirname "$0")/.."
-export MONO_IOMAP=all
+export MONO_IOMAP=all LANG=en_US.ISO-8859-1 LC_ALL=en_US.ISO-8859-1
 export DATA_DIR=${DATA_DIR:-$(mktemp -d)}
 export HTTP_PORT=${HTTP_PORT:-8080}
 dotnet build tests -v q -nologo || exit 1
