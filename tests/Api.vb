@@ -38,6 +38,22 @@ Public Module Api
         Return Client.SendAsync(request).Result
     End Function
 
+    ''' <summary>
+    ''' Settings that the program reads only at start (Common.QuerySystemSettings) take effect after a
+    ''' restart: a change to Web.config restarts the application, as ASP.NET does.
+    ''' </summary>
+    Public Sub Restart()
+        IO.File.SetLastWriteTimeUtc(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "src", "Web.config"), DateTime.UtcNow)
+        Threading.Thread.Sleep(2000)
+        For attempt = 1 To 60
+            Try
+                If Client.GetAsync("").Result.IsSuccessStatusCode Then Return
+            Catch ex As AggregateException
+            End Try
+            Threading.Thread.Sleep(1000)
+        Next
+    End Sub
+
     Public Function Body(response As HttpResponseMessage) As String
         Return response.Content.ReadAsStringAsync().Result
     End Function
