@@ -242,6 +242,7 @@ Partial Public Class Common
 
             ' The private-list filter applies only while ValidateSystemSettingsAPIKey has left
             ' SystemWideAPIKeyInUse True, so that check must run before this query is built.
+            If ValidateAPIKey = True Then ValidateSystemSettingsAPIKey(APIKey)
             ' Callers adding a list pass AddingPasswordList = True, which skips the filter.
             If SystemSettings.SystemWideAPIKeyInUse = True AndAlso AddingPasswordList = False Then
                 mySqlQuery &= "AND (PasswordLists.PrivatePasswordList = " & 0 & ") "
