@@ -2,7 +2,7 @@ Imports System.Web.Http
 Imports System.Net
 Imports Newtonsoft.Json
 
-Public Class PasswordListTemplateController
+Public Class PasswordListTemplatesController
 	Inherits ApiController
 	
 	Public Function GetPasswordListTemplates(ByVal id As String) As IEnumerable(Of PasswordListTemplate)

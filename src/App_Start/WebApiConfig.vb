@@ -10,12 +10,6 @@ Public Module WebApiConfig
             defaults:=New With {.id = RouteParameter.Optional},
             constraints:=New With {.controller = "Document|GatewayMaintenance|HighAvailability|PortalSecurityGroups|RemoteAgent|RemoteAgentDiscovery|RemoteAgentHeartbeat|RemoteAgentResets|WebCharts"}
         )
-        ' The template list is called as api/PasswordListTemplates/{id}; its controller is PasswordListTemplate.
-        config.Routes.MapHttpRoute(
-            name:="PasswordListTemplatesApi",
-            routeTemplate:="api/PasswordListTemplates/{id}",
-            defaults:=New With {.controller = "PasswordListTemplate", .id = RouteParameter.Optional}
-        )
         config.Routes.MapHttpRoute(
             name:="DefaultApi",
             routeTemplate:="api/{controller}/{id}",
