@@ -1,0 +1,94 @@
+Imports Newtonsoft.Json.Linq
+Imports System.Net
+
+''' <summary>
+''' Hosts (read, add, delete), Remote Desktop Manager data, the remote session launcher and key, and
+''' the remote session web proxy, through HTTP against the started program.
+''' </summary>
+Public Class HostsTests
+    Private Const HostsKey As String = "hostskey-test-1"
+
+    Private Shared Function Unique() As String
+        Return Guid.NewGuid().ToString("N").Substring(0, 10)
+    End Function
+
+    Private Shared Function KeyHeader(Optional key As String = HostsKey) As Dictionary(Of String, String)
+        Return New Dictionary(Of String, String) From {{"APIKey", key}}
+    End Function
+
+    ''' <summary>Runs a test with the system-wide Hosts API key set, then puts the old value back.</summary>
+    Private Shared Sub WithHostsKey(test As Action)
+        Api.Init()
+        Dim old = Api.Exec("SELECT HostsAPIKey FROM [SystemSettings]")
+        Api.Exec("UPDATE [SystemSettings] SET HostsAPIKey = @k", "@k", Passwordstate.Crypto.AES_Encrypt(HostsKey))
+        Try
+            test()
+        Finally
+            Api.Exec("UPDATE [SystemSettings] SET HostsAPIKey = @k", "@k", If(TypeOf old Is DBNull, CObj(DBNull.Value), old))
+        End Try
+    End Sub
+
+    Private Shared Function PostHost(fields As Object, Optional headers As Dictionary(Of String, String) = Nothing) As HttpResponseMessage
+        Return Api.Send("POST", "api/hosts", JObject.FromObject(fields).ToString(), If(headers, KeyHeader()))
+    End Function
+
+    Private Shared Function AddFolder(name As String, hostType As String, operatingSystem As String, databaseServerType As String, hostNameMatch As String, tagMatch As String) As Integer
+        Return CInt(Api.Exec("INSERT INTO [Hosts] (HostName, HostType, OperatingSystem, DatabaseServerType, SiteID, Folder, HostsFilter, HostNameMatch, TagMatch) VALUES (@n, @t, @o, @d, 0, 1, 1, @h, @g); SELECT SCOPE_IDENTITY()",
+                             "@n", name, "@t", hostType, "@o", operatingSystem, "@d", databaseServerType, "@h", hostNameMatch, "@g", tagMatch))
+    End Function
+
+    Private Shared Function Folders(hostID As Integer) As List(Of Integer)
+        Return Api.Query("SELECT ParentHostID FROM [HostsTreeViewState] WHERE HostID = @h ORDER BY ParentHostID", "@h", hostID).Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))).ToList()
+    End Function
+
+    <Fact>
+    Public Sub AddHost_StoresHostsPlacesThemInFoldersAndRefusesDuplicate()
+        WithHostsKey(
+            Sub()
+                Dim u = Unique()
+                Dim byTag = AddFolder("tagfolder" & u, "", "", "SQL Server", "", "tag" & u)
+                Dim byType = AddFolder("typefolder" & u, "Linux", "", "", "lin" & u, "")
+                Dim byOS = AddFolder("osfolder" & u, "All Host Types", "Debian " & u, "", "", "")
+                Dim mine = {byTag, byType, byOS}
+
+                Dim r1 = PostHost(New With {.HostName = "win" & u & ".corp.local", .HostType = "Windows", .OperatingSystem = "Windows Server", .DatabaseServerType = "sql server",
+                                            .SQLInstanceName = "INST" & u, .RemoteConnectionPortNumber = "", .Tag = "prod tag" & u, .Title = "Win " & u, .VirtualMachine = False})
+                Assert.Equal(HttpStatusCode.Created, r1.StatusCode)
+                Dim h1 = JObject.Parse(Api.Body(r1))
+                Dim r2 = PostHost(New With {.HostName = "lin" & u, .HostType = "Linux", .OperatingSystem = "Debian " & u, .RemoteConnectionPortNumber = "",
+                                            .Tag = "", .Title = "", .SiteID = "0", .VirtualMachineType = "vmware"})
+                Assert.Equal(HttpStatusCode.Created, r2.StatusCode)
+                Dim h2 = JObject.Parse(Api.Body(r2))
+
+                Assert.Equal("SQL Server", CStr(h1("DatabaseServerType")))
+                Assert.Equal("RDP", CStr(h1("RemoteConnectionType")))
+                Assert.Equal("3389", CStr(h1("RemoteConnectionPortNumber")))
+                Assert.Equal("Internal", CStr(h1("SiteLocation")))
+                Assert.Equal("SSH", CStr(h2("RemoteConnectionType")))
+                Assert.Equal("22", CStr(h2("RemoteConnectionPortNumber")))
+
+                Dim row1 = Api.Query("SELECT * FROM [Hosts] WHERE HostID = @h", "@h", CInt(h1("HostID"))).Rows(0)
+                Assert.Equal("win" & u & ".corp.local", row1("HostName"))
+                Assert.Equal("INST" & u, row1("SQLInstanceName"))
+                Assert.Equal(False, row1("VirtualMachine"))
+                Assert.Equal(DBNull.Value, row1("VirtualMachineType"))
+                Assert.Equal(DBNull.Value, row1("NextAgentSchedule"))
+                Dim row2 = Api.Query("SELECT * FROM [Hosts] WHERE HostID = @h", "@h", CInt(h2("HostID"))).Rows(0)
+                Assert.Equal("lin" & u, row2("HostName"))
+                Assert.Equal("VMware", row2("VirtualMachineType"))
+                Assert.Equal(22, CInt(row2("RemoteConnectionPortNumber")))
+
+                ' The database host joins the folder by tag; the Linux host the folders by host type and by operating system.
+                Assert.Equal({byTag}, Folders(CInt(h1("HostID"))).Intersect(mine))
+                Assert.Equal({byType, byOS}, Folders(CInt(h2("HostID"))).Intersect(mine))
+                Assert.Equal("Host Added", Api.Exec("SELECT Activity FROM [Auditing] WHERE HostID = @h", "@h", CInt(h2("HostID"))))
+
+                ' The short name before the first dot, on the same port, site and SQL instance, is a duplicate.
+                Dim dup = PostHost(New With {.HostName = "win" & u, .HostType = "Windows", .OperatingSystem = "Windows Server", .SQLInstanceName = "INST" & u,
+                                             .RemoteConnectionPortNumber = "3389", .Tag = "", .Title = ""})
+                Assert.Equal(HttpStatusCode.BadRequest, dup.StatusCode)
+                Assert.Contains("The Host Name 'win" & u & "' already exists", Api.Body(dup))
+                Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Hosts] WHERE HostName LIKE @n", "@n", "win" & u & "%")))
+            End Sub)
+    End Sub
+End Class
