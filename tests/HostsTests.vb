@@ -42,6 +42,42 @@ Public Class HostsTests
     End Function
 
     <Fact>
+    Public Sub ReadHosts_FiltersByNameTypeOperatingSystemAndSite()
+        WithHostsKey(
+            Sub()
+                Dim u = Unique()
+                Dim siteID = CInt(Api.Exec("INSERT INTO [SiteLocations] (SiteLocation) VALUES (@s); SELECT SCOPE_IDENTITY()", "@s", "Site " & u))
+                Assert.Equal(HttpStatusCode.Created, PostHost(New With {.HostName = "web" & u, .HostType = "Windows", .OperatingSystem = "Windows " & u, .RemoteConnectionPortNumber = "",
+                                                                      .Tag = "", .Title = "", .DatabaseServerType = "MySQL"}).StatusCode)
+                Assert.Equal(HttpStatusCode.Created, PostHost(New With {.HostName = "app" & u, .HostType = "Linux", .OperatingSystem = "Ubuntu " & u, .RemoteConnectionPortNumber = "",
+                                                                      .Tag = "web" & u, .Title = "", .SiteID = CStr(siteID)}).StatusCode)
+
+                Dim names = Function(query As String) As String()
+                                Dim r = Api.Send("GET", "api/hosts?" & query, Nothing, KeyHeader())
+                                If r.StatusCode = HttpStatusCode.NotFound Then Return {}
+                                Assert.Equal(HttpStatusCode.OK, r.StatusCode)
+                                Return JArray.Parse(Api.Body(r)).Select(Function(h) CStr(h("HostName")) & "@" & CStr(h("SiteLocation"))).ToArray()
+                            End Function
+
+                ' HostName matches the name or the tag.
+                Assert.Equal({"app" & u & "@Site " & u, "web" & u & "@Internal"}, names("HostName=web" & u))
+                Assert.Equal({"app" & u & "@Site " & u}, names("HostName=" & u & "&HostType=Linux"))
+                Assert.Equal({"web" & u & "@Internal"}, names("OperatingSystem=Windows%20" & u))
+                Assert.Equal({"app" & u & "@Site " & u}, names("SiteID=" & siteID))
+                Assert.Equal({"app" & u & "@Site " & u}, names("HostName=" & u & "&SiteLocation=Site%20" & u))
+                Assert.Equal({"web" & u & "@Internal"}, names("HostName=" & u & "&SiteLocation=Internal"))
+                Assert.Equal({"web" & u & "@Internal"}, names("HostName=" & u & "&DatabaseServerType=Oracle,MySQL"))
+                Assert.Empty(names("HostName=" & u & "&HostType=Router"))
+
+                Dim stored = Api.Query("SELECT HostName, SiteID, NextAgentSchedule FROM [Hosts] WHERE HostName LIKE @n ORDER BY HostName", "@n", "%" & u)
+                Assert.Equal(2, stored.Rows.Count)
+                Assert.Equal(siteID, CInt(stored.Rows(0)("SiteID")))
+                Assert.NotEqual(DBNull.Value, stored.Rows(0)("NextAgentSchedule"))
+                Assert.Equal(DBNull.Value, stored.Rows(1)("NextAgentSchedule"))
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub AddHost_StoresHostsPlacesThemInFoldersAndRefusesDuplicate()
         WithHostsKey(
             Sub()
@@ -89,6 +125,43 @@ Public Class HostsTests
                 Assert.Equal(HttpStatusCode.BadRequest, dup.StatusCode)
                 Assert.Contains("The Host Name 'win" & u & "' already exists", Api.Body(dup))
                 Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Hosts] WHERE HostName LIKE @n", "@n", "win" & u & "%")))
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub DeleteHost_RemovesHostAndItsLinks()
+        WithHostsKey(
+            Sub()
+                Dim u = Unique()
+                Dim ids As New List(Of Integer)
+                For Each name In {"del" & u & "a", "del" & u & "b"}
+                    Dim r = PostHost(New With {.HostName = name, .HostType = "Linux", .OperatingSystem = "Linux", .RemoteConnectionPortNumber = "", .Tag = "", .Title = ""})
+                    ids.Add(CInt(JObject.Parse(Api.Body(r))("HostID")))
+                Next
+                Dim passwordID = CInt(Api.Exec("INSERT INTO [Passwords] (PasswordListID, Title, HostID) VALUES (0, @t, @h); SELECT SCOPE_IDENTITY()", "@t", "pw" & u, "@h", ids(0)))
+                Api.Exec("INSERT INTO [UserAccounts] (UserID, LastHostsNavTreeNode) VALUES (@u, @h)", "@u", "user" & u, "@h", ids(0))
+                Api.Exec("INSERT INTO [HostsTreeViewState] (HostID, ParentHostID) VALUES (@h, 0)", "@h", ids(0))
+
+                Dim headers = KeyHeader()
+                headers.Add("Reason", "retired")
+                Dim response = Api.Send("DELETE", "api/hosts/del" & u & "a", Nothing, headers)
+                Assert.Equal(HttpStatusCode.NoContent, response.StatusCode)
+
+                Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [Hosts] WHERE HostID = @h", "@h", ids(0))))
+                Assert.Equal(0, CInt(Api.Exec("SELECT HostID FROM [Passwords] WHERE PasswordID = @p", "@p", passwordID)))
+                Assert.Equal(0, CInt(Api.Exec("SELECT LastHostsNavTreeNode FROM [UserAccounts] WHERE UserID = @u", "@u", "user" & u)))
+                Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [HostsTreeViewState] WHERE HostID = @h", "@h", ids(0))))
+                Dim audit = Api.Query("SELECT Activity, Description FROM [Auditing] WHERE HostID = @h", "@h", ids(0))
+                Assert.Equal(1, audit.Rows.Count)
+                Assert.Equal("Host Deleted", audit.Rows(0)("Activity"))
+                Assert.Contains("Reason = retired.", CStr(audit.Rows(0)("Description")))
+
+                Assert.Equal(HttpStatusCode.NoContent, Api.Send("DELETE", "api/hosts/del" & u & "b", Nothing, KeyHeader()).StatusCode)
+                Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [Hosts] WHERE HostID = @h", "@h", ids(1))))
+
+                Dim again = Api.Send("DELETE", "api/hosts/del" & u & "b", Nothing, KeyHeader())
+                Assert.Equal(HttpStatusCode.NotFound, again.StatusCode)
+                Assert.Contains("HostName 'del" & u & "b' Not Found", Api.Body(again))
             End Sub)
     End Sub
 End Class
