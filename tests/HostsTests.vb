@@ -164,4 +164,79 @@ Public Class HostsTests
                 Assert.Contains("HostName 'del" & u & "b' Not Found", Api.Body(again))
             End Sub)
     End Sub
+
+    <Fact>
+    Public Sub HostsKeyRules_KeySourcesAndRefusals()
+        WithHostsKey(
+            Sub()
+                Dim u = Unique()
+                ' No key, or a wrong one, is refused on every verb.
+                Assert.Equal(HttpStatusCode.Unauthorized, Api.Send("GET", "api/hosts?HostName=" & u).StatusCode)
+                Assert.Equal(HttpStatusCode.Unauthorized, Api.Send("GET", "api/hosts?HostName=" & u, Nothing, KeyHeader("wrong")).StatusCode)
+                Assert.Equal(HttpStatusCode.Unauthorized, Api.Send("DELETE", "api/hosts/none" & u, Nothing, KeyHeader("wrong")).StatusCode)
+                Dim refused = PostHost(New With {.HostName = "key" & u, .HostType = "Linux", .OperatingSystem = "Linux", .RemoteConnectionPortNumber = ""}, KeyHeader("wrong"))
+                Assert.Equal(HttpStatusCode.Unauthorized, refused.StatusCode)
+                Assert.Contains("Hosts API Key", Api.Body(refused))
+
+                ' The key may come in the query string or in the posted body.
+                Assert.Equal(HttpStatusCode.Created, Api.Send("POST", "api/hosts?APIKey=" & HostsKey, JObject.FromObject(New With {.HostName = "qs" & u, .HostType = "Linux", .OperatingSystem = "Linux", .RemoteConnectionPortNumber = "", .Tag = "", .Title = ""}).ToString()).StatusCode)
+                Assert.Equal(HttpStatusCode.Created, Api.Send("POST", "api/hosts", JObject.FromObject(New With {.HostName = "body" & u, .HostType = "Linux", .OperatingSystem = "Linux", .RemoteConnectionPortNumber = "", .Tag = "", .Title = "", .APIKey = HostsKey}).ToString()).StatusCode)
+                Assert.Equal(HttpStatusCode.NotFound, Api.Send("GET", "api/hosts?HostName=none" & u & "&APIKey=" & HostsKey).StatusCode)
+
+                ' With PreventAPIKeyQS a query-string key is refused on writes, even a correct one; reads still take it.
+                Api.Exec("UPDATE [SystemSettings] SET PreventAPIKeyQS = 1")
+                Try
+                    Assert.Equal(HttpStatusCode.Forbidden, Api.Send("DELETE", "api/hosts/qs" & u & "?APIKey=" & HostsKey).StatusCode)
+                    Assert.Equal(HttpStatusCode.OK, Api.Send("GET", "api/hosts?HostName=qs" & u & "&APIKey=" & HostsKey).StatusCode)
+                Finally
+                    Api.Exec("UPDATE [SystemSettings] SET PreventAPIKeyQS = 0")
+                End Try
+                Assert.Equal(2, CInt(Api.Exec("SELECT COUNT(*) FROM [Hosts] WHERE HostName IN (@a, @b)", "@a", "qs" & u, "@b", "body" & u)))
+                Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [Hosts] WHERE HostName = @a", "@a", "key" & u)))
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub AddHostRules_MandatoryFieldsDefaultsAndDuplicateScope()
+        WithHostsKey(
+            Sub()
+                Dim u = Unique()
+                Dim missing = PostHost(New With {.HostType = "Linux", .OperatingSystem = "Linux", .RemoteConnectionPortNumber = ""})
+                Assert.Equal(HttpStatusCode.BadRequest, missing.StatusCode)
+                Assert.Contains("HostName field is mandatory", Api.Body(missing))
+                Assert.Equal(HttpStatusCode.BadRequest, PostHost(New With {.HostName = "np" & u, .HostType = "Linux", .OperatingSystem = "Linux"}).StatusCode)
+
+                Dim badType = PostHost(New With {.HostName = "db" & u, .HostType = "Linux", .OperatingSystem = "Linux", .RemoteConnectionPortNumber = "", .DatabaseServerType = "Access"})
+                Assert.Equal(HttpStatusCode.Forbidden, badType.StatusCode)
+                Assert.Contains("Incorrect value detected for DatabaseServerType", Api.Body(badType))
+
+                ' Spaces leave the stored name; a given connection type keeps only its casing mended; a virtual machine
+                ' without a type takes the system-wide one; a non-zero site gets a next agent schedule.
+                Dim oldVMType = Api.Exec("SELECT VirtualMachineType FROM [SystemSettings]")
+                Api.Exec("UPDATE [SystemSettings] SET VirtualMachineType = 'HyperV'")
+                Dim r As HttpResponseMessage
+                Try
+                    r = PostHost(New With {.HostName = "my host" & u, .HostType = "Switch", .OperatingSystem = "IOS", .RemoteConnectionType = "vnc", .RemoteConnectionPortNumber = "5900",
+                                           .Tag = "", .Title = "", .SiteID = "7", .SQLInstanceName = "I" & u, .VirtualMachine = True, .SessionRecording = True})
+                Finally
+                    Api.Exec("UPDATE [SystemSettings] SET VirtualMachineType = @v", "@v", oldVMType)
+                End Try
+                Assert.Equal(HttpStatusCode.Created, r.StatusCode)
+                Dim host = JObject.Parse(Api.Body(r))
+                Assert.Equal("myhost" & u, CStr(host("HostName")))
+                Assert.Equal("VNC", CStr(host("RemoteConnectionType")))
+                Dim row = Api.Query("SELECT * FROM [Hosts] WHERE HostID = @h", "@h", CInt(host("HostID"))).Rows(0)
+                Assert.Equal(5900, CInt(row("RemoteConnectionPortNumber")))
+                Assert.Equal(True, row("SessionRecording"))
+                Assert.Equal("HyperV", row("VirtualMachineType"))
+                Assert.True(CDate(row("NextAgentSchedule")) > DateTime.Now.AddMinutes(-1))
+
+                ' The same name on another port or SQL instance is not a duplicate; on the same ones it is.
+                Assert.Equal(HttpStatusCode.Created, PostHost(New With {.HostName = "myhost" & u, .HostType = "Switch", .OperatingSystem = "IOS", .RemoteConnectionPortNumber = "22", .Tag = "", .Title = "", .SiteID = "7", .SQLInstanceName = "I" & u}).StatusCode)
+                Assert.Equal(HttpStatusCode.Created, PostHost(New With {.HostName = "myhost" & u, .HostType = "Switch", .OperatingSystem = "IOS", .RemoteConnectionPortNumber = "5900", .Tag = "", .Title = "", .SiteID = "7", .SQLInstanceName = "J" & u}).StatusCode)
+                Assert.Equal(HttpStatusCode.BadRequest, PostHost(New With {.HostName = "myhost" & u, .HostType = "Switch", .OperatingSystem = "IOS", .RemoteConnectionPortNumber = "5900", .Tag = "", .Title = "", .SiteID = "7", .SQLInstanceName = "I" & u}).StatusCode)
+                Assert.Equal(3, CInt(Api.Exec("SELECT COUNT(*) FROM [Hosts] WHERE HostName = @n", "@n", "myhost" & u)))
+                Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [Hosts] WHERE HostName IN (@a, @b)", "@a", "np" & u, "@b", "db" & u)))
+            End Sub)
+    End Sub
 End Class
