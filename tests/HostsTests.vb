@@ -239,4 +239,83 @@ Public Class HostsTests
                 Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [Hosts] WHERE HostName IN (@a, @b)", "@a", "np" & u, "@b", "db" & u)))
             End Sub)
     End Sub
+
+    ''' <summary>A password list with its own API key, made through the stand-in as the program stores it.</summary>
+    Private Shared Function AddList(name As String, treePath As String, key As String, Optional privateList As Boolean = False) As Integer
+        Api.Init()
+        Dim id = CInt(Api.Exec("INSERT INTO [PasswordLists] (PasswordList, Description, TreePath, ImageFileName, PrivatePasswordList) VALUES (@n, @d, @t, 'list.png', @p); SELECT SCOPE_IDENTITY()",
+                               "@n", name, "@d", "about " & name, "@t", treePath, "@p", privateList))
+        Api.Exec("UPDATE [PasswordLists] SET APIKey = @k WHERE PasswordListID = @id", "@k", Passwordstate.Crypto.AES_Encrypt(id & "¿" & key), "@id", id)
+        Return id
+    End Function
+
+    Private Shared Function AddPassword(listID As Integer, title As String, userName As String, Optional domainID As Integer = 0, Optional deleted As Boolean = False) As Integer
+        Return CInt(Api.Exec("INSERT INTO [Passwords] (PasswordListID, Title, UserName, Description, ADDomainID, Deleted) VALUES (@l, @t, @u, @d, @a, @x); SELECT SCOPE_IDENTITY()",
+                             "@l", listID, "@t", title, "@u", userName, "@d", "for " & title, "@a", domainID, "@x", deleted))
+    End Function
+
+    Private Shared Function RdmGet(url As String, key As String) As HttpResponseMessage
+        Return Api.Send("GET", url, Nothing, KeyHeader(key))
+    End Function
+
+    <Fact>
+    Public Sub RemoteDesktopManager_KeyTypeListsAndPasswords()
+        Dim u = Unique()
+        Dim keyA = "rdmA" & u, keyB = "rdmB" & u
+        Dim listA = AddList("RDM A " & u, "\", keyA)
+        Dim listB = AddList("RDM B " & u, "\Ops", keyB)
+        Dim domainID = CInt(Api.Exec("INSERT INTO [ADDomains] (ADDomainNetBIOS) VALUES (@n); SELECT SCOPE_IDENTITY()", "@n", "DOM" & u))
+        AddPassword(listA, "b-server", "admin", domainID)
+        AddPassword(listA, "a-server", "root@host")
+        AddPassword(listA, "c-gone", "old", 0, True)
+        AddPassword(listB, "switch", "netadmin")
+
+        Assert.Equal("Password List", CStr(JObject.Parse(Api.Body(RdmGet("api/remotedesktopmanager?ReturnKeyType=1", keyA)))("APIKeyType")))
+        Assert.Equal("System Settings", CStr(JObject.Parse(Api.Body(RdmGet("api/remotedesktopmanager?ReturnKeyType=1", Api.SystemKey)))("APIKeyType")))
+
+        ' A list's key sees its own list only, with the list name on its tree path.
+        Dim lists = JArray.Parse(Api.Body(RdmGet("api/remotedesktopmanager", keyB)))
+        Assert.Equal(1, lists.Count)
+        Assert.Equal(listB, CInt(lists(0)("PasswordListID")))
+        Assert.Equal("\Ops\RDM B " & u, CStr(lists(0)("TreePath")))
+        Dim all = JArray.Parse(Api.Body(RdmGet("api/remotedesktopmanager", Api.SystemKey)))
+        Assert.Equal({"\RDM A " & u, "\Ops\RDM B " & u}.OrderBy(Function(x) x, StringComparer.Ordinal),
+                     all.Where(Function(l) CStr(l("PasswordList")).EndsWith(u)).Select(Function(l) CStr(l("TreePath"))).OrderBy(Function(x) x, StringComparer.Ordinal))
+
+        ' The passwords of a list, by title, without deleted ones; a domain account gets its NetBIOS prefix.
+        Dim passwords = JArray.Parse(Api.Body(RdmGet("api/remotedesktopmanager/" & listA, keyA)))
+        Assert.Equal({"a-server", "b-server"}, passwords.Select(Function(p) CStr(p("Title"))))
+        Assert.Equal({"root@host", "DOM" & u & "\admin"}, passwords.Select(Function(p) CStr(p("UserName"))))
+        Assert.Equal({"switch"}, JArray.Parse(Api.Body(RdmGet("api/remotedesktopmanager/" & listB, keyB))).Select(Function(p) CStr(p("Title"))))
+        Assert.Equal(3, CInt(Api.Exec("SELECT COUNT(*) FROM [Passwords] WHERE PasswordListID = @l", "@l", listA)))
+    End Sub
+
+    <Fact>
+    Public Sub RemoteDesktopManagerRules_KeysAndEmptyResults()
+        Dim u = Unique()
+        Dim keyA = "rdmC" & u
+        Dim listA = AddList("RDM C " & u, "\", keyA)
+        Dim privateList = AddList("RDM P " & u, "\", "rdmP" & u, True)
+        Dim emptyList = AddList("RDM E " & u, "\", "rdmE" & u)
+        AddPassword(listA, "one", "user")
+
+        Assert.Equal("Invalid Key", CStr(JObject.Parse(Api.Body(RdmGet("api/remotedesktopmanager?ReturnKeyType=1", "wrong" & u)))("APIKeyType")))
+        ' The key may also come in the query string.
+        Assert.Equal("Password List", CStr(JObject.Parse(Api.Body(Api.Send("GET", "api/remotedesktopmanager?ReturnKeyType=1&APIKey=" & keyA)))("APIKeyType")))
+
+        Assert.Equal(HttpStatusCode.Unauthorized, RdmGet("api/remotedesktopmanager", "wrong" & u).StatusCode)
+        ' Another list's key, a wrong key or none is refused for a list's passwords; the system-wide key is taken.
+        Assert.Equal(HttpStatusCode.Unauthorized, RdmGet("api/remotedesktopmanager/" & listA, "rdmE" & u).StatusCode)
+        Assert.Equal(HttpStatusCode.Unauthorized, Api.Send("GET", "api/remotedesktopmanager/" & listA).StatusCode)
+        Assert.Equal(HttpStatusCode.OK, RdmGet("api/remotedesktopmanager/" & listA, Api.SystemKey).StatusCode)
+        Dim empty = RdmGet("api/remotedesktopmanager/" & emptyList, "rdmE" & u)
+        Assert.Equal(HttpStatusCode.NotFound, empty.StatusCode)
+        Assert.Contains("No Passwords found", Api.Body(empty))
+
+        ' The system-wide key lists shared lists only; a private list's own key still reaches it.
+        Dim all = JArray.Parse(Api.Body(RdmGet("api/remotedesktopmanager", Api.SystemKey)))
+        Assert.DoesNotContain(all, Function(l) CInt(l("PasswordListID")) = privateList)
+        Assert.Equal(privateList, CInt(JArray.Parse(Api.Body(RdmGet("api/remotedesktopmanager", "rdmP" & u)))(0)("PasswordListID")))
+        Assert.True(CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE Activity = 'Failed API Call' AND Description LIKE @d", "@d", "%PasswordListID '" & listA & "'%")) >= 2)
+    End Sub
 End Class
