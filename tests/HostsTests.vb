@@ -63,7 +63,7 @@ Public Class HostsTests
                 Assert.Equal({"app" & u & "@Site " & u, "web" & u & "@Internal"}, names("HostName=web" & u))
                 Assert.Equal({"app" & u & "@Site " & u}, names("HostName=" & u & "&HostType=Linux"))
                 Assert.Equal({"web" & u & "@Internal"}, names("OperatingSystem=Windows%20" & u))
-                Assert.Equal({"app" & u & "@Site " & u}, names("SiteID=" & siteID))
+                Assert.Equal({"app" & u & "@Site " & u}, names("HostName=" & u & "&SiteID=" & siteID))
                 Assert.Equal({"app" & u & "@Site " & u}, names("HostName=" & u & "&SiteLocation=Site%20" & u))
                 Assert.Equal({"web" & u & "@Internal"}, names("HostName=" & u & "&SiteLocation=Internal"))
                 Assert.Equal({"web" & u & "@Internal"}, names("HostName=" & u & "&DatabaseServerType=Oracle,MySQL"))
@@ -317,5 +317,130 @@ Public Class HostsTests
         Assert.DoesNotContain(all, Function(l) CInt(l("PasswordListID")) = privateList)
         Assert.Equal(privateList, CInt(JArray.Parse(Api.Body(RdmGet("api/remotedesktopmanager", "rdmP" & u)))(0)("PasswordListID")))
         Assert.True(CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE Activity = 'Failed API Call' AND Description LIKE @d", "@d", "%PasswordListID '" & listA & "'%")) >= 2)
+    End Sub
+
+    Private Shared Function Launch(id As String) As String
+        Dim headers As New Dictionary(Of String, String)
+        If id IsNot Nothing Then headers.Add("ID", id)
+        Dim r = Api.Send("POST", "api/remotesessionlauncher", "", headers)
+        Assert.Equal(HttpStatusCode.OK, r.StatusCode)
+        Return CStr(JObject.Parse(Api.Body(r))("LaunchParameters"))
+    End Function
+
+    <Fact>
+    Public Sub RemoteSessionLauncher_HandsOutParametersOnce()
+        Api.Init()
+        Dim u = Unique()
+        Dim sessions = {"sess1" & u, "sess2" & u}
+        For Each id In sessions
+            Api.Exec("INSERT INTO [RSLTemp] (GUID, RSLData) VALUES (@g, @d)", "@g", Passwordstate.Crypto.GenerateHMACHash(id), "@d", Passwordstate.Crypto.AES_Encrypt("host=" & id & ";user=admin"))
+        Next
+
+        Assert.Equal("host=" & sessions(0) & ";user=admin", Launch(sessions(0)))
+        Assert.Equal("host=" & sessions(1) & ";user=admin", Launch(sessions(1)))
+        For Each id In sessions
+            Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [RSLTemp] WHERE GUID = @g", "@g", Passwordstate.Crypto.GenerateHMACHash(id))))
+        Next
+
+        ' A second launch with the same ID, an unknown ID or none finds nothing.
+        Assert.Equal("No Remote Session Credentials found.", Launch(sessions(0)))
+        Assert.Equal("No Remote Session Credentials found.", Launch("unknown" & u))
+        Assert.Equal("No Remote Session Credentials found.", Launch(Nothing))
+    End Sub
+
+    ''' <summary>A user with a remote session API key, and a password whose list has a Private Key generic field.</summary>
+    Private Shared Function AddKeyedPassword(u As String, userID As String, apiKey As String, field As Integer, encrypted As Boolean, privateKey As String) As Integer
+        Api.Init()
+        If CInt(Api.Exec("SELECT COUNT(*) FROM [UserAccounts] WHERE UserID = @u", "@u", userID)) = 0 Then
+            Api.Exec("INSERT INTO [UserAccounts] (UserID, RemoteSessionAPIKey) VALUES (@u, @k)", "@u", userID, "@k", Passwordstate.Crypto.AES_Encrypt(userID & "¿" & apiKey))
+        End If
+        Dim listID = AddList("RSK " & field & " " & u, "\", "rsk" & field & u)
+        Api.Exec("INSERT INTO [PasswordListColumnSettings] (PasswordListID, GenericField" & field & "_Settings) VALUES (@l, @s)", "@l", listID, "@s", "Key;1;Private Key;0;0;0;0;" & encrypted.ToString())
+        Dim passwordID = AddPassword(listID, "ssh " & field, "root")
+        Dim value = If(encrypted, Passwordstate.Crypto.ToHexString(Passwordstate.Crypto.AES_Encrypt(passwordID & "¿" & privateKey)), privateKey)
+        Api.Exec("UPDATE [Passwords] SET GenericField" & field & " = @v WHERE PasswordID = @p", "@v", value, "@p", passwordID)
+        Return passwordID
+    End Function
+
+    Private Shared Function PostSessionKey(userID As String, passwordID As Integer, apiKey As String) As HttpResponseMessage
+        Dim body As New JObject()
+        If userID IsNot Nothing Then body("UserID") = Passwordstate.Crypto.XOREncryption("9119", userID)
+        body("PasswordID") = CStr(passwordID)
+        If apiKey IsNot Nothing Then body("APIKey") = apiKey
+        Return Api.Send("POST", "api/remotesessionkey", body.ToString())
+    End Function
+
+    <Fact>
+    Public Sub RemoteSessionKey_ReturnsThePrivateKeyOfAPassword()
+        Dim u = Unique()
+        Dim userID = "DOM\rsk" & u
+        Dim first = AddKeyedPassword(u, userID, "rskey" & u, 1, True, "-----KEY ONE " & u)
+        Dim second = AddKeyedPassword(u, userID, "rskey" & u, 4, False, "-----KEY TWO " & u)
+
+        Dim r1 = PostSessionKey(userID, first, "rskey" & u)
+        Assert.Equal(HttpStatusCode.OK, r1.StatusCode)
+        Assert.Equal("-----KEY ONE " & u, CStr(JObject.Parse(Api.Body(r1))("Key")))
+        Dim r2 = PostSessionKey(userID, second, "rskey" & u)
+        Assert.Equal(HttpStatusCode.OK, r2.StatusCode)
+        Assert.Equal("-----KEY TWO " & u, CStr(JObject.Parse(Api.Body(r2))("Key")))
+        Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Passwords] WHERE PasswordID = @p AND GenericField4 = @v", "@p", second, "@v", "-----KEY TWO " & u)))
+    End Sub
+
+    <Fact>
+    Public Sub RemoteSessionKeyRules_RefusesMissingOrWrongKeys()
+        Dim u = Unique()
+        Dim userID = "rsu" & u
+        Dim passwordID = AddKeyedPassword(u, userID, "rskey" & u, 2, True, "KEY " & u)
+
+        Dim wrong = PostSessionKey(userID, passwordID, "other" & u)
+        Assert.Equal(HttpStatusCode.Unauthorized, wrong.StatusCode)
+        Assert.Contains("Remote Session Launcher API Key not valid for user '" & userID & "'", Api.Body(wrong))
+        Assert.Equal(HttpStatusCode.Unauthorized, PostSessionKey("nobody" & u, passwordID, "rskey" & u).StatusCode)
+        Assert.Contains("APIKey not specified", Api.Body(PostSessionKey(userID, passwordID, Nothing)))
+        Assert.Contains("UserID not specified", Api.Body(PostSessionKey(Nothing, passwordID, "rskey" & u)))
+
+        ' A stored field whose inner PasswordID is another password's is a data integrity error.
+        Api.Exec("UPDATE [Passwords] SET GenericField2 = @v WHERE PasswordID = @p", "@v", Passwordstate.Crypto.ToHexString(Passwordstate.Crypto.AES_Encrypt("0¿KEY")), "@p", passwordID)
+        Dim integrity = PostSessionKey(userID, passwordID, "rskey" & u)
+        Assert.Equal(HttpStatusCode.BadRequest, integrity.StatusCode)
+        Assert.Contains("data integrity issue", Api.Body(integrity))
+    End Sub
+
+    Private Shared Function Stamp(value As String) As String
+        Return Passwordstate.Crypto.ToHexString(Passwordstate.Crypto.AES_Encrypt(value))
+    End Function
+
+    Private Shared Function Proxy(url As String) As String
+        Dim r = Api.Send("GET", url)
+        Assert.Equal(HttpStatusCode.OK, r.StatusCode)
+        Return CStr(JToken.Parse(Api.Body(r)))
+    End Function
+
+    <Fact>
+    Public Sub RemoteSessionWebProxy_DecryptsWithinWindowAndEndsRecordings()
+        Api.Init()
+        Dim u = Unique()
+        Dim now = DateTime.Now
+        Assert.Equal("host=a" & u, Proxy("api/rslwebproxy/" & Stamp(now.ToString("yyyy-MM-dd HH:mm:ss")) & "?p2=" & Stamp("host=a" & u)))
+        Assert.Equal("host=b" & u, Proxy("api/rslwebproxy/" & Stamp(now.AddSeconds(-5).ToString("yyyy-MM-dd HH:mm:ss")) & "?p2=" & Stamp("host=b" & u)))
+        Assert.Equal("Bad Timestamp", Proxy("api/rslwebproxy/" & Stamp(now.AddSeconds(-30).ToString("yyyy-MM-dd HH:mm:ss")) & "?p2=" & Stamp("host=c" & u)))
+
+        Dim started = now.AddHours(-1).AddMinutes(-2).AddSeconds(-3)
+        started = New DateTime(started.Ticks - started.Ticks Mod TimeSpan.TicksPerSecond)
+        Dim ids = {"a", "b", "c"}.Select(Function(n) CInt(Api.Exec("INSERT INTO [SessionRecordings] (FileName, InProgress, StartTime) VALUES (@f, @i, @s); SELECT SCOPE_IDENTITY()",
+                                                                   "@f", n & u & ".rec", "@i", n <> "c", "@s", started))).ToArray()
+        For Each id In ids
+            Assert.Equal("", Proxy("api/rslwebproxy/" & id))
+        Next
+        For Each id In ids.Take(2)
+            Dim row = Api.Query("SELECT * FROM [SessionRecordings] WHERE SessionRecordingID = @i", "@i", id).Rows(0)
+            Assert.Equal(False, row("InProgress"))
+            Assert.Contains(CStr(row("TotalSessionTime")), {"01:02:03", "01:02:04", "01:02:05"})
+            Assert.True(CDate(row("EndTime")) >= now.AddSeconds(-1))
+        Next
+        ' A recording that is not in progress is left as it was.
+        Dim done = Api.Query("SELECT * FROM [SessionRecordings] WHERE SessionRecordingID = @i", "@i", ids(2)).Rows(0)
+        Assert.Equal(DBNull.Value, done("EndTime"))
+        Assert.Equal(DBNull.Value, done("TotalSessionTime"))
     End Sub
 End Class
