@@ -24,7 +24,7 @@ Public Class HostsTests
         Try
             test()
         Finally
-            Api.Exec("UPDATE [SystemSettings] SET HostsAPIKey = @k", "@k", If(TypeOf old Is DBNull, CObj(DBNull.Value), old))
+            Api.Exec("UPDATE [SystemSettings] SET HostsAPIKey = @k", "@k", old)
         End Try
     End Sub
 
