@@ -1,0 +1,142 @@
+Imports Newtonsoft.Json.Linq
+
+''' <summary>
+''' Generating random passwords through api/GeneratePassword and api/GeneratePasswordWebTier, on
+''' generators, words and user settings that each test writes through the SQL Server stand-in.
+''' </summary>
+Public Class GeneratePasswordTests
+    Private Const Lower As String = "abcdefghijkmnpqrstuvwxyz"
+    Private Const Upper As String = "ABCDEFGHJKLMNPQRSTUVWXYZ"
+    Private Const Digits As String = "23456789"
+
+    ''' <summary>Sets the system-wide Password Generator API key for the body, then puts the old one back.</summary>
+    Private Shared Sub WithGeneratorKey(body As Action(Of Dictionary(Of String, String)))
+        Api.Init()
+        Dim oldKey = Api.Exec("SELECT PasswordGeneratorAPIKey FROM [SystemSettings]")
+        Dim key = "gen" & Guid.NewGuid().ToString("N")
+        Api.Exec("UPDATE [SystemSettings] SET PasswordGeneratorAPIKey = @k", "@k", Passwordstate.Crypto.AES_Encrypt(key))
+        Try
+            body(New Dictionary(Of String, String) From {{"APIKey", key}})
+        Finally
+            Api.Exec("UPDATE [SystemSettings] SET PasswordGeneratorAPIKey = @k", "@k", If(oldKey Is DBNull.Value, Nothing, oldKey))
+        End Try
+    End Sub
+
+    ''' <summary>Writes a PasswordGenerators row from name/value pairs of its PG_ columns and returns its id.</summary>
+    Private Shared Function AddGenerator(ParamArray columnValues() As Object) As Integer
+        Dim settings As New Dictionary(Of String, Object) From {
+            {"PG_IncludeAlphaSpecial", True}, {"PG_IncludeWordPhrases", False}, {"PG_MinLength", 12}, {"PG_MaxLength", 12},
+            {"PG_LowerCaseChars", True}, {"PG_UpperCaseChars", True}, {"PG_NumericChars", True}, {"PG_HigherAlphaRatio", False},
+            {"PG_AmbiguousChars", False}, {"PG_SpecialChars", False}, {"PG_SpecialCharsText", ""}, {"PG_BracketChars", False},
+            {"PG_BracketCharsText", ""}, {"PG_NumberOfWords", 0}, {"PG_MaximumWordLength", 0}, {"PG_PrefixAppendWords", ""},
+            {"PG_SeparateWordsWith", ""}, {"PG_ExcludeChars", ""}, {"PG_GeneratePattern", False}, {"PG_Pattern", ""}}
+        For i = 0 To columnValues.Length - 1 Step 2
+            settings(CStr(columnValues(i))) = columnValues(i + 1)
+        Next
+        Dim name = "gen-" & Guid.NewGuid().ToString("N")
+        Dim args As New List(Of Object) From {"@GeneratorName", name}
+        For Each s In settings
+            args.Add("@" & s.Key) : args.Add(s.Value)
+        Next
+        Api.Exec("INSERT INTO [PasswordGenerators] (GeneratorName, " & String.Join(", ", settings.Keys) & ") VALUES (@GeneratorName, @" & String.Join(", @", settings.Keys) & ")", args.ToArray())
+        Return CInt(Api.Exec("SELECT PasswordGeneratorID FROM [PasswordGenerators] WHERE GeneratorName = @n", "@n", name))
+    End Function
+
+    Private Shared Function Passwords(response As HttpResponseMessage) As List(Of String)
+        Dim text = Api.Body(response)
+        Assert.True(response.StatusCode = Net.HttpStatusCode.OK, text)
+        Dim token = JToken.Parse(text)
+        If token.Type = JTokenType.Array Then Return token.Select(Function(p) CStr(p("Password"))).ToList()
+        Return New List(Of String) From {CStr(token("Password"))}
+    End Function
+
+    Private Shared Function FailedCalls(message As String) As Integer
+        Return CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE Activity = 'Failed API Call' AND Description = @d", "@d", "Failed API Call: " & message))
+    End Function
+
+    Private Shared Sub AssertMadeOf(password As String, chars As String, minLength As Integer, maxLength As Integer)
+        Assert.InRange(password.Length, minLength, maxLength)
+        Assert.True(password.All(Function(c) chars.Contains(c)), password)
+    End Sub
+
+    <Fact>
+    Public Sub GeneratePassword_DefaultQtyOptionsAndGenerators()
+        Dim words = {"qzalpha", "qzbravo", "qzcharlie", "qzlongerthaneight"}
+        For Each w In words
+            Api.Exec("INSERT INTO [WordDictionary] (Word) VALUES (@w)", "@w", w)
+        Next
+        Dim upperDigits = AddGenerator("PG_MinLength", 16, "PG_MaxLength", 20, "PG_LowerCaseChars", False, "PG_ExcludeChars", "ABC234")
+        Dim phrases = AddGenerator("PG_IncludeAlphaSpecial", False, "PG_IncludeWordPhrases", True, "PG_NumberOfWords", 3, "PG_MaximumWordLength", 9, "PG_PrefixAppendWords", "P", "PG_SeparateWordsWith", "D")
+        Dim auditsBefore = CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing]"))
+        Try
+            WithGeneratorKey(
+                Sub(key)
+                    ' The default generator (row 1): 12 characters of lower, upper and numeric.
+                    Dim one = Passwords(Api.Send("GET", "api/generatepassword", headers:=key))
+                    Assert.Single(one)
+                    AssertMadeOf(one(0), Lower & Upper & Digits, 12, 12)
+
+                    Dim three = Passwords(Api.Send("GET", "api/generatepassword?Qty=3", headers:=key))
+                    Assert.Equal(3, three.Distinct().Count())
+                    three.ForEach(Sub(p) AssertMadeOf(p, Lower & Upper & Digits, 12, 12))
+
+                    ' Explicit options: 6 lower-case characters but x, y, z, with two words appended, dash-separated.
+                    Dim options = "IncludeAlphaSpecial=true&IncludeWordPhrases=true&minLength=6&maxLength=6&lowerCaseChars=true&upperCaseChars=false&numericChars=false" &
+                        "&higherAlphaRatio=false&ambiguousChars=false&specialChars=false&specialCharsText=&bracketChars=false&bracketCharsText=&NumberOfWords=2" &
+                        "&MaxWordLength=9&PrefixAppend=A&SeparateWords=D&ExcludeChars=xyz&GeneratePattern=false&Pattern="
+                    Dim phrase = Passwords(Api.Send("GET", "api/generatepassword?" & options, headers:=key)).Single()
+                    Dim parts = phrase.Split("-"c)
+                    Assert.Equal(3, parts.Length)
+                    AssertMadeOf(parts(0), Lower.Replace("xyz", ""), 6, 6)
+                    Assert.Contains(parts(1), words.Take(3))
+                    Assert.Contains(parts(2), words.Take(3))
+                    Assert.Equal(4, Passwords(Api.Send("GET", "api/generatepassword?" & options & "&Qty=4", headers:=key)).Count)
+
+                    ' A generator of 16 to 20 upper-case and numeric characters, without A, B, C, 2, 3, 4.
+                    Dim five = Passwords(Api.Send("GET", "api/generatepassword?PasswordGeneratorID=" & upperDigits & "&Qty=5", headers:=key))
+                    Assert.Equal(5, five.Count)
+                    five.ForEach(Sub(p) AssertMadeOf(p, "DEFGHJKLMNPQRSTUVWXYZ56789", 16, 20))
+
+                    ' A generator of three dictionary words of up to 9 letters, prefixed, dash-separated.
+                    Dim words3 = Passwords(Api.Send("GET", "api/generatepassword?PasswordGeneratorID=" & phrases, headers:=key)).Single().Split("-"c)
+                    Assert.Equal(3, words3.Distinct().Count())
+                    Assert.All(words3, Sub(w) Assert.Contains(w, words.Take(3)))
+                End Sub)
+            ' Generating writes nothing: no audit row, the generators as they were.
+            Assert.Equal(auditsBefore, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing]")))
+            Assert.Equal(16, CInt(Api.Exec("SELECT PG_MinLength FROM [PasswordGenerators] WHERE PasswordGeneratorID = @id", "@id", upperDigits)))
+        Finally
+            Api.Exec("DELETE FROM [PasswordGenerators] WHERE PasswordGeneratorID IN (@a, @b)", "@a", upperDigits, "@b", phrases)
+            For Each w In words
+                Api.Exec("DELETE FROM [WordDictionary] WHERE Word = @w", "@w", w)
+            Next
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub GeneratePasswordWebTier_ByGeneratorAndByUserSettings()
+        Dim pattern = AddGenerator("PG_GeneratePattern", True, "PG_Pattern", "uullnns", "PG_SpecialCharsText", "!#", "PG_BracketChars", True, "PG_BracketCharsText", "[]")
+        Dim user = "gendom\u" & Guid.NewGuid().ToString("N").Substring(0, 12)
+        Api.Exec("INSERT INTO [UserAccounts] (UserID, FirstName, Surname, PG_MinLength, PG_MaxLength, PG_UpperCaseChars, PG_NumericChars, PG_SpecialChars, PG_SpecialCharsText) VALUES (@u, 'Gen', 'User', 8, 10, 0, 0, 1, @s)", "@u", user, "@s", "%&")
+        Dim auditsBefore = CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing]"))
+        Try
+            WithGeneratorKey(
+                Sub(key)
+                    ' GetRandomPassword(PasswordGeneratorID): upper, upper, lower, lower, number, number, special or bracket.
+                    Dim p = Passwords(Api.Send("GET", "api/generatepasswordwebtier?PasswordGeneratorID=" & pattern, headers:=key)).Single()
+                    Assert.Matches("^[" & Upper & "]{2}[" & Lower & "]{2}[" & Digits & "]{2}[!#\[\]]$", p)
+
+                    ' GetUserPassword(id): the user's own settings, the id's "-" standing for "\".
+                    Dim own = Passwords(Api.Send("GET", "api/generatepasswordwebtier/" & user.Replace("\", "-"), headers:=key)).Single()
+                    AssertMadeOf(own, Lower & "%&", 8, 10)
+                    ' A user without a row gets the default generator.
+                    AssertMadeOf(Passwords(Api.Send("GET", "api/generatepasswordwebtier/nobody-" & Guid.NewGuid().ToString("N"), headers:=key)).Single(), Lower & Upper & Digits, 12, 12)
+                End Sub)
+            Assert.Equal(auditsBefore, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing]")))
+            Assert.Equal(8, CInt(Api.Exec("SELECT PG_MinLength FROM [UserAccounts] WHERE UserID = @u", "@u", user)))
+        Finally
+            Api.Exec("DELETE FROM [PasswordGenerators] WHERE PasswordGeneratorID = @id", "@id", pattern)
+            Api.Exec("DELETE FROM [UserAccounts] WHERE UserID = @u", "@u", user)
+        End Try
+    End Sub
+End Class
