@@ -139,4 +139,118 @@ Public Class GeneratePasswordTests
             Api.Exec("DELETE FROM [UserAccounts] WHERE UserID = @u", "@u", user)
         End Try
     End Sub
+    <Fact>
+    Public Sub ApiKey_HeaderOrQueryString_WebTierHeaderOnly()
+        Dim preventBefore = Api.Exec("SELECT PreventAPIKeyQS FROM [SystemSettings]")
+        WithGeneratorKey(
+            Sub(key)
+                Dim missing = "An error has occurred trying to validate the API Key for the Password Generator feature. Please check if the System Wide Password Generator API Key value has been specified, and is correct."
+                Dim wrong = "An error has occurred trying to validate the API Key for the Password Generator feature. Please check the System Wide Password Generator API Key value is correct."
+                Dim wrongKey As New Dictionary(Of String, String) From {{"APIKey", "not" & key("APIKey")}}
+                Dim auditsBefore = CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing]"))
+                For Each url In {"api/generatepassword", "api/generatepasswordwebtier?PasswordGeneratorID=1", "api/generatepasswordwebtier/nobody"}
+                    Dim r = Api.Send("GET", url)
+                    Assert.Equal(Net.HttpStatusCode.Unauthorized, r.StatusCode)
+                    Assert.Contains(missing, Api.Body(r))
+                    r = Api.Send("GET", url, headers:=wrongKey)
+                    Assert.Equal(Net.HttpStatusCode.Unauthorized, r.StatusCode)
+                    Assert.Contains(wrong, Api.Body(r))
+                Next
+                ' The web tier takes the key from the header only.
+                Assert.Equal(Net.HttpStatusCode.Unauthorized, Api.Send("GET", "api/generatepasswordwebtier?PasswordGeneratorID=1&APIKey=" & key("APIKey")).StatusCode)
+                ' An unknown key is refused without an audit row.
+                Assert.Equal(auditsBefore, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing]")))
+
+                ' api/GeneratePassword also takes the key from the query string, unless PreventAPIKeyQS is set.
+                Assert.Single(Passwords(Api.Send("GET", "api/generatepassword?APIKey=" & key("APIKey"))))
+                Dim prevented = "API Keys are not allowed to be used in QueryStrings. Please include in the Header Request instead."
+                Dim preventedBefore = FailedCalls(prevented)
+                Api.Exec("UPDATE [SystemSettings] SET PreventAPIKeyQS = 1")
+                Try
+                    Dim r = Api.Send("GET", "api/generatepassword?Qty=2&APIKey=" & key("APIKey"))
+                    Assert.Equal(Net.HttpStatusCode.Forbidden, r.StatusCode)
+                    Assert.Contains(prevented, Api.Body(r))
+                    Assert.Equal(preventedBefore + 1, FailedCalls(prevented))
+                    Assert.Equal(2, Passwords(Api.Send("GET", "api/generatepassword?Qty=2", headers:=key)).Count)
+                Finally
+                    Api.Exec("UPDATE [SystemSettings] SET PreventAPIKeyQS = @p", "@p", preventBefore)
+                End Try
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub QuantityAndGenerator_OutOfRangeRefused()
+        Dim positive = "Must specify a positive Integer for the Quantity of passwords you would like to generate."
+        Dim unknownId = CInt(Api.Exec("SELECT MAX(PasswordGeneratorID) FROM [PasswordGenerators]")) + 1000
+        Dim notFound = String.Format("No records where found for the PasswordGeneratorID value of {0}.", unknownId)
+        Dim options = "IncludeAlphaSpecial=true&IncludeWordPhrases=false&minLength=8&maxLength=8&lowerCaseChars=true&upperCaseChars=true&numericChars=true" &
+            "&higherAlphaRatio=false&ambiguousChars=false&specialChars=false&specialCharsText=&bracketChars=false&bracketCharsText=&NumberOfWords=0" &
+            "&MaxWordLength=0&PrefixAppend=&SeparateWords=&ExcludeChars=l&GeneratePattern=false&Pattern="
+        WithGeneratorKey(
+            Sub(key)
+                Dim positiveBefore = FailedCalls(positive)
+                Dim refused = {"api/generatepassword?Qty=0", "api/generatepassword?Qty=-2", "api/generatepassword?Qty=abc", "api/generatepassword?Qty=",
+                               "api/generatepassword?PasswordGeneratorID=1&Qty=0", "api/generatepassword?" & options & "&Qty=0"}
+                For Each url In refused
+                    Dim r = Api.Send("GET", url, headers:=key)
+                    Assert.Equal(Net.HttpStatusCode.BadRequest, r.StatusCode)
+                    Assert.Contains(positive, Api.Body(r))
+                Next
+                Assert.Equal(positiveBefore + refused.Length, FailedCalls(positive))
+
+                ' A sign or a zero fraction still reads as a positive integer.
+                Assert.Equal(2, Passwords(Api.Send("GET", "api/generatepassword?Qty=%2B2", headers:=key)).Count)
+                Assert.Equal(2, Passwords(Api.Send("GET", "api/generatepassword?Qty=2.0", headers:=key)).Count)
+
+                ' A generator id that has no row is refused; 0 reads as the default generator 1.
+                Dim notFoundBefore = FailedCalls(notFound)
+                For Each url In {"api/generatepassword?PasswordGeneratorID=" & unknownId, "api/generatepasswordwebtier?PasswordGeneratorID=" & unknownId}
+                    Dim r = Api.Send("GET", url, headers:=key)
+                    Assert.Equal(Net.HttpStatusCode.NotFound, r.StatusCode)
+                    Assert.Contains(notFound, Api.Body(r))
+                Next
+                Assert.Equal(notFoundBefore + 2, FailedCalls(notFound))
+                AssertMadeOf(Passwords(Api.Send("GET", "api/generatepassword?PasswordGeneratorID=0", headers:=key)).Single(), Lower & Upper & Digits, 12, 12)
+            End Sub)
+    End Sub
+    <Fact>
+    Public Sub CharacterSetsAndWordPlacement()
+        Dim words = {"qyinsert", "qyspaced"}
+        For Each w In words
+            Api.Exec("INSERT INTO [WordDictionary] (Word) VALUES (@w)", "@w", w)
+        Next
+        Try
+            WithGeneratorKey(
+                Sub(key)
+                    Dim generate = Function(options As String) Passwords(Api.Send("GET", "api/generatepassword?" & options & "&higherAlphaRatio=false&ExcludeChars=1&GeneratePattern=false&Pattern=", headers:=key)).Single()
+                    ' Each character is drawn once before any repeats, so a password as long as the set holds all of it:
+                    ' lower case with the ambiguous l and o, the special and the bracket characters.
+                    Dim all = Lower & "lo" & "!@" & "()"
+                    Dim p = generate("IncludeAlphaSpecial=true&IncludeWordPhrases=false&minLength=" & all.Length & "&maxLength=" & all.Length &
+                                     "&lowerCaseChars=true&upperCaseChars=false&numericChars=false&ambiguousChars=true&specialChars=true&specialCharsText=!@" &
+                                     "&bracketChars=true&bracketCharsText=()&NumberOfWords=0&MaxWordLength=0&PrefixAppend=&SeparateWords=")
+                    Assert.Equal(all.OrderBy(Function(c) c), p.OrderBy(Function(c) c))
+
+                    ' Words only (the alpha part off), space-separated, the trailing space trimmed.
+                    Dim dictionary = Api.Query("SELECT Word FROM [WordDictionary] WHERE LEN(Word) <= 8").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Word"))).ToList()
+                    p = generate("IncludeAlphaSpecial=false&IncludeWordPhrases=true&minLength=0&maxLength=0&lowerCaseChars=false&upperCaseChars=false&numericChars=false" &
+                                 "&ambiguousChars=false&specialChars=false&specialCharsText=&bracketChars=false&bracketCharsText=&NumberOfWords=2&MaxWordLength=8&PrefixAppend=P&SeparateWords=S")
+                    Dim parts = p.Split(" "c)
+                    Assert.Equal(2, parts.Length)
+                    Assert.All(parts, Sub(w) Assert.Contains(w, dictionary))
+
+                    ' One word inserted, unseparated, somewhere inside 8 upper-case characters.
+                    p = generate("IncludeAlphaSpecial=true&IncludeWordPhrases=true&minLength=8&maxLength=8&lowerCaseChars=false&upperCaseChars=true&numericChars=false" &
+                                 "&ambiguousChars=false&specialChars=false&specialCharsText=&bracketChars=false&bracketCharsText=&NumberOfWords=1&MaxWordLength=8&PrefixAppend=I&SeparateWords=N")
+                    Dim word = Text.RegularExpressions.Regex.Match(p, "[a-z]+").Value
+                    Assert.Contains(word, dictionary)
+                    AssertMadeOf(p.Replace(word, ""), Upper, 8, 8)
+                    Assert.False(p.StartsWith(word), p)
+                End Sub)
+        Finally
+            For Each w In words
+                Api.Exec("DELETE FROM [WordDictionary] WHERE Word = @w", "@w", w)
+            Next
+        End Try
+    End Sub
 End Class
