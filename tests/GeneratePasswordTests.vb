@@ -67,6 +67,8 @@ Public Class GeneratePasswordTests
         Next
         Dim upperDigits = AddGenerator("PG_MinLength", 16, "PG_MaxLength", 20, "PG_LowerCaseChars", False, "PG_ExcludeChars", "ABC234")
         Dim phrases = AddGenerator("PG_IncludeAlphaSpecial", False, "PG_IncludeWordPhrases", True, "PG_NumberOfWords", 3, "PG_MaximumWordLength", 9, "PG_PrefixAppendWords", "P", "PG_SeparateWordsWith", "D")
+        ' The words of up to 9 letters (others' rows too, if any): never the long one.
+        Dim shortWords = Api.Query("SELECT Word FROM [WordDictionary] WHERE LEN(Word) <= 9").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Word"))).ToList()
         Dim auditsBefore = CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing]"))
         Try
             WithGeneratorKey(
@@ -88,8 +90,8 @@ Public Class GeneratePasswordTests
                     Dim parts = phrase.Split("-"c)
                     Assert.Equal(3, parts.Length)
                     AssertMadeOf(parts(0), Lower.Replace("xyz", ""), 6, 6)
-                    Assert.Contains(parts(1), words.Take(3))
-                    Assert.Contains(parts(2), words.Take(3))
+                    Assert.Contains(parts(1), shortWords)
+                    Assert.Contains(parts(2), shortWords)
                     Assert.Equal(4, Passwords(Api.Send("GET", "api/generatepassword?" & options & "&Qty=4", headers:=key)).Count)
 
                     ' A generator of 16 to 20 upper-case and numeric characters, without A, B, C, 2, 3, 4.
@@ -100,7 +102,7 @@ Public Class GeneratePasswordTests
                     ' A generator of three dictionary words of up to 9 letters, prefixed, dash-separated.
                     Dim words3 = Passwords(Api.Send("GET", "api/generatepassword?PasswordGeneratorID=" & phrases, headers:=key)).Single().Split("-"c)
                     Assert.Equal(3, words3.Distinct().Count())
-                    Assert.All(words3, Sub(w) Assert.Contains(w, words.Take(3)))
+                    Assert.All(words3, Sub(w) Assert.Contains(w, shortWords))
                 End Sub)
             ' Generating writes nothing: no audit row, the generators as they were.
             Assert.Equal(auditsBefore, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing]")))
