@@ -245,7 +245,8 @@ Public Class HostsTests
         Api.Init()
         Dim id = CInt(Api.Exec("INSERT INTO [PasswordLists] (PasswordList, Description, TreePath, ImageFileName, PrivatePasswordList) VALUES (@n, @d, @t, 'list.png', @p); SELECT SCOPE_IDENTITY()",
                                "@n", name, "@d", "about " & name, "@t", treePath, "@p", privateList))
-        Api.Exec("UPDATE [PasswordLists] SET APIKey = @k WHERE PasswordListID = @id", "@k", Passwordstate.Crypto.AES_Encrypt(id & "¿" & key), "@id", id)
+        Api.Exec("UPDATE [PasswordLists] SET APIKey = @k, AuthorisedAPICalls = @c WHERE PasswordListID = @id", "@k", Passwordstate.Crypto.AES_Encrypt(id & "¿" & key),
+                 "@c", Passwordstate.Crypto.AES_Encrypt(id & "¿True:True:True:True:False:False"), "@id", id)
         Return id
     End Function
 
