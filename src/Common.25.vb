@@ -410,8 +410,8 @@ Partial Public Class Common
 
 #Region "Query document methods"
     ''' <summary>
-    ''' Returns the document attached to a password, with its content decrypted. When the ID matches
-    ''' nothing, the table keeps its columns and has no rows.
+    ''' Returns the document attached to a password, with its content still encrypted (the caller
+    ''' decrypts it). When the ID matches nothing, the table keeps its columns and has no rows.
     ''' </summary>
     Public Shared Function QueryPasswordDocument(ByVal id As String) As DataTable
         Dim sqlQuery As String
@@ -423,8 +423,7 @@ Partial Public Class Common
         dt.Columns.Add("DocumentID").DataType = GetType(System.Int32)
         dt.Columns.Add("DocumentName")
         dt.Columns.Add("DocumentDescription")
-        ' Typed as Object so the column accepts whatever AES_Decrypt returns for the content
-        ' bytes.
+        ' Typed as Object so the column keeps the encrypted content bytes as they are.
         dt.Columns.Add("DocumentContent").DataType = GetType(System.Object)
         dt.Columns.Add("PasswordListID")
         dt.Columns.Add("PasswordList")
@@ -469,7 +468,7 @@ Partial Public Class Common
                         datareader("DocumentID"),
                         datareader("DocumentName"),
                         datareader("DocumentDescription").ToString(),
-                        Passwordstate.Crypto.AES_Decrypt(DirectCast(datareader("DocumentContent"), Byte())),
+                        datareader("DocumentContent"),
                         datareader("PasswordListID"),
                         datareader("PasswordList").ToString(),
                         datareader("PasswordID"),
@@ -538,7 +537,7 @@ Partial Public Class Common
                         datareader("DocumentID"),
                         datareader("DocumentName"),
                         datareader("DocumentDescription").ToString(),
-                        Passwordstate.Crypto.AES_Decrypt(DirectCast(datareader("DocumentContent"), Byte())),
+                        datareader("DocumentContent"),
                         datareader("PasswordListID"),
                         datareader("PasswordList").ToString())
 
@@ -602,7 +601,7 @@ Partial Public Class Common
                         datareader("DocumentID"),
                         datareader("DocumentName"),
                         datareader("DocumentDescription").ToString(),
-                        Passwordstate.Crypto.AES_Decrypt(DirectCast(datareader("DocumentContent"), Byte())),
+                        datareader("DocumentContent"),
                         datareader("PasswordListID"),
                         datareader("PasswordList").ToString())
 
