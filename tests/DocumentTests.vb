@@ -89,4 +89,106 @@ Public Class DocumentTests
         RoundTrip("folder", folderID, "PasswordListDocuments", "PasswordListID")
         Assert.Equal(2, CInt(Exec("SELECT COUNT(*) FROM [Auditing] WHERE PasswordListID = @l AND Activity = 'Document Uploaded' AND Description LIKE '%to the Folder%'", "@l", folderID)))
     End Sub
+    Private Shared Function Rows(table As String, parentColumn As String, parentID As Integer) As Integer
+        Return CInt(Exec("SELECT COUNT(*) FROM [" & table & "] WHERE " & parentColumn & " = @id", "@id", parentID))
+    End Function
+
+    <Fact>
+    Public Sub Upload_WithoutAName_IsRefused()
+        Dim listID = NewList(False), folderID = NewList(True)
+        Dim passwordID = NewPassword(listID)
+        For Each target In {Tuple.Create("password", passwordID, "PasswordDocuments", "PasswordID"), Tuple.Create("passwordlist", listID, "PasswordListDocuments", "PasswordListID"), Tuple.Create("folder", folderID, "PasswordListDocuments", "PasswordListID")}
+            ' No DocumentName at all: no upload action takes the call.
+            Dim request As New HttpRequestMessage(HttpMethod.Post, String.Format("{0}api/document/{1}/{2}?DocumentDescription=x", BaseUrl, target.Item1, target.Item2))
+            request.Content = New ByteArrayContent(AllBytes)
+            request.Headers.Add("APIKey", SystemKey)
+            Using client As New HttpClient()
+                Assert.Equal(HttpStatusCode.MethodNotAllowed, client.SendAsync(request).Result.StatusCode)
+            End Using
+            ' An empty DocumentName binds as Nothing, which SQL Server refuses as an unsupplied parameter.
+            Dim response = Upload(target.Item1, target.Item2, "", "x", AllBytes)
+            Assert.Equal(HttpStatusCode.InternalServerError, response.StatusCode)
+            Assert.Contains("SqlException", Body(response))
+            Assert.Equal(0, Rows(target.Item3, target.Item4, target.Item2))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub MissingDocumentsAndParents_AreNotFound()
+        Const missing As Integer = 2147480000
+        For Each kind In {Tuple.Create("password", "Password Document", "Password record"), Tuple.Create("passwordlist", "Password List Document", "Password List record"), Tuple.Create("folder", "Folder Document", "Folder record")}
+            Dim download = Send("GET", String.Format("api/document/{0}/{1}", kind.Item1, missing), headers:=Key)
+            Assert.Equal(HttpStatusCode.NotFound, download.StatusCode)
+            Assert.Contains(String.Format("A {0} of ID '{1}' was not found in the database.", kind.Item2, missing), Body(download))
+            Dim uploaded = Upload(kind.Item1, missing, "nowhere.bin", "x", AllBytes)
+            Assert.Equal(HttpStatusCode.NotFound, uploaded.StatusCode)
+            Assert.Contains(String.Format("A {0} of ID '{1}' was not found in the database.", kind.Item3, missing), Body(uploaded))
+        Next
+        ' The folder route serves only documents of folders, not those of ordinary lists.
+        Dim listDocument = Created(Upload("passwordlist", NewList(False), "list-only.bin", "x", AllBytes))
+        Assert.Equal(HttpStatusCode.NotFound, Send("GET", "api/document/folder/" & listDocument, headers:=Key).StatusCode)
+        Assert.Equal(HttpStatusCode.OK, Send("GET", "api/document/passwordlist/" & listDocument, headers:=Key).StatusCode)
+        Assert.Equal(0, CInt(Exec("SELECT COUNT(*) FROM [PasswordListDocuments] WHERE PasswordListID = @id", "@id", missing)))
+    End Sub
+
+    <Fact>
+    Public Sub Upload_UnderTheSameName_ReplacesTheDocument()
+        Dim listID = NewList(False)
+        Dim passwordID = NewPassword(listID)
+        For Each target In {Tuple.Create("password", passwordID, "PasswordDocuments", "PasswordID"), Tuple.Create("passwordlist", listID, "PasswordListDocuments", "PasswordListID")}
+            Dim first = Created(Upload(target.Item1, target.Item2, "same.bin", "first", AllBytes))
+            Dim second = Created(Upload(target.Item1, target.Item2, "same.bin", "second", {CByte(7), CByte(0)}))
+            Assert.Equal(first, second)
+            Dim row = Query("SELECT * FROM [" & target.Item3 & "] WHERE " & target.Item4 & " = @id", "@id", target.Item2).Rows.Cast(Of DataRow).Single()
+            Assert.Equal("second", row("DocumentDescription"))
+            Assert.Equal(2, CInt(row("FileSize")))
+            ' The GUID is the parent's HMAC, written on insert.
+            Assert.Equal(Passwordstate.Crypto.GenerateHMACHash(target.Item2), row("GUID"))
+            Assert.Equal({CByte(7), CByte(0)}, Send("GET", String.Format("api/document/{0}/{1}", target.Item1, second), headers:=Key).Content.ReadAsByteArrayAsync().Result)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub APIKeys_DecideWhoUploadsAndDownloads()
+        Dim listID = NewList(False, "list-key-1"), otherID = NewList(False, "list-key-2")
+        Dim passwordID = NewPassword(listID)
+        Dim listKey As New Dictionary(Of String, String) From {{"APIKey", "list-key-1"}}
+        ' The list's own key and the system-wide key both admit; another list's key, a wrong key or none do not.
+        Dim passwordDocument = Created(Upload("password", passwordID, "keyed.bin", "x", AllBytes, listKey))
+        Dim listDocument = Created(Upload("passwordlist", listID, "keyed.bin", "x", AllBytes, listKey))
+        Assert.Equal(HttpStatusCode.OK, Send("GET", "api/document/password/" & passwordDocument, headers:=listKey).StatusCode)
+        Assert.Equal(HttpStatusCode.OK, Send("GET", "api/document/passwordlist/" & listDocument, headers:=Key).StatusCode)
+        For Each wrong In {New Dictionary(Of String, String) From {{"APIKey", "list-key-2"}}, New Dictionary(Of String, String) From {{"APIKey", "nonsense"}}, New Dictionary(Of String, String)}
+            Assert.Equal(HttpStatusCode.Unauthorized, Upload("password", passwordID, "refused.bin", "x", AllBytes, wrong).StatusCode)
+            Assert.Equal(HttpStatusCode.Unauthorized, Upload("passwordlist", listID, "refused.bin", "x", AllBytes, wrong).StatusCode)
+            Assert.Equal(HttpStatusCode.Unauthorized, Send("GET", "api/document/password/" & passwordDocument, headers:=wrong).StatusCode)
+            Assert.Equal(HttpStatusCode.Unauthorized, Send("GET", "api/document/passwordlist/" & listDocument, headers:=wrong).StatusCode)
+        Next
+        Assert.Equal(1, Rows("PasswordDocuments", "PasswordID", passwordID))
+        Assert.Equal(1, Rows("PasswordListDocuments", "PasswordListID", listID))
+
+        ' A key in the query string admits unless PreventAPIKeyQS is set (read again on each call).
+        Dim url = "api/document/password/" & passwordDocument & "?APIKey=list-key-1"
+        Assert.Equal(HttpStatusCode.OK, Send("GET", url).StatusCode)
+        Try
+            Exec("UPDATE [SystemSettings] SET PreventAPIKeyQS = 1")
+            Dim refused = Send("GET", url)
+            Assert.Equal(HttpStatusCode.Forbidden, refused.StatusCode)
+            Assert.Contains("API Keys are not allowed to be used in QueryStrings", Body(refused))
+        Finally
+            Exec("UPDATE [SystemSettings] SET PreventAPIKeyQS = 0")
+            Send("GET", url)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReasonHeader_GoesIntoTheAudit()
+        Dim folderID = NewList(True)
+        Dim withReason As New Dictionary(Of String, String) From {{"APIKey", SystemKey}, {"Reason", "ticket 42"}}
+        Dim documentID = Created(Upload("folder", folderID, "reasoned.bin", "x", AllBytes, withReason))
+        Assert.Equal(HttpStatusCode.OK, Send("GET", "api/document/folder/" & documentID, headers:=withReason).StatusCode)
+        Dim audit = Query("SELECT Activity, Description FROM [Auditing] WHERE PasswordListID = @id ORDER BY AuditID", "@id", folderID)
+        Assert.Equal({"Document Uploaded", "Document Viewed"}, audit.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Activity"))).ToArray())
+        Assert.All(audit.Rows.Cast(Of DataRow), Sub(r) Assert.EndsWith(" Reason = ticket 42.", CStr(r("Description"))))
+    End Sub
 End Class

@@ -169,9 +169,12 @@ Public Class TdsSession
         pos += 2                                                  ' option flags
         Dim values As New List(Of Object)
         Dim names As New List(Of String)
+        Dim unsupplied As String = Nothing
         While pos < msg.Length AndAlso msg(pos) <> &H80 AndAlso msg(pos) <> &HFF
             Dim n = msg(pos)
             names.Add(Encoding.Unicode.GetString(msg, pos + 1, n * 2).ToLowerInvariant())
+            ' Status flag fDefaultValue: SqlClient sends a parameter whose Value is Nothing as "use the default".
+            If (msg(pos + 1 + n * 2) And 2) <> 0 AndAlso unsupplied Is Nothing Then unsupplied = Encoding.Unicode.GetString(msg, pos + 1, n * 2)
             pos += 1 + n * 2 + 1                                  ' name, status flags
             values.Add(ReadValue(msg, pos))
         End While
@@ -183,7 +186,12 @@ Public Class TdsSession
                 For i = 2 To values.Count - 1
                     params(names(i)) = values(i)
                 Next
-                err = RunSql(w, CStr(values(0)), params, &HFF)
+                If unsupplied IsNot Nothing Then
+                    ' sp_executesql's parameters have no defaults: SQL Server refuses the call (error 8178).
+                    err = "The parameterized query '(" & CStr(values(1)) & ")" & CStr(values(0)) & "' expects the parameter '" & unsupplied & "', which was not supplied."
+                Else
+                    err = RunSql(w, CStr(values(0)), params, &HFF)
+                End If
             Case "sp_reset_connection"
             Case Else
                 err = "Could not find stored procedure '" & proc & "'."
