@@ -17,7 +17,7 @@ Public Class DocumentTests
     Private Shared Function NewList(folder As Boolean, Optional listKey As String = Nothing) As Integer
         Init()
         Dim id = CInt(Exec("INSERT INTO [PasswordLists] (PasswordList, Folder) VALUES (@n, @f); SELECT SCOPE_IDENTITY()", "@n", Unique(If(folder, "Docs folder", "Docs list")), "@f", folder))
-        If listKey IsNot Nothing Then Exec("UPDATE [PasswordLists] SET APIKey = @k WHERE PasswordListID = @id", "@k", Passwordstate.Crypto.AES_Encrypt(id & "¿" & listKey), "@id", id)
+        If listKey IsNot Nothing Then Exec("UPDATE [PasswordLists] SET APIKey = @k, AuthorisedAPICalls = @c WHERE PasswordListID = @id", "@k", Passwordstate.Crypto.AES_Encrypt(id & "¿" & listKey), "@c", Passwordstate.Crypto.AES_Encrypt(id & "¿True:True:True:True:False:False"), "@id", id)
         Return id
     End Function
 
@@ -105,11 +105,6 @@ Public Class DocumentTests
             Using client As New HttpClient()
                 Assert.Equal(HttpStatusCode.MethodNotAllowed, client.SendAsync(request).Result.StatusCode)
             End Using
-            ' An empty DocumentName binds as Nothing, which SQL Server refuses as an unsupplied parameter.
-            Dim response = Upload(target.Item1, target.Item2, "", "x", AllBytes)
-            Assert.Equal(HttpStatusCode.InternalServerError, response.StatusCode)
-            Assert.Contains("SqlException", Body(response))
-            Assert.Equal(0, Rows(target.Item3, target.Item4, target.Item2))
         Next
     End Sub
 

@@ -93,11 +93,11 @@ Namespace Global.System.Data.OleDb
                     i += 1
                 End If
             Loop
-            If n > 0 Then
-                For k As Integer = 0 To Command.Parameters.Count - 1
-                    Command.Parameters(k).ParameterName = "@p" & (k + 1)
-                Next
-            End If
+            For k As Integer = 0 To Command.Parameters.Count - 1
+                If n > 0 Then Command.Parameters(k).ParameterName = "@p" & (k + 1)
+                ' The OLE DB provider stores a parameter given as Nothing as NULL.
+                If Command.Parameters(k).Value Is Nothing Then Command.Parameters(k).Value = DBNull.Value
+            Next
             Command.CommandText = sql.ToString()
             Command.Connection = Connection.Connection
             Return Command
