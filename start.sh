@@ -2,12 +2,14 @@
 # Starts the program on this machine and stays up until stopped (Ctrl+C):
 # the SQL Server stand-in (stubs/SqlServer; a new database from src/App_Data when none),
 # fastcgi-mono-server4 with src/ as the web root, and nginx on 127.0.0.1.
-# Settings: HTTP_PORT (default 8080), FASTCGI_PORT (9000), DATA_DIR (.data); the SQL Server port is
-# the one in src/Web.config's connection string.
+# Settings: HTTP_PORT (default 8080), HTTPS_PORT (HTTP_PORT + 10000, self-signed certificate),
+# FASTCGI_PORT (9000), DATA_DIR (.data); the SQL Server port is the one in src/Web.config's
+# connection string.
 set -euo pipefail
 cd "$(dirname "$0")"
 ROOT=$(pwd)
 HTTP_PORT=${HTTP_PORT:-8080}
+HTTPS_PORT=${HTTPS_PORT:-$((HTTP_PORT + 10000))}
 FASTCGI_PORT=${FASTCGI_PORT:-9000}
 DATA_DIR=${DATA_DIR:-$ROOT/.data}
 SQL_PORT=$(grep -o 'Data Source=127.0.0.1,[0-9]*' src/Web.config | cut -d, -f2)
@@ -16,6 +18,11 @@ export MONO_IOMAP=all
 # Windows' ANSI code page does: Mono takes Windows-1252 from this locale (README's install line).
 export LANG=en_US.ISO-8859-1 LC_ALL=en_US.ISO-8859-1
 mkdir -p "$DATA_DIR/nginx"
+[ -f "$DATA_DIR/nginx/cert.pem" ] || openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj /CN=127.0.0.1 \
+    -keyout "$DATA_DIR/nginx/key.pem" -out "$DATA_DIR/nginx/cert.pem" 2>/dev/null
+# The SQLite store that a passive node (Web.config's PassiveNode) writes its audit rows to.
+[ -f src/App_Data/HighAvailability.db ] || python3 -c 'import sqlite3, sys; sqlite3.connect(sys.argv[1]).executescript(open(sys.argv[2]).read())' \
+    src/App_Data/HighAvailability.db src/App_Data/HighAvailability.sql
 
 dotnet build stubs/SqlServer -v q -nologo >"$DATA_DIR/build.log" 2>&1 || { cat "$DATA_DIR/build.log"; exit 1; }
 dotnet build src -v q -nologo >>"$DATA_DIR/build.log" 2>&1 || { cat "$DATA_DIR/build.log"; exit 1; }
@@ -45,6 +52,9 @@ http {
     client_max_body_size 100m;
     server {
         listen 127.0.0.1:$HTTP_PORT;
+        listen 127.0.0.1:$HTTPS_PORT ssl;
+        ssl_certificate $DATA_DIR/nginx/cert.pem;
+        ssl_certificate_key $DATA_DIR/nginx/key.pem;
         root $ROOT/src;
         location / {
             include /etc/nginx/fastcgi_params;

@@ -6,6 +6,7 @@ cd "$(dirname "$0")/.."
 export MONO_IOMAP=all LANG=en_US.ISO-8859-1 LC_ALL=en_US.ISO-8859-1
 export DATA_DIR=${DATA_DIR:-$(mktemp -d)}
 export HTTP_PORT=${HTTP_PORT:-8080}
+export HTTPS_PORT=${HTTPS_PORT:-$((HTTP_PORT + 10000))}
 dotnet build tests -v q -nologo || exit 1
 bash start.sh >"$DATA_DIR/start.log" 2>&1 &
 start_pid=$!
@@ -14,7 +15,7 @@ for _ in $(seq 300); do
     kill -0 $start_pid 2>/dev/null || { cat "$DATA_DIR/start.log"; exit 1; }
     sleep 1
 done
-export PASSWORDSTATE_URL="http://127.0.0.1:$HTTP_PORT/"
+export PASSWORDSTATE_URL="http://127.0.0.1:$HTTP_PORT/" PASSWORDSTATE_HTTPS_URL="https://127.0.0.1:$HTTPS_PORT/"
 runner=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 mono "$runner" tests/bin/PasswordstateAPI.Tests.dll -noshadow -parallel none -xml "$DATA_DIR/results.xml"
 kill $start_pid; wait $start_pid 2>/dev/null
