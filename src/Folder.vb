@@ -1,5 +1,6 @@
 ''' <summary>
-''' A folder as the API returns it. TreePath ends with the folder's own name.
+''' A folder as the API returns it. From GetFolders, TreePath ends with the folder's own name; from
+''' Post it is the path of the folders that hold it (QueryPasswordListPath), so "\" at the root.
 ''' </summary>
 Public Class Folder
     Public Property FolderID As String
