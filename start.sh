@@ -1,16 +1,18 @@
 #!/usr/bin/env bash
 # Starts the program on this machine and stays up until stopped (Ctrl+C):
 # the SQL Server stand-in (stubs/SqlServer; a new database from src/App_Data when none),
+# slapd as the Active Directory domain that adding an AD security group searches (stubs/Ldap),
 # fastcgi-mono-server4 with src/ as the web root, and nginx on 127.0.0.1.
 # Settings: HTTP_PORT (default 8080), HTTPS_PORT (HTTP_PORT + 10000, self-signed certificate),
-# FASTCGI_PORT (9000), DATA_DIR (.data); the SQL Server port is the one in src/Web.config's
-# connection string.
+# FASTCGI_PORT (9000), LDAP_PORT (3890), DATA_DIR (.data); the SQL Server port is the one in
+# src/Web.config's connection string.
 set -euo pipefail
 cd "$(dirname "$0")"
 ROOT=$(pwd)
 HTTP_PORT=${HTTP_PORT:-8080}
 HTTPS_PORT=${HTTPS_PORT:-$((HTTP_PORT + 10000))}
 FASTCGI_PORT=${FASTCGI_PORT:-9000}
+LDAP_PORT=${LDAP_PORT:-3890}
 DATA_DIR=${DATA_DIR:-$ROOT/.data}
 SQL_PORT=$(grep -o 'Data Source=127.0.0.1,[0-9]*' src/Web.config | cut -d, -f2)
 export MONO_IOMAP=all
@@ -34,6 +36,27 @@ mono stubs/SqlServer/bin/SqlServer.exe --port "$SQL_PORT" --db "$DATA_DIR/passwo
     --schema src/App_Data/Schema.sql >"$DATA_DIR/sqlserver.log" 2>&1 &
 pids+=($!)
 for _ in $(seq 100); do grep -q listening "$DATA_DIR/sqlserver.log" && break; sleep 0.2; done
+
+# The directory: suffix dc=corp,dc=test, written to by cn=admin (password admin), read by
+# cn=reader (password reader); a search with no base (an LDAP:// path naming only the server)
+# searches the suffix, as Active Directory searches its default naming context.
+mkdir -p "$DATA_DIR/ldap/db"
+cat >"$DATA_DIR/ldap/slapd.conf" <<CONF
+include /etc/ldap/schema/core.schema
+include $ROOT/stubs/Ldap/ad.schema
+pidfile $DATA_DIR/ldap/slapd.pid
+modulepath /usr/lib/ldap
+moduleload back_mdb
+defaultsearchbase dc=corp,dc=test
+database mdb
+directory $DATA_DIR/ldap/db
+suffix dc=corp,dc=test
+rootdn cn=admin,dc=corp,dc=test
+rootpw admin
+CONF
+[ -f "$DATA_DIR/ldap/db/data.mdb" ] || slapadd -f "$DATA_DIR/ldap/slapd.conf" -l stubs/Ldap/base.ldif
+slapd -h ldap://127.0.0.1:"$LDAP_PORT"/ -f "$DATA_DIR/ldap/slapd.conf" -d 0 >"$DATA_DIR/ldap/slapd.log" 2>&1 &
+pids+=($!)
 
 fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:"$FASTCGI_PORT" \
     >"$DATA_DIR/fastcgi.log" 2>&1 &

@@ -7,6 +7,7 @@ export MONO_IOMAP=all LANG=en_US.ISO-8859-1 LC_ALL=en_US.ISO-8859-1
 export DATA_DIR=${DATA_DIR:-$(mktemp -d)}
 export HTTP_PORT=${HTTP_PORT:-8080}
 export HTTPS_PORT=${HTTPS_PORT:-$((HTTP_PORT + 10000))}
+export LDAP_PORT=${LDAP_PORT:-3890}
 dotnet build tests -v q -nologo || exit 1
 bash start.sh >"$DATA_DIR/start.log" 2>&1 &
 start_pid=$!
