@@ -4,7 +4,7 @@ Imports System.Security.Principal
 
 ''' <summary>
 ''' Security groups (POST api/securitygroup): a group is added only when the domain's directory holds
-''' a group of that name, searched through System.DirectoryServices in slapd (stubs/Ldap), which
+''' a group of that name, searched over LDAP (stubs/DirectoryServices) in slapd (stubs/Ldap), which
 ''' start.sh runs on 127.0.0.1 at LDAP_PORT as the Active Directory domain dc=corp,dc=test.
 ''' </summary>
 Public Class SecurityGroupTests
