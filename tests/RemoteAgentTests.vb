@@ -56,6 +56,49 @@ Public Class RemoteAgentTests
         Return table.Select(Function(r) CStr(r(name))).ToArray()
     End Function
 
+    Private Shared Function Insert(table As String, values As Dictionary(Of String, Object)) As Integer
+        Dim args = values.SelectMany(Function(v) New Object() {"@" & v.Key, v.Value}).ToArray()
+        Return CInt(Api.Exec("INSERT INTO [" & table & "] (" & String.Join(", ", values.Keys) & ") VALUES (" & String.Join(", ", values.Keys.Select(Function(k) "@" & k)) & "); SELECT SCOPE_IDENTITY()", args))
+    End Function
+
+    ''' <summary>A discovery job of the agent's site with a privileged account; the fields given replace the defaults.</summary>
+    Private Shared Function NewJob(agent As Agent, name As String, jobType As String, Optional fields As Dictionary(Of String, Object) = Nothing) As Integer
+        Dim privileged = Insert("PrivilegedAccounts", New Dictionary(Of String, Object) From {{"Description", name}, {"UserName", "priv-" & name}, {"Password", Passwordstate.Crypto.AES_Encrypt("Priv!" & name)}, {"SiteID", agent.SiteID}})
+        Dim values As New Dictionary(Of String, Object) From {{"JobName", name}, {"JobDescription", "Job " & name}, {"JobType", jobType}, {"Enabled", True}, {"SiteID", agent.SiteID}, {"RunNow", True},
+            {"Interval", "D"}, {"DiscoveryHour", 2}, {"DiscoveryMinute", 30}, {"PrivilegedAccountID", privileged}, {"RemoteConnectionType", "RDP"}, {"RemoteConnectionPortNumber", 3389}, {"CheckInSchedule", ""}}
+        If fields IsNot Nothing Then
+            For Each f In fields
+                values(f.Key) = f.Value
+            Next
+        End If
+        Return Insert("DiscoveryJobs", values)
+    End Function
+
+    ''' <summary>A password list of the agent's site with password resets enabled (or not).</summary>
+    Private Shared Function NewList(agent As Agent, name As String, Optional resetEnabled As Boolean = True) As Integer
+        Return Insert("PasswordLists", New Dictionary(Of String, Object) From {{"PasswordList", name}, {"TreePath", "\Discovered"}, {"SiteID", agent.SiteID}, {"PasswordResetEnabled", resetEnabled},
+            {"EnablePasswordResetSchedule", True}, {"PasswordResetSchedule", "0:0:0:0:0:0:0"}, {"AddDaysToExpiryDate", 90}, {"PasswordGeneratorID", 0}})
+    End Function
+
+    Private Shared Function History(job As Integer) As DataTable
+        Return Api.Query("SELECT * FROM [DiscoveryJobHistory] WHERE DiscoveryJobID = @j ORDER BY HostName, UserName, Results", "@j", job)
+    End Function
+
+    ''' <summary>The state a job is left in after its results were taken.</summary>
+    Private Shared Sub AssertJobFinished(agent As Agent, job As Integer)
+        Dim row = Api.Query("SELECT InProgress, RunNow, DiscoveryTook, NextAgentSchedule FROM [DiscoveryJobs] WHERE DiscoveryJobID = @j", "@j", job).Rows(0)
+        Assert.Equal(False, row("InProgress"))
+        Assert.Equal(False, row("RunNow"))
+        Assert.Equal("00:00:07", row("DiscoveryTook"))
+        ' Daily at 02:30: the next 02:30 to come.
+        Dim nextRun = CDate(row("NextAgentSchedule"))
+        Assert.Equal(New TimeSpan(2, 30, 0), nextRun.TimeOfDay)
+        Assert.InRange(nextRun, DateTime.Now, DateTime.Now.AddDays(1))
+        Dim site = Api.Query("SELECT DiscoveryInProgress, DiscoveryDuration FROM [SiteLocations] WHERE SiteID = @s", "@s", agent.SiteID).Rows(0)
+        Assert.Equal(False, site("DiscoveryInProgress"))
+        Assert.Equal("00:00:07", site("DiscoveryDuration"))
+    End Sub
+
     <Fact>
     Public Sub AgentPoll_ReturnsTheSitesPollSettingsWithoutSubscriptionAndRecordsTheHeartbeat()
         Dim agent As New Agent()
@@ -200,5 +243,210 @@ Public Class RemoteAgentTests
         Assert.Equal(HttpStatusCode.Forbidden, r.StatusCode)
         Dim allowed As New Agent("127.0.0.1")
         Assert.Equal(HttpStatusCode.OK, Api.Send("GET", "api/RemoteAgent/APIAlive?id=" & allowed.SiteID, Nothing, allowed.Checksum()).StatusCode)
+    End Sub
+
+    <Fact>
+    Public Sub DiscoveryJobs_HandsOutTheSitesDueJobsWithTheirSecretsAndMarksThemInProgress()
+        Dim agent As New Agent()
+        Dim u = Unique()
+        Dim list = NewList(agent, "Accounts " & u)
+        Dim domain = Insert("ADDomains", New Dictionary(Of String, Object) From {{"ADDomainNetBIOS", "CORP" & u}, {"FQDN", "corp" & u & ".local"}, {"LDAP", False}})
+        Dim hostsJob = NewJob(agent, "hosts" & u, "Hosts")
+        Dim accountsJob = NewJob(agent, "accounts" & u, "Accounts", New Dictionary(Of String, Object) From {{"RunNow", False}, {"NextAgentSchedule", DateTime.Now.AddHours(-1)}, {"PasswordListID", list}, {"ADDomainID", domain},
+                                                                                                          {"InitialPassword", Passwordstate.Crypto.AES_Encrypt("Initial!" & u)}})
+        ' Not due, disabled, or with a list that has password resets off: not handed out.
+        NewJob(agent, "later" & u, "Hosts", New Dictionary(Of String, Object) From {{"RunNow", False}, {"NextAgentSchedule", DateTime.Now.AddHours(1)}})
+        NewJob(agent, "disabled" & u, "Hosts", New Dictionary(Of String, Object) From {{"Enabled", False}})
+        NewJob(agent, "noreset" & u, "Accounts", New Dictionary(Of String, Object) From {{"PasswordListID", NewList(agent, "No resets " & u, False)}})
+
+        Dim r = Api.Send("GET", "api/RemoteAgentDiscovery/DiscoveryJobs?id=" & agent.SiteID, Nothing, agent.Checksum())
+        Assert.Equal(HttpStatusCode.OK, r.StatusCode)
+        Dim jobs = JArray.Parse(agent.Decrypt(r)).OrderBy(Function(j) CInt(j("DiscoveryJobID"))).ToList()
+        Assert.Equal({"hosts" & u, "accounts" & u}, jobs.Select(Function(j) CStr(j("JobName"))))
+        Assert.Equal("priv-hosts" & u, CStr(jobs(0)("PrivilegedAccountUserName")))
+        Assert.Equal("Priv!hosts" & u, CStr(jobs(0)("PrivilegedAccountPassword")))
+        Assert.Equal("", CStr(jobs(0)("PasswordList")))
+        Assert.Equal("Initial!" & u, CStr(jobs(1)("InitialPassword")))
+        Assert.Equal("Accounts " & u, CStr(jobs(1)("PasswordList")))
+        Assert.Equal("corp" & u & ".local", CStr(jobs(1)("FQDN")))
+        Assert.Equal("CORP" & u, CStr(jobs(1)("ADDomainNetBIOS")))
+
+        Dim states = Api.Query("SELECT DiscoveryJobID, InProgress, RunNow FROM [DiscoveryJobs] WHERE JobName LIKE @n ORDER BY DiscoveryJobID", "@n", "%" & u)
+        For Each row As DataRow In states.Rows
+            Dim handedOut = CInt(row("DiscoveryJobID")) = hostsJob OrElse CInt(row("DiscoveryJobID")) = accountsJob
+            Assert.Equal(handedOut, CBool(row("InProgress")))
+            If handedOut Then Assert.Equal(False, row("RunNow"))
+        Next
+        Assert.Equal(True, Api.Exec("SELECT DiscoveryInProgress FROM [SiteLocations] WHERE SiteID = @s", "@s", agent.SiteID))
+    End Sub
+
+    <Fact>
+    Public Sub HostDiscovery_AddsNewHostsSetsMissingOnesUnmanagedAndQueuesTheResultsMail()
+        Dim agent As New Agent()
+        Dim u = Unique()
+        Dim job = NewJob(agent, "hostjob" & u, "Hosts", New Dictionary(Of String, Object) From {{"HostNotFound", 1}, {"PopulateTagWithOU", True}})
+        Dim gone = Insert("Hosts", New Dictionary(Of String, Object) From {{"HostName", "gone" & u}, {"HostType", "Windows"}, {"SiteID", agent.SiteID}, {"DiscoveryJobID", job}, {"Folder", False}, {"Unmanaged", False}})
+        Dim kept = Insert("Hosts", New Dictionary(Of String, Object) From {{"HostName", "kept" & u}, {"HostType", "Windows"}, {"Tag", "OU=Old"}, {"SiteID", agent.SiteID}, {"DiscoveryJobID", job}, {"Folder", False}, {"Unmanaged", False}})
+        Dim userID = "mail" & u
+        Api.Exec("INSERT INTO [UserAccounts] (UserID, FirstName, Surname, EmailAddress, Enabled) VALUES (@u, 'Ada', 'Agent', @e, 1)", "@u", userID, "@e", userID & "@example.com")
+        Api.Exec("INSERT INTO [DiscoveryJobsACL] (DiscoveryJobID, UserID, SecurityGroupID) VALUES (@j, @u, 0)", "@j", job, "@u", userID)
+
+        ' The mail is queued when a mail server is set (re-read on each call) and the template is enabled.
+        Dim mailServer = Api.Exec("SELECT MailServer FROM [SystemSettings]")
+        Api.Exec("UPDATE [SystemSettings] SET MailServer = 'mail.example'")
+        Dim template = Insert("EmailTemplates", New Dictionary(Of String, Object) From {{"Category", "Discovery Job Results"}, {"EmailSubject", "Discovery"}, {"EmailBody", "[AdditionalBodyText]"}, {"Enabled", True}})
+        Try
+            Dim r = agent.PostResults("hostdiscovery", job, {
+                New With {.HostName = "new 1" & u, .OperatingSystem = "Windows Server 2016", .Tag = "OU=Servers", .HostType = "Windows"},
+                New With {.HostName = "new2" & u, .OperatingSystem = "Ubuntu", .Tag = "OU=Linux", .HostType = "Linux"},
+                New With {.HostName = "kept" & u, .OperatingSystem = "Windows Server 2016", .Tag = "OU=New", .HostType = "Windows"}})
+            Assert.Equal(HttpStatusCode.OK, r.StatusCode)
+        Finally
+            Api.Exec("DELETE FROM [EmailTemplates] WHERE EmailTemplateID = @t", "@t", template)
+            Api.Exec("UPDATE [SystemSettings] SET MailServer = @m", "@m", mailServer)
+        End Try
+
+        Dim added = Api.Query("SELECT HostName, HostType, OperatingSystem, Tag, RemoteConnectionType, RemoteConnectionPortNumber, VirtualMachine FROM [Hosts] WHERE SiteID = @s AND DiscoveryJobID = @j AND HostName LIKE 'new%' ORDER BY HostName", "@s", agent.SiteID, "@j", job)
+        Assert.Equal({"new1" & u, "new2" & u}, added.Rows.Cast(Of DataRow).Select(Function(h) CStr(h("HostName"))))
+        Assert.Equal({"OU=Servers", "OU=Linux"}, added.Rows.Cast(Of DataRow).Select(Function(h) CStr(h("Tag"))))
+        Assert.Equal(3389, CInt(added.Rows(0)("RemoteConnectionPortNumber")))
+        Assert.Equal({True, False}, added.Rows.Cast(Of DataRow).Select(Function(h) CBool(h("VirtualMachine"))))
+        Assert.Equal(True, Api.Exec("SELECT Unmanaged FROM [Hosts] WHERE HostID = @h", "@h", gone))
+        Assert.Equal("OU=New", Api.Exec("SELECT Tag FROM [Hosts] WHERE HostID = @h", "@h", kept))
+
+        Assert.Equal({"gone" & u & ":Host Set to Unmanaged", "new 1" & u & ":Host Added", "new2" & u & ":Host Added"}, History(job).Rows.Cast(Of DataRow).Select(Function(h) h("HostName") & ":" & h("Results")))
+        AssertJobFinished(agent, job)
+        Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE Activity = 'Discovery Job Completed' AND Description LIKE @d", "@d", "%'hostjob" & u & "'%")))
+
+        ' The results go to the job's recipients as a queued mail listing each outcome.
+        Dim mail = Api.Query("SELECT * FROM [QueuedEmail] WHERE ToUserID = @u", "@u", userID)
+        Assert.Equal(1, mail.Rows.Count)
+        Assert.Equal("Discovery Job Results", mail.Rows(0)("Category"))
+        Assert.Equal(userID & "@example.com", mail.Rows(0)("ToEmailAddress"))
+        Dim body = CStr(mail.Rows(0)("AdditionalBodyText"))
+        Assert.Contains("hostjob" & u, body)
+        Assert.Contains("Host Set to Unmanaged", body)
+        Assert.Contains("new2" & u, body)
+    End Sub
+
+    <Fact>
+    Public Sub AccountDiscovery_AddsNewLocalAccountsToTheJobsListAndReportsExistingAndFailedOnes()
+        Dim agent As New Agent()
+        Dim u = Unique()
+        Dim list = NewList(agent, "Local " & u)
+        Dim job = NewJob(agent, "acctjob" & u, "Accounts", New Dictionary(Of String, Object) From {{"PasswordListID", list}, {"PasswordResetEnabled", True}, {"ReportAllActivities", True},
+                                                                                                  {"InitialPassword", Passwordstate.Crypto.AES_Encrypt("Init!" & u)}, {"ScriptID", 4}, {"ValidationScriptID", 3}})
+        Dim web = Insert("Hosts", New Dictionary(Of String, Object) From {{"HostName", "web" & u}, {"HostType", "Windows"}, {"SiteID", agent.SiteID}, {"Folder", False}})
+        Dim db = Insert("Hosts", New Dictionary(Of String, Object) From {{"HostName", "db" & u}, {"HostType", "Windows"}, {"SiteID", agent.SiteID}, {"Folder", False}})
+        Dim existing = Insert("Passwords", New Dictionary(Of String, Object) From {{"PasswordListID", list}, {"Title", "admin"}, {"UserName", "admin"}, {"HostID", web}, {"AccountTypeID", 7}})
+
+        Dim r = agent.PostResults("accountdiscovery", job, {
+            New With {.HostID = CStr(web), .HostName = "web" & u, .OperatingSystem = "Windows Server 2016", .UserName = "admin", .NewTitle = "web admin", .AccountTypeID = "7", .NewDescription = "", .Results = "Account found"},
+            New With {.HostID = CStr(web), .HostName = "web" & u, .OperatingSystem = "Windows Server 2016", .UserName = "svc" & u, .NewTitle = "web svc", .AccountTypeID = "7", .NewDescription = "service", .Results = "New account"},
+            New With {.HostID = CStr(db), .HostName = "db" & u, .OperatingSystem = "Windows Server 2016", .UserName = "admin", .NewTitle = "db admin", .AccountTypeID = "7", .NewDescription = "", .Results = "New account"},
+            New With {.HostID = "", .HostName = "down" & u, .OperatingSystem = "", .UserName = "", .NewTitle = "", .AccountTypeID = "", .NewDescription = "", .Results = "Failure: host unreachable"}})
+        Assert.Equal(HttpStatusCode.OK, r.StatusCode)
+
+        Dim added = Api.Query("SELECT * FROM [Passwords] WHERE PasswordListID = @l AND PasswordID <> @p ORDER BY Title", "@l", list, "@p", existing)
+        Assert.Equal({"db admin", "web svc"}, added.Rows.Cast(Of DataRow).Select(Function(p) CStr(p("Title"))))
+        Assert.Equal({db, web}, added.Rows.Cast(Of DataRow).Select(Function(p) CInt(p("HostID"))))
+        For Each p As DataRow In added.Rows
+            Assert.Equal(True, p("AddedFromDiscovery"))
+            Assert.Equal(True, p("PasswordResetEnabled"))
+            Assert.Equal(4, CInt(p("ScriptID")))
+            Assert.Equal(3, CInt(p("ValidationScriptID")))
+            Assert.Equal(p("PasswordID") & "¿Init!" & u, Passwordstate.Crypto.AES_Decrypt(CType(p("Password"), Byte())))
+            Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [PasswordHistory] WHERE PasswordID = @p", "@p", p("PasswordID"))))
+        Next
+        Assert.InRange(CDate(added.Rows(0)("ExpiryDate")), DateTime.Now.AddDays(89), DateTime.Now.AddDays(91))
+
+        Dim results = History(job).Rows.Cast(Of DataRow).Select(Function(h) h("HostName") & ":" & h("UserName") & ":" & h("Results")).ToList()
+        Assert.Equal(4, results.Count)
+        Assert.Contains("db" & u & ":admin:New account", results)
+        Assert.Contains("web" & u & ":svc" & u & ":New account", results)
+        Assert.Contains("down" & u & "::Failure: host unreachable", results)
+        Assert.Contains(results, Function(h) h.StartsWith("web" & u & ":admin:The account 'admin' for Host 'web" & u & "' already exists") AndAlso h.Contains("Local " & u))
+        AssertJobFinished(agent, job)
+    End Sub
+
+    <Fact>
+    Public Sub ADAccountDiscovery_AddsNewDomainAccountsOnceForTheDomain()
+        Dim agent As New Agent()
+        Dim u = Unique()
+        Dim list = NewList(agent, "Domain " & u)
+        Dim domain = Insert("ADDomains", New Dictionary(Of String, Object) From {{"ADDomainNetBIOS", "CORP" & u}, {"FQDN", "corp" & u & ".local"}, {"LDAP", False}})
+        Dim job = NewJob(agent, "adjob" & u, "Active Directory Accounts", New Dictionary(Of String, Object) From {{"PasswordListID", list}, {"ADDomainID", domain}, {"PasswordResetEnabled", True},
+                                                                                                                  {"InitialPassword", Passwordstate.Crypto.AES_Encrypt("Dom!" & u)}})
+        Dim rows = {New With {.HostID = "", .HostName = "", .OperatingSystem = "", .UserName = "alice" & u, .NewTitle = "Alice", .AccountTypeID = "9", .NewDescription = "", .Results = "New account"},
+                    New With {.HostID = "", .HostName = "", .OperatingSystem = "", .UserName = "bob" & u, .NewTitle = "Bob", .AccountTypeID = "9", .NewDescription = "", .Results = "New account"}}
+        Assert.Equal(HttpStatusCode.OK, agent.PostResults("adaccountdiscovery", job, rows).StatusCode)
+        ' Reported again, the accounts already exist in the domain and are not added twice.
+        Assert.Equal(HttpStatusCode.OK, agent.PostResults("adaccountdiscovery", job, rows).StatusCode)
+
+        Dim added = Api.Query("SELECT * FROM [Passwords] WHERE PasswordListID = @l ORDER BY UserName", "@l", list)
+        Assert.Equal({"alice" & u, "bob" & u}, added.Rows.Cast(Of DataRow).Select(Function(p) CStr(p("UserName"))))
+        For Each p As DataRow In added.Rows
+            Assert.Equal(domain, CInt(p("ADDomainID")))
+            Assert.Equal(0, CInt(p("HostID")))
+            Assert.Equal(p("PasswordID") & "¿Dom!" & u, Passwordstate.Crypto.AES_Decrypt(CType(p("Password"), Byte())))
+        Next
+        Assert.Equal({"alice" & u & ":New account", "bob" & u & ":New account"}, History(job).Rows.Cast(Of DataRow).Select(Function(h) h("UserName") & ":" & h("Results")))
+        AssertJobFinished(agent, job)
+    End Sub
+
+    <Fact>
+    Public Sub DependencyDiscovery_LinksDependenciesToKnownAndNewAccountsWithTheJobsResetScripts()
+        Dim agent As New Agent()
+        Dim u = Unique()
+        Dim list = NewList(agent, "Services " & u)
+        Dim serviceScript = Insert("Scripts", New Dictionary(Of String, Object) From {{"ScriptName", "Service " & u}, {"Script", Passwordstate.Crypto.AES_Encrypt("Set-Service")}, {"Inbuilt", False}})
+        Dim poolScript = Insert("Scripts", New Dictionary(Of String, Object) From {{"ScriptName", "Pool " & u}, {"Script", Passwordstate.Crypto.AES_Encrypt("Set-Pool")}, {"Inbuilt", False}})
+        Dim job = NewJob(agent, "depjob" & u, "Dependencies", New Dictionary(Of String, Object) From {{"PasswordListID", list}, {"PasswordResetEnabled", True}, {"InitialPassword", Passwordstate.Crypto.AES_Encrypt("Dep!" & u)},
+                                                                                                    {"WindowsServicesScriptID", serviceScript}, {"IISAppPoolsScriptID", poolScript}})
+        Dim host = Insert("Hosts", New Dictionary(Of String, Object) From {{"HostName", "app" & u}, {"HostType", "Windows"}, {"SiteID", agent.SiteID}, {"Folder", False}})
+        Dim known = Insert("Passwords", New Dictionary(Of String, Object) From {{"PasswordListID", list}, {"Title", "svc"}, {"UserName", "svc" & u}, {"HostID", host}})
+
+        Dim r = agent.PostResults("dependencydiscovery", job, {
+            New With {.HostID = CStr(host), .HostName = "app" & u, .OperatingSystem = "Windows Server 2016", .UserName = "svc" & u, .NewTitle = "", .NewDescription = "", .AccountType = "Windows", .AccountTypeID = "7", .ValidationScriptID = "0",
+                      .DependencyType = "Windows Service", .DependencyName = "Spooler" & u, .Results = "Found"},
+            New With {.HostID = CStr(host), .HostName = "app" & u, .OperatingSystem = "Windows Server 2016", .UserName = "pool" & u, .NewTitle = "app pool", .NewDescription = "", .AccountType = "Windows", .AccountTypeID = "7", .ValidationScriptID = "0",
+                      .DependencyType = "IIS Application Pool", .DependencyName = "Pool" & u, .Results = "Found"},
+            New With {.HostID = "", .HostName = "empty" & u, .OperatingSystem = "", .UserName = "", .NewTitle = "", .NewDescription = "", .AccountType = "", .AccountTypeID = "", .ValidationScriptID = "",
+                      .DependencyType = "", .DependencyName = "", .Results = "Failure: No Dependencies found on Host"}})
+        Assert.Equal(HttpStatusCode.OK, r.StatusCode)
+
+        Dim newPassword = Api.Query("SELECT * FROM [Passwords] WHERE PasswordListID = @l AND UserName = @n", "@l", list, "@n", "pool" & u).Rows(0)
+        Assert.Equal(host, CInt(newPassword("HostID")))
+        Assert.Equal(True, newPassword("AddedFromDiscovery"))
+        Dim tasks = Api.Query("SELECT DependencyType, DependencyName, PasswordID, ScriptID FROM [ResetTasks] WHERE HostID = @h ORDER BY DependencyName", "@h", host)
+        Assert.Equal({"IIS Application Pool:Pool" & u & ":" & CInt(newPassword("PasswordID")) & ":" & poolScript, "Windows Service:Spooler" & u & ":" & known & ":" & serviceScript},
+                     tasks.Rows.Cast(Of DataRow).Select(Function(t) t("DependencyType") & ":" & t("DependencyName") & ":" & CInt(t("PasswordID")) & ":" & CInt(t("ScriptID"))))
+        Assert.Equal(2, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE Activity = 'Password Reset Task Added' AND HostID = @h", "@h", CStr(host))))
+
+        Dim results = History(job).Rows.Cast(Of DataRow).Select(Function(h) h("HostName") & ":" & h("DependencyName") & ":" & h("Results")).ToList()
+        Assert.Equal(3, results.Count)
+        Assert.Contains("empty" & u & "::Failure: No Dependencies found on Host", results)
+        Assert.Contains(results, Function(h) h.StartsWith("app" & u & ":Spooler" & u & ":New Dependency has been found which is using a Password already stored"))
+        Assert.Contains(results, Function(h) h.StartsWith("app" & u & ":Pool" & u & ":New Dependency And domain account found"))
+        AssertJobFinished(agent, job)
+
+        ' Reported again, the dependency is known and nothing is added.
+        Assert.Equal(HttpStatusCode.OK, agent.PostResults("dependencydiscovery", job, {
+            New With {.HostID = CStr(host), .HostName = "app" & u, .OperatingSystem = "", .UserName = "svc" & u, .NewTitle = "", .NewDescription = "", .AccountType = "Windows", .AccountTypeID = "7", .ValidationScriptID = "0",
+                      .DependencyType = "Windows Service", .DependencyName = "Spooler" & u, .Results = "Found"}}).StatusCode)
+        Assert.Equal(2, CInt(Api.Exec("SELECT COUNT(*) FROM [ResetTasks] WHERE HostID = @h", "@h", host)))
+    End Sub
+
+    <Fact>
+    Public Sub DiscoveryResults_ForAnotherSitesJobAreNotFound()
+        Dim agent As New Agent()
+        Dim other As New Agent()
+        Dim u = Unique()
+        Dim job = NewJob(other, "foreign" & u, "Accounts", New Dictionary(Of String, Object) From {{"PasswordListID", NewList(other, "Foreign " & u)}})
+        For Each action In {"hostdiscovery", "accountdiscovery", "dependencydiscovery"}
+            Assert.Equal(HttpStatusCode.NotFound, agent.PostResults(action, job, New Object() {}).StatusCode)
+        Next
+        Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [DiscoveryJobHistory] WHERE DiscoveryJobID = @j", "@j", job)))
+        Assert.Equal(True, Api.Exec("SELECT RunNow FROM [DiscoveryJobs] WHERE DiscoveryJobID = @j", "@j", job))
     End Sub
 End Class
