@@ -449,4 +449,77 @@ Public Class RemoteAgentTests
         Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [DiscoveryJobHistory] WHERE DiscoveryJobID = @j", "@j", job)))
         Assert.Equal(True, Api.Exec("SELECT RunNow FROM [DiscoveryJobs] WHERE DiscoveryJobID = @j", "@j", job))
     End Sub
+
+    <Fact>
+    Public Sub HostDiscovery_DeletesMissingHostsNothingUsesPlacesNewOnesInFoldersAndOnlyRecordsInSimulation()
+        Dim agent As New Agent()
+        Dim u = Unique()
+        Dim job = NewJob(agent, "delete" & u, "Hosts", New Dictionary(Of String, Object) From {{"HostNotFound", 2}})
+        Dim unused = Insert("Hosts", New Dictionary(Of String, Object) From {{"HostName", "unused" & u}, {"HostType", "Windows"}, {"SiteID", agent.SiteID}, {"DiscoveryJobID", job}, {"Folder", False}, {"Unmanaged", False}})
+        Dim used = Insert("Hosts", New Dictionary(Of String, Object) From {{"HostName", "used" & u}, {"HostType", "Windows"}, {"SiteID", agent.SiteID}, {"DiscoveryJobID", job}, {"Folder", False}, {"Unmanaged", False}})
+        Insert("Passwords", New Dictionary(Of String, Object) From {{"PasswordListID", 0}, {"Title", "on used"}, {"HostID", used}})
+        Dim folder = Insert("Hosts", New Dictionary(Of String, Object) From {{"HostName", "folder" & u}, {"HostType", "Linux"}, {"OperatingSystem", ""}, {"SiteID", agent.SiteID}, {"Folder", True}, {"HostsFilter", True}, {"HostNameMatch", "lin"}})
+
+        Dim r = agent.PostResults("hostdiscovery", job, {New With {.HostName = "lin1" & u, .OperatingSystem = "Debian", .Tag = "", .HostType = "Linux"},
+                                                        New With {.HostName = "lin2" & u, .OperatingSystem = "Debian", .Tag = "", .HostType = "Linux"}})
+        Assert.Equal(HttpStatusCode.OK, r.StatusCode)
+        Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [Hosts] WHERE HostID = @h", "@h", unused)))
+        Assert.Equal(False, Api.Exec("SELECT Unmanaged FROM [Hosts] WHERE HostID = @h", "@h", used))
+        Dim added = Api.Query("SELECT HostID, Tag FROM [Hosts] WHERE HostName LIKE @n ORDER BY HostName", "@n", "lin_" & u)
+        Assert.Equal(2, added.Rows.Count)
+        ' Tags are only stored when the job fills them from OUs.
+        Assert.All(added.Rows.Cast(Of DataRow), Sub(h) Assert.Equal(DBNull.Value, h("Tag")))
+        Assert.All(added.Rows.Cast(Of DataRow), Sub(h) Assert.Equal(folder, CInt(Api.Exec("SELECT ParentHostID FROM [HostsTreeViewState] WHERE HostID = @h", "@h", h("HostID")))))
+        Assert.Equal({"lin1" & u & ":Host Added", "lin2" & u & ":Host Added", "unused" & u & ":Host Deleted"}, History(job).Rows.Cast(Of DataRow).Select(Function(h) h("HostName") & ":" & h("Results")))
+        Assert.Equal("Host Deleted", Api.Exec("SELECT Activity FROM [Auditing] WHERE HostID = @h", "@h", CStr(unused)))
+
+        ' In simulation mode the outcomes are recorded, and no host is added or changed.
+        Dim simulated = NewJob(agent, "simulated" & u, "Hosts", New Dictionary(Of String, Object) From {{"HostNotFound", 1}, {"SimulationMode", True}})
+        Dim missing = Insert("Hosts", New Dictionary(Of String, Object) From {{"HostName", "missing" & u}, {"HostType", "Windows"}, {"SiteID", agent.SiteID}, {"DiscoveryJobID", simulated}, {"Folder", False}, {"Unmanaged", False}})
+        Assert.Equal(HttpStatusCode.OK, agent.PostResults("hostdiscovery", simulated, {New With {.HostName = "sim" & u, .OperatingSystem = "Debian", .Tag = "", .HostType = "Linux"}}).StatusCode)
+        Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [Hosts] WHERE HostName = @n", "@n", "sim" & u)))
+        Assert.Equal(False, Api.Exec("SELECT Unmanaged FROM [Hosts] WHERE HostID = @h", "@h", missing))
+        Dim outcomes = History(simulated)
+        Assert.Equal({"missing" & u & ":Host Set to Unmanaged", "sim" & u & ":Host Added"}, outcomes.Rows.Cast(Of DataRow).Select(Function(h) h("HostName") & ":" & h("Results")))
+        Assert.All(outcomes.Rows.Cast(Of DataRow), Sub(h) Assert.Equal(True, h("SimulationMode")))
+    End Sub
+
+    <Fact>
+    Public Sub AccountDiscovery_GeneratesAndResetsNewPasswordsThroughTheResetQueueExceptOnMacs()
+        Dim agent As New Agent()
+        Dim u = Unique()
+        Dim list = NewList(agent, "Reset " & u)
+        Dim settings = "Generic Field;False;False;1;;0;False;False"
+        Api.Exec("INSERT INTO [PasswordListColumnSettings] (PasswordListID, GenericField1_Settings, GenericField2_Settings, GenericField3_Settings, GenericField4_Settings, GenericField5_Settings, GenericField6_Settings, GenericField7_Settings, GenericField8_Settings, GenericField9_Settings, GenericField10_Settings) " &
+                 "VALUES (@l, @s, @s, @s, @s, @s, @s, @s, @s, @s, @s)", "@l", list, "@s", settings)
+        Dim job = NewJob(agent, "reset" & u, "Accounts", New Dictionary(Of String, Object) From {{"PasswordListID", list}, {"PasswordResetEnabled", True}, {"GenRandomPassword", True}, {"ResetPassword", True}, {"ScriptID", 4}})
+        Dim win = Insert("Hosts", New Dictionary(Of String, Object) From {{"HostName", "win" & u}, {"HostType", "Windows"}, {"OperatingSystem", "Windows Server 2016"}, {"SiteID", agent.SiteID}, {"Folder", False}})
+        Dim mac = Insert("Hosts", New Dictionary(Of String, Object) From {{"HostName", "mac" & u}, {"HostType", "Mac"}, {"OperatingSystem", "Mac OS X"}, {"SiteID", agent.SiteID}, {"Folder", False}})
+
+        Dim r = agent.PostResults("accountdiscovery", job, {
+            New With {.HostID = CStr(win), .HostName = "win" & u, .OperatingSystem = "Windows Server 2016", .UserName = "admin", .NewTitle = "win admin", .AccountTypeID = "7", .NewDescription = "", .Results = "New account"},
+            New With {.HostID = CStr(mac), .HostName = "mac" & u, .OperatingSystem = "Mac OS X", .UserName = "admin", .NewTitle = "mac admin", .AccountTypeID = "7", .NewDescription = "", .Results = "New account"}})
+        Assert.Equal(HttpStatusCode.OK, r.StatusCode)
+
+        Dim added = Api.Query("SELECT * FROM [Passwords] WHERE PasswordListID = @l ORDER BY Title", "@l", list)
+        Assert.Equal({"mac admin", "win admin"}, added.Rows.Cast(Of DataRow).Select(Function(p) CStr(p("Title"))))
+        Dim macPassword = added.Rows(0), winPassword = added.Rows(1)
+        ' Each new account gets its own generated password, stored with the account.
+        Dim winValue = Passwordstate.Crypto.AES_Decrypt(CType(winPassword("Password"), Byte())).Split("¿"c)(1)
+        Dim macValue = Passwordstate.Crypto.AES_Decrypt(CType(macPassword("Password"), Byte())).Split("¿"c)(1)
+        Assert.Equal(12, winValue.Length)
+        Assert.NotEqual(winValue, macValue)
+
+        ' The reset-enabled account is queued for the agent to reset with that password.
+        Dim queued = Api.Query("SELECT * FROM [ResetTasksQueue] WHERE PasswordID = @p", "@p", winPassword("PasswordID"))
+        Assert.Equal(1, queued.Rows.Count)
+        Assert.Equal("win" & u, queued.Rows(0)("HostName"))
+        Assert.Equal(agent.SiteID, CInt(queued.Rows(0)("SiteID")))
+        Assert.Equal(winValue, Passwordstate.Crypto.AES_Decrypt(CType(queued.Rows(0)("Password"), Byte())).Split("¿"c).Last())
+
+        ' A Mac account is added without resets and without the privileged account, and is not queued.
+        Assert.Equal(False, macPassword("PasswordResetEnabled"))
+        Assert.Equal(0, CInt(macPassword("PrivilegedAccountID")))
+        Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [ResetTasksQueue] WHERE PasswordID = @p", "@p", macPassword("PasswordID"))))
+    End Sub
 End Class
