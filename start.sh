@@ -2,10 +2,12 @@
 # Starts the program on this machine and stays up until stopped (Ctrl+C):
 # the SQL Server stand-in (stubs/SqlServer; a new database from src/App_Data when none),
 # slapd as the Active Directory domain that adding an AD security group searches (stubs/Ldap),
-# fastcgi-mono-server4 with src/ as the web root, and nginx on 127.0.0.1.
+# fastcgi-mono-server4 with src/ as the web root, and nginx on 127.0.0.1; the self-destruct site
+# stand-in (stubs/SelfDestructSite, messages kept in $DATA_DIR/selfdestruct) and Debian's aiosmtpd
+# as the mail server (mails kept as a Maildir in $DATA_DIR/mail).
 # Settings: HTTP_PORT (default 8080), HTTPS_PORT (HTTP_PORT + 10000, self-signed certificate),
-# FASTCGI_PORT (9000), LDAP_PORT (3890), DATA_DIR (.data); the SQL Server port is the one in
-# src/Web.config's connection string.
+# FASTCGI_PORT (9000), LDAP_PORT (3890), SELFDESTRUCT_PORT (8081), SMTP_PORT (8025), DATA_DIR
+# (.data); the SQL Server port is the one in src/Web.config's connection string.
 set -euo pipefail
 cd "$(dirname "$0")"
 ROOT=$(pwd)
@@ -13,6 +15,8 @@ HTTP_PORT=${HTTP_PORT:-8080}
 HTTPS_PORT=${HTTPS_PORT:-$((HTTP_PORT + 10000))}
 FASTCGI_PORT=${FASTCGI_PORT:-9000}
 LDAP_PORT=${LDAP_PORT:-3890}
+SELFDESTRUCT_PORT=${SELFDESTRUCT_PORT:-8081}
+SMTP_PORT=${SMTP_PORT:-8025}
 DATA_DIR=${DATA_DIR:-$ROOT/.data}
 SQL_PORT=$(grep -o 'Data Source=127.0.0.1,[0-9]*' src/Web.config | cut -d, -f2)
 export MONO_IOMAP=all
@@ -27,6 +31,7 @@ mkdir -p "$DATA_DIR/nginx"
     src/App_Data/HighAvailability.db src/App_Data/HighAvailability.sql
 
 dotnet build stubs/SqlServer -v q -nologo >"$DATA_DIR/build.log" 2>&1 || { cat "$DATA_DIR/build.log"; exit 1; }
+dotnet build stubs/SelfDestructSite -v q -nologo >>"$DATA_DIR/build.log" 2>&1 || { cat "$DATA_DIR/build.log"; exit 1; }
 dotnet build src -v q -nologo >>"$DATA_DIR/build.log" 2>&1 || { cat "$DATA_DIR/build.log"; exit 1; }
 
 pids=()
@@ -56,6 +61,14 @@ rootpw admin
 CONF
 [ -f "$DATA_DIR/ldap/db/data.mdb" ] || slapadd -f "$DATA_DIR/ldap/slapd.conf" -l stubs/Ldap/base.ldif
 slapd -h ldap://127.0.0.1:"$LDAP_PORT"/ -f "$DATA_DIR/ldap/slapd.conf" -d 0 >"$DATA_DIR/ldap/slapd.log" 2>&1 &
+pids+=($!)
+
+mono stubs/SelfDestructSite/bin/SelfDestructSite.exe --port "$SELFDESTRUCT_PORT" --dir "$DATA_DIR/selfdestruct" \
+    >"$DATA_DIR/selfdestruct.log" 2>&1 &
+pids+=($!)
+# Debian's python3-aiosmtpd lives with Debian's own python3.
+/usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:"$SMTP_PORT" -c aiosmtpd.handlers.Mailbox "$DATA_DIR/mail" \
+    >"$DATA_DIR/smtp.log" 2>&1 &
 pids+=($!)
 
 fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:"$FASTCGI_PORT" \

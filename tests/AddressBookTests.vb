@@ -323,4 +323,111 @@ Public Class AddressBookTests
         Assert.Equal("", row("DependencyType"))
         Assert.Equal("", row("DependencyName"))
     End Sub
+
+    ' ---- Self-destruct message ----
+
+    ' Points the program at the site stand-in and the mail server that the start command started
+    ' (their ports and folder come from the same settings), with a self-destruct encryption key;
+    ' runs the body, then restores every setting it changed.
+    Private Shared ReadOnly DataDir As String = Environment.GetEnvironmentVariable("DATA_DIR")
+    Private Shared ReadOnly SitePort As String = If(Environment.GetEnvironmentVariable("SELFDESTRUCT_PORT"), "8081")
+    Private Shared ReadOnly SmtpPort As String = If(Environment.GetEnvironmentVariable("SMTP_PORT"), "8025")
+    Private Const SelfDestructKeyHex As String = "00112233445566778899aabbccddeeff00112233445566778899aabbccddeeff"
+
+    Private Shared Sub WithSelfDestructSettings(body As Action)
+        Init()
+        Dim columns = {"SelfDestructAPIKey", "SelfDestructURL", "MailServer", "MailServerPort", "SelfDestructEncryptionKey"}
+        Dim values = {CObj(Crypto.AES_Encrypt(BookKey)), "http://127.0.0.1:" & SitePort, "127.0.0.1", CInt(SmtpPort), Crypto.AES_Encrypt(SelfDestructKeyHex)}
+        Dim olds As New List(Of Object)
+        Try
+            For i = 0 To columns.Length - 1
+                olds.Add(SetSetting(columns(i), values(i)))
+            Next
+            body()
+        Finally
+            For i = 0 To olds.Count - 1
+                SetSetting(columns(i), olds(i))
+            Next
+        End Try
+    End Sub
+
+    Private Shared Function MakeUser(t As String) As String
+        Exec("INSERT INTO [UserAccounts] (UserID, FirstName, Surname, EmailAddress) VALUES (@u, 'Sam', 'Sender', 'sam@example.com')", "@u", "dom\sam" & t)
+        Return "dom\sam" & t
+    End Function
+
+    ' The message the site stand-in kept for this recipient, and the text it carries, decrypted.
+    Private Shared Function SiteMessage(toAddress As String) As JObject
+        For Each f In IO.Directory.GetFiles(IO.Path.Combine(DataDir, "selfdestruct"), "*.json")
+            Dim m = JObject.Parse(IO.File.ReadAllText(f))
+            If CStr(m("ToEmailAddress")) = toAddress Then Return m
+        Next
+        Return Nothing
+    End Function
+
+    Private Shared Function DecryptSelfDestruct(hex As String) As String
+        Dim bytes = Crypto.ToHexBytes(hex)
+        Dim iv = bytes.Skip(bytes.Length - 32).ToArray()
+        Return Crypto.decryptStringFromBytes_AES(bytes.Take(bytes.Length - 32).ToArray(), Crypto.ToHexBytes(SelfDestructKeyHex), iv)
+    End Function
+
+    ' The mail the mail server kept for this recipient, as received.
+    Private Shared Function Mail(toAddress As String) As String
+        For Each f In IO.Directory.GetFiles(IO.Path.Combine(DataDir, "mail", "new"))
+            Dim text = IO.File.ReadAllText(f)
+            If text.Contains("To: " & toAddress) Then Return text
+        Next
+        Return Nothing
+    End Function
+
+    <Fact>
+    Public Sub SelfDestruct_SendFreeTextAndPassword()
+        WithSelfDestructSettings(
+            Sub()
+                Dim t = Tag()
+                Dim user = MakeUser(t)
+                Dim d = MakePasswordScriptHost(t)
+                Dim listID = CInt(Exec("SELECT PasswordListID FROM [Passwords] WHERE PasswordID = @p", "@p", d.PasswordID))
+                Exec("UPDATE [Passwords] SET Password = @pw WHERE PasswordID = @p", "@pw", Crypto.AES_Encrypt(d.PasswordID & "¿S3cret!" & t), "@p", d.PasswordID)
+                Exec("INSERT INTO [PasswordListColumnSettings] (PasswordListID, UserName_Settings, Password_Settings) VALUES (@l, 'True', 'True')", "@l", listID)
+
+                Dim free = "free." & t & "@example.com", pw = "pw." & t & "@example.com"
+                Dim r1 = Send("POST", "api/selfdestruct", Json(New With {.Message = "Door code 4711", .ExpiresAt = "2h", .NoViews = "1", .FromUserID = user, .FromFirstName = "Sam", .FromSurname = "Sender", .FromEmailAddress = "sam@example.com", .ToEmailAddress = free, .ToFirstName = "Fay", .APIKey = BookKey}))
+                Assert.Equal(HttpStatusCode.OK, r1.StatusCode)
+                Dim r2 = Send("POST", "api/selfdestruct", Json(New With {.PasswordID = CStr(d.PasswordID), .ExpiresAt = "1d", .NoViews = "3", .Passphrase = "blue", .FromUserID = user, .FromFirstName = "Sam", .FromSurname = "Sender", .FromEmailAddress = "sam@example.com", .ToEmailAddress = pw, .ToFirstName = "Pat", .Reason = "handover", .APIKey = SystemKey}))
+                Assert.Equal(HttpStatusCode.OK, r2.StatusCode)
+
+                ' The site received each message encrypted with the self-destruct key.
+                Dim m1 = SiteMessage(free), m2 = SiteMessage(pw)
+                Assert.Equal("Door code 4711", DecryptSelfDestruct(CStr(m1("EncryptedMessage"))))
+                Assert.Equal("0", CStr(m1("PasswordListID")))
+                Assert.Equal("", CStr(m1("Passphrase")))
+                Assert.Equal("1", CStr(m1("NoViews")))
+                Dim text2 = DecryptSelfDestruct(CStr(m2("EncryptedMessage")))
+                Assert.Contains("<strong>dep" & t & "</strong>", text2)
+                Assert.Contains("<strong>Username:&nbsp;</strong><span>svc</span>", text2)
+                Assert.Contains("<span>S3cret!" & t & "</span>", text2)
+                Assert.Equal("blue", DecryptSelfDestruct(CStr(m2("Passphrase"))))
+                Assert.Equal(CStr(listID), CStr(m2("PasswordListID")))
+                Assert.Equal("handover", CStr(m2("Reason")))
+
+                ' Each recipient was mailed the link to its message.
+                Dim mail1 = Mail(free), mail2 = Mail(pw)
+                Assert.NotNull(mail1)
+                Assert.Contains("Subject: Self Destruct Message", mail1)
+                Assert.Contains("/?id=" & CStr(m1("UriID")), mail1)
+                Assert.Contains("Hi Fay,", mail1)
+                Assert.Contains("2 hours", mail1)
+                Assert.Contains("/?id=" & CStr(m2("UriID")), mail2)
+                Assert.Contains("1 day.", mail2)
+
+                ' And each send is audited.
+                Dim audits = Query("SELECT * FROM [Auditing] WHERE UserID = @u AND Activity = 'Self Destruct Message Sent' ORDER BY AuditID", "@u", user)
+                Assert.Equal(2, audits.Rows.Count)
+                Assert.Contains(free, CStr(audits.Rows(0)("Description")))
+                Assert.True(IsDBNull(audits.Rows(0)("PasswordID")))
+                Assert.Equal(d.PasswordID, CInt(audits.Rows(1)("PasswordID")))
+                Assert.Contains("Reason: handover.", CStr(audits.Rows(1)("Description")))
+            End Sub)
+    End Sub
 End Class

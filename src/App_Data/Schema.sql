@@ -1134,3 +1134,13 @@ GO
 INSERT INTO [dbo].[PasswordStrengthPolicies] ([PolicyName], [PolicyDescription], [MinimumLowerCaseCharacters], [MinimumNumericCharacters], [MinimumSymbolCharacters], [MinimumUpperCaseCharacters], [PreferredPasswordLength], [RequiresUpperAndLowerCase], [CalculationWeightings], [PasswordStrengthCompliance], [ComplianceMandatory])
 VALUES ('Default', '', 0, 0, 0, 0, 12, 0, '25;25;25;25', 0, 0)
 GO
+
+-- The e-mail templates of self-destruct messages: the mail that tells the recipient where to read
+-- the message, and the body that a message about a password record is made from.
+INSERT INTO [dbo].[EmailTemplates] ([Category], [EmailSubject], [EmailBody], [Enabled], [Description1], [GenericMailboxes])
+VALUES ('Self Destruct Message Email', 'Self Destruct Message', 'Hi [ToFirstName],<br /><br />[UserName] has sent you a self destruct message, which can be read at <a href="[URL]">[URL]</a> and expires in [ExpirePeriod].', 1, '', '')
+GO
+
+INSERT INTO [dbo].[EmailTemplates] ([Category], [EmailSubject], [EmailBody], [Enabled], [Description1], [GenericMailboxes])
+VALUES ('Self Destruct Message Content', '', '<strong>[Title]</strong><br />[All Other Selected Fields]', 1, '', '')
+GO
