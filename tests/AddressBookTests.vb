@@ -430,4 +430,127 @@ Public Class AddressBookTests
                 Assert.Contains("Reason: handover.", CStr(audits.Rows(1)("Description")))
             End Sub)
     End Sub
+
+    ' A free-text message with every field set, to be changed one field at a time.
+    Private Shared Function FreeText(user As String, toAddress As String) As Dictionary(Of String, String)
+        Return New Dictionary(Of String, String) From {
+            {"Message", "hello"}, {"ExpiresAt", "30m"}, {"NoViews", "1"}, {"FromUserID", user}, {"FromFirstName", "Sam"},
+            {"FromSurname", "Sender"}, {"FromEmailAddress", "sam@example.com"}, {"ToEmailAddress", toAddress}, {"APIKey", BookKey}}
+    End Function
+
+    Private Shared Function Without(fields As Dictionary(Of String, String), name As String) As Dictionary(Of String, String)
+        Dim copy = New Dictionary(Of String, String)(fields)
+        copy.Remove(name)
+        Return copy
+    End Function
+
+    Private Shared Function Plus(fields As Dictionary(Of String, String), name As String, value As String) As Dictionary(Of String, String)
+        Dim copy = New Dictionary(Of String, String)(fields)
+        copy(name) = value
+        Return copy
+    End Function
+
+    <Fact>
+    Public Sub SelfDestruct_RequiredFieldsRefused()
+        WithSelfDestructSettings(
+            Sub()
+                Dim t = Tag()
+                Dim toAddress = "req." & t & "@example.com"
+                Dim fields = FreeText(MakeUser(t), toAddress)
+                For Each name In {"ExpiresAt", "FromUserID", "FromFirstName", "FromSurname", "FromEmailAddress", "ToEmailAddress", "NoViews"}
+                    Dim r = Send("POST", "api/selfdestruct", Json(Without(fields, name)))
+                    Assert.Equal(HttpStatusCode.BadRequest, r.StatusCode)
+                    Assert.Equal("The " & name & " field is mandatory and must have a value specified.", Phrase(r))
+                Next
+                Dim r2 = Send("POST", "api/selfdestruct", Json(Without(fields, "Message")))
+                Assert.Equal(HttpStatusCode.BadRequest, r2.StatusCode)
+                Assert.Contains("The Message field is mandatory", Phrase(r2))
+                r2 = Send("POST", "api/selfdestruct", Json(Plus(fields, "FromUserID", "dom\nobody" & t)))
+                Assert.Equal(HttpStatusCode.BadRequest, r2.StatusCode)
+                Assert.Equal("The UserID specified was not found in the UserAccounts table in the database.", Phrase(r2))
+                ' Nothing was sent, mailed or audited.
+                Assert.Null(SiteMessage(toAddress))
+                Assert.Null(Mail(toAddress))
+                Assert.Equal(0, CInt(Exec("SELECT COUNT(*) FROM [Auditing] WHERE Description LIKE @d", "@d", "%" & toAddress & "%")))
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SelfDestruct_KeyAndSettingRules()
+        WithSelfDestructSettings(
+            Sub()
+                Dim t = Tag()
+                Dim toAddress = "key." & t & "@example.com"
+                Dim fields = FreeText(MakeUser(t), toAddress)
+                ' A free-text message needs the self-destruct key, from the body or the query string.
+                Dim r = Send("POST", "api/selfdestruct", Json(Without(fields, "APIKey")))
+                Assert.Equal(HttpStatusCode.Unauthorized, r.StatusCode)
+                Assert.Contains("has been specified", Phrase(r))
+                Assert.Equal(HttpStatusCode.Unauthorized, Send("POST", "api/selfdestruct", Json(Plus(fields, "APIKey", SystemKey))).StatusCode)
+                Assert.Equal(HttpStatusCode.Unauthorized, Send("POST", "api/selfdestruct?APIKey=wrong", Json(fields)).StatusCode)
+                ' A message about a password needs a key of its list, not the self-destruct key.
+                Dim d = MakePasswordScriptHost(t)
+                r = Send("POST", "api/selfdestruct", Json(Plus(Without(fields, "Message"), "PasswordID", CStr(d.PasswordID))))
+                Assert.Equal(HttpStatusCode.Unauthorized, r.StatusCode)
+                Assert.Contains("PasswordID '" & d.PasswordID & "'", Phrase(r))
+                ' A list that asks for a reason refuses a message without one.
+                Exec("UPDATE [PasswordLists] SET ProvideAccessReason = 1 WHERE PasswordListID = (SELECT PasswordListID FROM [Passwords] WHERE PasswordID = @p)", "@p", d.PasswordID)
+                r = Send("POST", "api/selfdestruct", Json(Plus(Plus(Without(fields, "Message"), "PasswordID", CStr(d.PasswordID)), "APIKey", SystemKey)))
+                Assert.Equal(HttpStatusCode.Forbidden, r.StatusCode)
+                Assert.Contains("'Reason'", Phrase(r))
+                ' The system setting can turn sending through the API off.
+                Dim old = SetSetting("AllowSelfDestructViaAPI", False)
+                Try
+                    r = Send("POST", "api/selfdestruct", Json(fields))
+                    Assert.Equal(HttpStatusCode.Forbidden, r.StatusCode)
+                    Assert.Contains("preventing sending Self Destruct Messages", Phrase(r))
+                Finally
+                    SetSetting("AllowSelfDestructViaAPI", old)
+                End Try
+                Assert.Null(SiteMessage(toAddress))
+                Assert.Null(Mail(toAddress))
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SelfDestruct_ExpiryEmailAndPassphrase()
+        WithSelfDestructSettings(
+            Sub()
+                Dim t = Tag()
+                Dim fields = FreeText(MakeUser(t), "exp." & t & "@example.com")
+                Dim r = Send("POST", "api/selfdestruct", Json(Plus(fields, "ExpiresAt", "5w")))
+                Assert.Equal(HttpStatusCode.BadRequest, r.StatusCode)
+                Assert.Contains("must be either m, h, or d", Phrase(r))
+                r = Send("POST", "api/selfdestruct", Json(Plus(fields, "ExpiresAt", "xh")))
+                Assert.Equal(HttpStatusCode.BadRequest, r.StatusCode)
+                Assert.Contains("valid interger", Phrase(r))
+                ' Prefix and append text go only with a password, and an own body needs an own subject.
+                Assert.Equal(HttpStatusCode.BadRequest, Send("POST", "api/selfdestruct", Json(Plus(fields, "PrefixMessageContent", "p"))).StatusCode)
+                r = Send("POST", "api/selfdestruct", Json(Plus(fields, "EmailBody", "body")))
+                Assert.Equal(HttpStatusCode.BadRequest, r.StatusCode)
+                Assert.Contains("specify a Subject", Phrase(r))
+                Assert.Null(Mail("exp." & t & "@example.com"))
+
+                ' Less than one minute counts as one; an own subject and body take the placeholders.
+                Dim own = "own." & t & "@example.com"
+                Dim sent = Plus(Plus(Plus(Plus(fields, "ToEmailAddress", own), "ExpiresAt", "0m"), "EmailSubject", "Note " & t), "EmailBody", "Dear [ToFirstName], from [UserName] for [ExpirePeriod]: [URL]")
+                Assert.Equal(HttpStatusCode.OK, Send("POST", "api/selfdestruct", Json(Plus(sent, "ToFirstName", "Olive"))).StatusCode)
+                Dim mail1 = Mail(own)
+                Assert.Contains("Subject: Note " & t, mail1)
+                Assert.Contains("Dear Olive, from Sam Sender for 1 minute: http://127.0.0.1:" & SitePort & "/?id=" & CStr(SiteMessage(own)("UriID")), mail1)
+
+                ' With a forced passphrase, the default one goes with a message that names none.
+                Dim forced = "forced." & t & "@example.com"
+                Dim oldForce = SetSetting("SelfDestructForcePassphrase", True)
+                Dim oldPhrase = SetSetting("SelfDestructDefaultPassphrase", Crypto.AES_Encrypt("default words"))
+                Try
+                    Assert.Equal(HttpStatusCode.OK, Send("POST", "api/selfdestruct", Json(Plus(fields, "ToEmailAddress", forced))).StatusCode)
+                Finally
+                    SetSetting("SelfDestructForcePassphrase", oldForce)
+                    SetSetting("SelfDestructDefaultPassphrase", oldPhrase)
+                End Try
+                Assert.Equal("default words", DecryptSelfDestruct(CStr(SiteMessage(forced)("Passphrase"))))
+                Assert.Equal("", CStr(SiteMessage(own)("Passphrase")))
+            End Sub)
+    End Sub
 End Class
