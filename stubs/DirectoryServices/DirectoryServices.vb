@@ -32,6 +32,7 @@ Namespace DirectoryServices
 
     Public Class DirectorySearcher
         Private Shared ReadOnly BinaryAttributes As String() = {"objectSid", "objectGUID"}
+        Private Shared ReadOnly Connections As New Dictionary(Of String, LdapConnection)
         Public SearchRoot As DirectoryEntry
         Public Filter As String = "(objectClass=*)"
         Public PageSize As Integer
@@ -46,10 +47,18 @@ Namespace DirectoryServices
         Public Function FindAll() As List(Of SearchResult)
             Dim address As New Uri(SearchRoot.Path)
             Dim ssl = (SearchRoot.AuthenticationType And System.DirectoryServices.AuthenticationTypes.SecureSocketsLayer) <> 0
-            Dim connection As New LdapConnection() With {.SecureSocketLayer = ssl}
+            Dim port = If(address.Port > 0, address.Port, If(ssl, 636, 389))
             Dim results As New List(Of SearchResult)
-            Try
-                connection.Connect(address.Host, If(address.Port > 0, address.Port, If(ssl, 636, 389)))
+            ' Novell's reader thread can fail with ObjectDisposedException after a disconnect, which
+            ' ends the whole process; so each server's connection stays open and is used again.
+            SyncLock Connections
+                Dim connection As LdapConnection = Nothing
+                Dim key = address.Host & ":" & port & ":" & ssl
+                If Not Connections.TryGetValue(key, connection) OrElse Not connection.Connected Then
+                    connection = New LdapConnection() With {.SecureSocketLayer = ssl}
+                    connection.Connect(address.Host, port)
+                    Connections(key) = connection
+                End If
                 connection.Bind(SearchRoot.Username, SearchRoot.Password)
                 Dim scope = {LdapConnection.SCOPE_BASE, LdapConnection.SCOPE_ONE, LdapConnection.SCOPE_SUB}(SearchScope)
                 Dim entries = connection.Search(Uri.UnescapeDataString(address.AbsolutePath.TrimStart("/"c)), scope, Filter, Nothing, False)
@@ -70,9 +79,7 @@ Namespace DirectoryServices
                     Next
                     results.Add(result)
                 End While
-            Finally
-                If connection.Connected Then connection.Disconnect()
-            End Try
+            End SyncLock
             Return results
         End Function
     End Class
