@@ -226,6 +226,39 @@ Public Class ReportingTests
         Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE Activity = 'Reporting' AND UserID = 'WebAPI' AND Description LIKE @d", "@d", "The Web API (WebAPI) run the report '%'. Reason = " & reason & ".")))
     End Sub
 
+    ''' <summary>
+    ''' A missing or wrong Reporting API key is refused with 401 and the refusal is audited; malformed
+    ''' PasswordListIDs or Duration are refused with 403; an id no report has answers an empty list.
+    ''' </summary>
+    <Fact>
+    Public Sub Report_RefusesBadKeysAndMalformedParameters()
+        For Each hs In {New Dictionary(Of String, String) From {{"Platform", "test"}},
+                             New Dictionary(Of String, String) From {{"APIKey", "wrong" & D.T}, {"Platform", "test"}}}
+            Dim before = CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE Activity = 'Failed API Call' AND Description LIKE '%Reporting API Key%'"))
+            Dim r = GetReport(1, "?UserID=" & D.U1, hs)
+            Assert.Equal(HttpStatusCode.Unauthorized, r.StatusCode)
+            Assert.Contains("Reporting API Key", Api.Body(r))
+            Assert.Equal(before + 1, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE Activity = 'Failed API Call' AND Description LIKE '%Reporting API Key%'")))
+        Next
+        Dim ok = New Dictionary(Of String, String) From {{"APIKey", Key}, {"Platform", "test"}}
+        For Each q In {"?PasswordListIDs=1;DROP", "?Duration=soon"}
+            Dim r = GetReport(17, q, ok)
+            Assert.Equal(HttpStatusCode.Forbidden, r.StatusCode)
+            Assert.Contains("Input parameters malformed", Api.Body(r))
+        Next
+        Dim unknown = GetReport(99, "", ok)
+        Assert.Equal(HttpStatusCode.OK, unknown.StatusCode)
+        Assert.Equal("[]", Api.Body(unknown))
+    End Sub
+
+    ''' <summary>The home page (HomeController.Index) answers with its view.</summary>
+    <Fact>
+    Public Sub HomePage_AnswersWithItsView()
+        Dim r = Api.Send("GET", "")
+        Assert.Equal(HttpStatusCode.OK, r.StatusCode)
+        Assert.Contains("<h1>Welcome to the Passwordstate API Documentation page.</h1>", Api.Body(r))
+    End Sub
+
     Public Shared Function ReportIds() As IEnumerable(Of Object())
         Return Enumerable.Range(1, 49).Where(Function(i) i <> 35).Select(Function(i) New Object() {i})
     End Function
