@@ -50,6 +50,10 @@ Public Class PasswordsTests
         Return JObject.Parse(text)
     End Function
 
+    Private Shared Function ById(rows As IEnumerable(Of JToken), passwordID As Integer) As JToken
+        Return rows.Single(Function(r) CInt(r("PasswordID")) = passwordID)
+    End Function
+
     Private Shared Function StoredPassword(passwordID As Integer) As String
         Dim bytes = DirectCast(Api.Exec("SELECT Password FROM [Passwords] WHERE PasswordID = @id", "@id", passwordID), Byte())
         Return Passwordstate.Crypto.AES_Decrypt(bytes)
@@ -101,6 +105,137 @@ Public Class PasswordsTests
         ' A password that does not exist is refused.
         Dim missing = Api.Send("GET", "api/passwords/999999", Nothing, Key(list))
         Assert.Equal(Net.HttpStatusCode.NotFound, missing.StatusCode)
+    End Sub
+
+    <Fact>
+    Public Sub GetPasswords_OfAListAndOfEveryList()
+        Dim list = MakeList()
+        Dim other = MakeList()
+        Dim a = CInt(AddPassword(list, New With {.Title = "Alpha", .Password = "Alpha-Pass-1"})("PasswordID"))
+        Dim b = CInt(AddPassword(list, New With {.Title = "Beta", .Password = "Beta-Pass-2"})("PasswordID"))
+        Dim c = CInt(AddPassword(other, New With {.Title = "Gamma", .Password = "Gamma-Pass-3"})("PasswordID"))
+
+        Dim response = Api.Send("GET", "api/passwords/" & list.ID & "?QueryAll", Nothing, Key(list))
+        Dim rows = JArray.Parse(Api.Body(response))
+        Assert.Equal(Net.HttpStatusCode.OK, response.StatusCode)
+        Assert.Equal({"Alpha", "Beta"}, rows.Select(Function(r) CStr(r("Title"))).OrderBy(Function(t) t).ToArray())
+        Assert.Equal("Beta-Pass-2", CStr(ById(rows, b)("Password")))
+        Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE PasswordID = @id AND Activity = 'Password Retrieved'", "@id", a)))
+
+        Dim all = JArray.Parse(Api.Body(Api.Send("GET", "api/passwords?QueryAll", Nothing, New Dictionary(Of String, String) From {{"APIKey", Api.SystemKey}})))
+        Dim mine = all.Where(Function(r) {a, b, c}.Contains(CInt(r("PasswordID")))).ToList()
+        Assert.Equal(3, mine.Count)
+        Assert.Equal("Gamma-Pass-3", CStr(ById(mine, c)("Password")))
+        Assert.Equal(other.Name, CStr(ById(mine, c)("PasswordList")))
+
+        ' PreventAuditing is refused unless the system setting allows it; when allowed, nothing is audited.
+        Dim refused = Api.Send("GET", "api/passwords/" & list.ID & "?QueryAll&PreventAuditing=true", Nothing, Key(list))
+        Assert.Equal(Net.HttpStatusCode.Forbidden, refused.StatusCode)
+        Dim audited = CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE PasswordListID = @id", "@id", list.ID))
+        Try
+            Api.Exec("UPDATE [SystemSettings] SET AllowPreventAuditing = 1")
+            Dim quiet = Api.Send("GET", "api/passwords/" & list.ID & "?QueryAll&PreventAuditing=true", Nothing, Key(list))
+            Assert.Equal(Net.HttpStatusCode.OK, quiet.StatusCode)
+            Assert.Equal(audited, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE PasswordListID = @id", "@id", list.ID)))
+        Finally
+            Api.Exec("UPDATE [SystemSettings] SET AllowPreventAuditing = 0")
+        End Try
+
+        ' A list that does not exist is refused: no list's key can match it.
+        Dim missing = Api.Send("GET", "api/passwords/999999?QueryAll", Nothing, Key(list))
+        Assert.Equal(Net.HttpStatusCode.Unauthorized, missing.StatusCode)
+        Assert.Contains("PasswordListID '999999'", Api.Body(missing))
+    End Sub
+
+    <Fact>
+    Public Sub UpdatePassword_KeepsOldValueInHistory()
+        Dim list = MakeList()
+        Dim first = CInt(AddPassword(list, New With {.Title = "Db", .UserName = "sa", .Password = "Old-Value-11"})("PasswordID"))
+        Dim second = CInt(AddPassword(list, New With {.Title = "Ftp", .Password = "Old-Value-22"})("PasswordID"))
+
+        Dim response = Api.Send("PUT", "api/passwords", "{""PasswordID"":""" & first & """,""Password"":""New-Value-11"",""Notes"":""rotated""}", Key(list))
+        Dim text = Api.Body(response)
+        Assert.True(response.StatusCode = Net.HttpStatusCode.OK, text)
+        Dim updated = JArray.Parse(text)(0)
+        Assert.Equal("New-Value-11", CStr(updated("Password")))
+        Assert.Equal("rotated", CStr(updated("Notes")))
+        Assert.Equal(first & "¿New-Value-11", StoredPassword(first))
+        Assert.Equal("New-Value-11", CStr(JArray.Parse(Api.Body(Api.Send("GET", "api/passwords/" & first, Nothing, Key(list))))(0)("Password")))
+        Dim history = Api.Query("SELECT Password FROM [PasswordHistory] WHERE PasswordID = @id ORDER BY PasswordHistoryID", "@id", first)
+        Assert.Equal(2, history.Rows.Count)
+        Assert.Equal(first & "¿Old-Value-11", Passwordstate.Crypto.AES_Decrypt(DirectCast(history.Rows(0)(0), Byte())))
+
+        Dim generated = JArray.Parse(Api.Body(Api.Send("PUT", "api/passwords", "{""PasswordID"":""" & second & """,""GeneratePassword"":true}", Key(list))))(0)
+        Assert.NotEqual("Old-Value-22", CStr(generated("Password")))
+        Assert.Equal(second & "¿" & CStr(generated("Password")), StoredPassword(second))
+
+        ' A password that does not exist is refused.
+        Assert.Equal(Net.HttpStatusCode.NotFound, Api.Send("PUT", "api/passwords", "{""PasswordID"":""999999"",""Title"":""x""}", Key(list)).StatusCode)
+    End Sub
+
+    <Fact>
+    Public Sub DeletePassword_RecyclesOrRemoves()
+        Dim list = MakeList()
+        Dim recycled = CInt(AddPassword(list, New With {.Title = "Old box", .Password = "Recycle-Me-1"})("PasswordID"))
+        Dim removed = CInt(AddPassword(list, New With {.Title = "Gone box", .Password = "Remove-Me-2"})("PasswordID"))
+
+        Assert.Equal(Net.HttpStatusCode.NoContent, Api.Send("DELETE", "api/passwords/" & recycled & "?MoveToRecycleBin=true", Nothing, Key(list)).StatusCode)
+        Assert.Equal(True, CBool(Api.Exec("SELECT Deleted FROM [Passwords] WHERE PasswordID = @id", "@id", recycled)))
+        Assert.Equal(Net.HttpStatusCode.NotFound, Api.Send("GET", "api/passwords/" & recycled, Nothing, Key(list)).StatusCode)
+
+        Assert.Equal(Net.HttpStatusCode.NoContent, Api.Send("DELETE", "api/passwords/" & removed & "?MoveToRecycleBin=false", Nothing, Key(list)).StatusCode)
+        Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [Passwords] WHERE PasswordID = @id", "@id", removed)))
+
+        ' A password that does not exist is refused.
+        Assert.Equal(Net.HttpStatusCode.NotFound, Api.Send("DELETE", "api/passwords/999999?MoveToRecycleBin=false", Nothing, Key(list)).StatusCode)
+    End Sub
+
+    <Fact>
+    Public Sub SearchPasswords_InOneListAndInAll()
+        Dim list = MakeList()
+        Dim word = "srch" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim a = CInt(AddPassword(list, New With {.Title = word & " one", .UserName = "carol", .Password = "Search-Pass-1"})("PasswordID"))
+        Dim b = CInt(AddPassword(list, New With {.Title = word & " two", .UserName = "dave", .Password = "Search-Pass-2"})("PasswordID"))
+        AddPassword(list, New With {.Title = "unrelated", .Password = "Search-Pass-3"})
+
+        Dim response = Api.Send("GET", "api/searchpasswords/" & list.ID & "?Search=" & word, Nothing, Key(list))
+        Dim text = Api.Body(response)
+        Assert.True(response.StatusCode = Net.HttpStatusCode.OK, text)
+        Dim rows = JArray.Parse(text)
+        Assert.Equal({a, b}, rows.Select(Function(r) CInt(r("PasswordID"))).OrderBy(Function(i) i).ToArray())
+        Assert.Equal("Search-Pass-1", CStr(ById(rows, a)("Password")))
+        Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE PasswordID = @id AND Activity = 'Password Retrieved'", "@id", a)))
+
+        Dim system = New Dictionary(Of String, String) From {{"APIKey", Api.SystemKey}}
+        Dim everywhere = JArray.Parse(Api.Body(Api.Send("GET", "api/searchpasswords?Search=" & word, Nothing, system)))
+        Assert.Equal({a, b}, everywhere.Select(Function(r) CInt(r("PasswordID"))).OrderBy(Function(i) i).ToArray())
+
+        Dim byCriteria = JArray.Parse(Api.Body(Api.Send("GET", "api/searchpasswords/" & list.ID & "?Title=" & word & "&UserName=dave", Nothing, Key(list))))
+        Assert.Equal(b, CInt(byCriteria.Single()("PasswordID")))
+        Dim criteriaEverywhere = JArray.Parse(Api.Body(Api.Send("GET", "api/searchpasswords?UserName=carol&Title=" & word, Nothing, system)))
+        Assert.Equal(a, CInt(criteriaEverywhere.Single()("PasswordID")))
+
+        ' A list that does not exist is refused.
+        Assert.Equal(Net.HttpStatusCode.NotFound, Api.Send("GET", "api/searchpasswords/999999?Search=" & word, Nothing, Key(list)).StatusCode)
+    End Sub
+
+    <Fact>
+    Public Sub PasswordHistory_ListsEveryVersion()
+        Dim list = MakeList()
+        Dim first = CInt(AddPassword(list, New With {.Title = "Vpn", .Password = "Hist-One-1"})("PasswordID"))
+        Dim second = CInt(AddPassword(list, New With {.Title = "Ssh", .Password = "Hist-Two-1"})("PasswordID"))
+        Api.Send("PUT", "api/passwords", "{""PasswordID"":""" & first & """,""Password"":""Hist-One-2""}", Key(list))
+
+        Dim response = Api.Send("GET", "api/passwordhistory/" & first, Nothing, Key(list))
+        Dim text = Api.Body(response)
+        Assert.True(response.StatusCode = Net.HttpStatusCode.OK, text)
+        Dim rows = JArray.Parse(text)
+        Assert.Equal({"Hist-One-1", "Hist-One-2"}, rows.Select(Function(r) CStr(r("Password"))).OrderBy(Function(p) p).ToArray())
+        Assert.Equal("Hist-Two-1", CStr(JArray.Parse(Api.Body(Api.Send("GET", "api/passwordhistory/" & second, Nothing, Key(list)))).Single()("Password")))
+        Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE PasswordID = @id AND Activity = 'Password History Retrieved'", "@id", first)))
+
+        ' A password that does not exist is refused.
+        Assert.Equal(Net.HttpStatusCode.NotFound, Api.Send("GET", "api/passwordhistory/999999", Nothing, Key(list)).StatusCode)
     End Sub
 
 End Class
