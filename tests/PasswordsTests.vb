@@ -238,4 +238,156 @@ Public Class PasswordsTests
         Assert.Equal(Net.HttpStatusCode.NotFound, Api.Send("GET", "api/passwordhistory/999999", Nothing, Key(list)).StatusCode)
     End Sub
 
+    <Fact>
+    Public Sub AddPassword_ListRulesAndRefusals()
+        ' The list's strength policy, when mandatory, refuses a weak password and takes a strong one.
+        Dim policy = CInt(Api.Exec("INSERT INTO [PasswordStrengthPolicies] (PolicyName, PolicyDescription, MinimumLowerCaseCharacters, MinimumNumericCharacters, MinimumSymbolCharacters, MinimumUpperCaseCharacters, PreferredPasswordLength, RequiresUpperAndLowerCase, CalculationWeightings, PasswordStrengthCompliance, ComplianceMandatory) " &
+                                   "VALUES ('PasswordsTests strict', '', 1, 1, 1, 1, 12, 1, '25;25;25;25', 4, 1); SELECT SCOPE_IDENTITY()"))
+        Dim bad = "badword" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Api.Exec("INSERT INTO [BadPasswords] (BadPassword) VALUES (@b)", "@b", bad)
+        Dim list = MakeList("PasswordStrengthPolicyID = " & policy & ", PreventBadPasswordUse = 1")
+        Dim count = Function() CInt(Api.Exec("SELECT COUNT(*) FROM [Passwords] WHERE PasswordListID = @id", "@id", list.ID))
+
+        Dim weak = Api.Send("POST", "api/passwords", "{""PasswordListID"":""" & list.ID & """,""Title"":""weak"",""Password"":""abc""}", Key(list))
+        Assert.Equal(Net.HttpStatusCode.Forbidden, weak.StatusCode)
+        Assert.Contains("does not meet the minimum Password Strength Policy", Api.Body(weak))
+        Dim badOne = Api.Send("POST", "api/passwords", "{""PasswordListID"":""" & list.ID & """,""Title"":""bad"",""Password"":""" & bad & """}", Key(list))
+        Assert.Equal(Net.HttpStatusCode.Forbidden, badOne.StatusCode)
+        Assert.Contains("is deemed to be a 'Bad Password'", Api.Body(badOne))
+        Assert.Equal(0, count())
+        Dim strong = AddPassword(list, New With {.Title = "strong", .Password = "Str0ng!Passw0rd#2024"})
+        Assert.Equal("Str0ng!Passw0rd#2024", CStr(strong("Password")))
+        Assert.Equal(1, count())
+
+        ' A required column, an unknown account type, a wrong key and a list that does not exist are refused.
+        Api.Exec("UPDATE [PasswordListColumnSettings] SET UserName_Settings = 'True;True;;;;;;;False' WHERE PasswordListID = @id", "@id", list.ID)
+        Dim noUser = Api.Send("POST", "api/passwords", "{""PasswordListID"":""" & list.ID & """,""Title"":""t"",""Password"":""Str0ng!Passw0rd#2025""}", Key(list))
+        Assert.Equal(Net.HttpStatusCode.BadRequest, noUser.StatusCode)
+        Assert.Contains("UserName field is mandatory", Api.Body(noUser))
+        Dim noType = Api.Send("POST", "api/passwords", "{""PasswordListID"":""" & list.ID & """,""Title"":""t"",""UserName"":""u"",""AccountType"":""No Such Type"",""Password"":""Str0ng!Passw0rd#2025""}", Key(list))
+        Assert.Equal(Net.HttpStatusCode.BadRequest, noType.StatusCode)
+        Assert.Contains("'No Such Type' specified does not exist", Api.Body(noType))
+        Dim wrongKey = Api.Send("POST", "api/passwords", "{""PasswordListID"":""" & list.ID & """,""Title"":""t"",""UserName"":""u"",""Password"":""Str0ng!Passw0rd#2025""}", New Dictionary(Of String, String) From {{"APIKey", "wrong"}})
+        Assert.Equal(Net.HttpStatusCode.Unauthorized, wrongKey.StatusCode)
+        Dim noList = Api.Send("POST", "api/passwords", "{""PasswordListID"":""999999"",""Title"":""t"",""Password"":""x""}", New Dictionary(Of String, String) From {{"APIKey", Api.SystemKey}})
+        Assert.Equal(Net.HttpStatusCode.Unauthorized, noList.StatusCode)
+        Assert.Equal(1, count())
+
+        ' The key's API settings can forbid adding.
+        Dim readOnlyList = MakeList(apiCalls:="True:True:False:True:False:False")
+        Dim forbidden = Api.Send("POST", "api/passwords", "{""PasswordListID"":""" & readOnlyList.ID & """,""Title"":""t"",""Password"":""x""}", Key(readOnlyList))
+        Assert.Equal(Net.HttpStatusCode.Forbidden, forbidden.StatusCode)
+        Assert.Contains("prevents adding of new Passwords", Api.Body(forbidden))
+    End Sub
+
+    <Fact>
+    Public Sub GenericFields_EncryptedFieldsAreStoredEncryptedAndReadBack()
+        Dim list = MakeList()
+        Api.Exec("UPDATE [PasswordListColumnSettings] SET GenericField2_Settings = 'True;False;PIN;1;;;;True;False' WHERE PasswordListID = @id", "@id", list.ID)
+        Dim added = AddPassword(list, New With {.Title = "Card", .Password = "Card-Pass-1", .GenericField1 = "visible", .GenericField2 = "4321"})
+        Dim id = CInt(added("PasswordID"))
+        Assert.Equal("4321", CStr(added("GenericField2")))
+
+        Dim stored = Api.Query("SELECT GenericField1, GenericField2 FROM [Passwords] WHERE PasswordID = @id", "@id", id).Rows(0)
+        Assert.Equal("visible", CStr(stored("GenericField1")))
+        Assert.NotEqual("4321", CStr(stored("GenericField2")))
+        Assert.Equal(id & "¿4321", Passwordstate.Crypto.AES_Decrypt(Passwordstate.Crypto.ToHexBytes(CStr(stored("GenericField2")))))
+        Dim read = JArray.Parse(Api.Body(Api.Send("GET", "api/passwords/" & id, Nothing, Key(list))))(0)
+        Assert.Equal("4321", CStr(read("GenericField2")))
+        Assert.Equal("visible", CStr(read("GenericField1")))
+    End Sub
+
+    <Fact>
+    Public Sub UpdatePassword_ReuseAndKeySettingsAreRefused()
+        Dim list = MakeList("PreventPasswordReuse = 5")
+        Dim id = CInt(AddPassword(list, New With {.Title = "Reuse", .Password = "First-Value-1"})("PasswordID"))
+        Assert.Equal(Net.HttpStatusCode.OK, Api.Send("PUT", "api/passwords", "{""PasswordID"":""" & id & """,""Password"":""Second-Value-2""}", Key(list)).StatusCode)
+
+        Dim reused = Api.Send("PUT", "api/passwords", "{""PasswordID"":""" & id & """,""Password"":""First-Value-1""}", Key(list))
+        Assert.Equal(Net.HttpStatusCode.Forbidden, reused.StatusCode)
+        Assert.Contains("has been previously used", Api.Body(reused))
+        Assert.Equal(id & "¿Second-Value-2", StoredPassword(id))
+
+        Dim wrongKey = Api.Send("PUT", "api/passwords", "{""PasswordID"":""" & id & """,""Password"":""Third-Value-3""}", New Dictionary(Of String, String) From {{"APIKey", "wrong"}})
+        Assert.Equal(Net.HttpStatusCode.Unauthorized, wrongKey.StatusCode)
+
+        Dim lockedList = MakeList(apiCalls:="True:False:True:True:False:False")
+        Dim locked = CInt(AddPassword(lockedList, New With {.Title = "Locked", .Password = "Locked-Value-1"})("PasswordID"))
+        Dim forbidden = Api.Send("PUT", "api/passwords", "{""PasswordID"":""" & locked & """,""Password"":""Other-Value-2""}", Key(lockedList))
+        Assert.Equal(Net.HttpStatusCode.Forbidden, forbidden.StatusCode)
+        Assert.Contains("prevents Updating of Passwords", Api.Body(forbidden))
+        Assert.Equal(locked & "¿Locked-Value-1", StoredPassword(locked))
+    End Sub
+
+    <Fact>
+    Public Sub Reads_FollowTheListsApiSettings()
+        Dim list = MakeList()
+        Dim id = CInt(AddPassword(list, New With {.Title = "Guarded", .Password = "Guarded-Pass-1"})("PasswordID"))
+        Dim url = "api/passwords/" & id
+        Try
+            ' A reason, and a hash type, when the list requires them.
+            Api.Exec("UPDATE [PasswordLists] SET APIReasonRequired = 1, APIHashRequired = 1 WHERE PasswordListID = @id", "@id", list.ID)
+            Dim noReason = Api.Send("GET", url & "?HashType=MD5", Nothing, Key(list))
+            Assert.Equal(Net.HttpStatusCode.Unauthorized, noReason.StatusCode)
+            Assert.Contains("Reason Header Attribute is mandatory", Api.Body(noReason))
+            Dim withReason = Key(list)
+            withReason("Reason") = "audit"
+            Dim noHash = Api.Send("GET", url, Nothing, withReason)
+            Assert.Equal(Net.HttpStatusCode.Unauthorized, noHash.StatusCode)
+            Assert.Contains("HashType paramater is mandatory", Api.Body(noHash))
+            Assert.Equal(Net.HttpStatusCode.OK, Api.Send("GET", url & "?HashType=MD5", Nothing, withReason).StatusCode)
+            Assert.Equal(Net.HttpStatusCode.Unauthorized, Api.Send("GET", "api/passwordhistory/" & id, Nothing, Key(list)).StatusCode)
+            Api.Exec("UPDATE [PasswordLists] SET APIReasonRequired = 0, APIHashRequired = 0 WHERE PasswordListID = @id", "@id", list.ID)
+            Assert.Equal("Invalid Hash Type specified - please check spelling.", CStr(JArray.Parse(Api.Body(Api.Send("GET", url & "?HashType=NOPE", Nothing, Key(list))))(0)("Password")))
+
+            ' The wrong key, and the system-wide key on a private list, are refused.
+            Assert.Equal(Net.HttpStatusCode.Unauthorized, Api.Send("GET", url, Nothing, New Dictionary(Of String, String) From {{"APIKey", "wrong"}}).StatusCode)
+            Dim system = New Dictionary(Of String, String) From {{"APIKey", Api.SystemKey}}
+            Assert.Equal(Net.HttpStatusCode.OK, Api.Send("GET", url, Nothing, system).StatusCode)
+            Api.Exec("UPDATE [PasswordLists] SET PrivatePasswordList = 1, GUID = @g WHERE PasswordListID = @id", "@g", Passwordstate.Crypto.GenerateHMACHash(list.ID & True & 0), "@id", list.ID)
+            Dim privateRead = Api.Send("GET", url, Nothing, system)
+            Assert.Equal(Net.HttpStatusCode.Forbidden, privateRead.StatusCode)
+            Assert.Contains("System Wide API Key cannot be used with Private Password Lists", Api.Body(privateRead))
+            Assert.Equal(Net.HttpStatusCode.OK, Api.Send("GET", url, Nothing, Key(list)).StatusCode)
+
+            ' The list's allowed IP ranges shut out other addresses (the caller's address taken
+            ' from X-Forwarded-For, which the program trusts from a local proxy once set up to).
+            Api.Exec("UPDATE [PasswordLists] SET APIAllowedIPRanges = @r WHERE PasswordListID = @id", "@r", Passwordstate.Crypto.AES_Encrypt("203.0.113.*"), "@id", list.ID)
+            Try
+                Api.Exec("UPDATE [SystemSettings] SET XForwardedAddresses = @x", "@x", Passwordstate.Crypto.AES_Encrypt("10.255.255.1"))
+                Dim inside = Key(list)
+                inside("X-Forwarded-For") = "203.0.113.9"
+                Assert.Equal(Net.HttpStatusCode.OK, Api.Send("GET", url, Nothing, inside).StatusCode)
+                inside("X-Forwarded-For") = "198.51.100.9"
+                Dim outside = Api.Send("GET", url, Nothing, inside)
+                Assert.Equal(Net.HttpStatusCode.Forbidden, outside.StatusCode)
+                Assert.Contains("Allowed IP Ranges", Api.Body(outside))
+            Finally
+                Api.Exec("UPDATE [SystemSettings] SET XForwardedAddresses = NULL")
+            End Try
+            Api.Exec("UPDATE [PasswordLists] SET APIAllowedIPRanges = NULL WHERE PasswordListID = @id", "@id", list.ID)
+
+            ' A record whose integrity hash does not match is refused.
+            Api.Exec("UPDATE [Passwords] SET GUID = @g WHERE PasswordID = @id", "@g", Passwordstate.Crypto.GenerateHMACHash(id & "0"), "@id", id)
+            Dim tampered = Api.Send("GET", url, Nothing, Key(list))
+            Assert.Equal(Net.HttpStatusCode.Forbidden, tampered.StatusCode)
+            Assert.Contains("HMAC Hash Validation Failure", Api.Body(tampered))
+        Finally
+            Api.Exec("DELETE FROM [Passwords] WHERE PasswordID = @id", "@id", id)
+        End Try
+
+        ' Key settings: reading by ID forbidden, the password value withheld, history forbidden.
+        Dim noRead = MakeList(apiCalls:="False:True:True:True:False:False")
+        Dim hidden = MakeList(apiCalls:="True:True:True:True:True:False")
+        Dim noHistory = MakeList(apiCalls:="True:True:True:False:False:False")
+        Dim a = CInt(AddPassword(noRead, New With {.Title = "a", .Password = "Read-Me-1"})("PasswordID"))
+        Dim b = CInt(AddPassword(hidden, New With {.Title = "b", .Password = "Read-Me-2"})("PasswordID"))
+        Dim c = CInt(AddPassword(noHistory, New With {.Title = "c", .Password = "Read-Me-3"})("PasswordID"))
+        Assert.Equal(Net.HttpStatusCode.Forbidden, Api.Send("GET", "api/passwords/" & a, Nothing, Key(noRead)).StatusCode)
+        Assert.Equal("", CStr(JArray.Parse(Api.Body(Api.Send("GET", "api/passwords/" & b, Nothing, Key(hidden))))(0)("Password")))
+        Dim history = Api.Send("GET", "api/passwordhistory/" & c, Nothing, Key(noHistory))
+        Assert.Equal(Net.HttpStatusCode.Forbidden, history.StatusCode)
+        Assert.Contains("prevents retrieving history records", Api.Body(history))
+    End Sub
+
 End Class
