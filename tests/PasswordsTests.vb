@@ -390,4 +390,32 @@ Public Class PasswordsTests
         Assert.Contains("prevents retrieving history records", Api.Body(history))
     End Sub
 
+    <Fact>
+    Public Sub SearchPasswords_CriteriaBranches()
+        Dim list = MakeList()
+        Dim word = "crit" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim a = CInt(AddPassword(list, New With {.Title = word & " a", .UserName = "erin", .Password = "Crit-Pass-1", .ExpiryDate = "2030-06-15"})("PasswordID"))
+        Dim b = CInt(AddPassword(list, New With {.Title = word & " b", .UserName = "frank", .Description = word & "-desc", .Password = "Crit-Pass-2", .ExpiryDate = "2031-06-15"})("PasswordID"))
+        Dim search = Function(query As String) JArray.Parse(Api.Body(Api.Send("GET", "api/searchpasswords/" & list.ID & "?" & query, Nothing, Key(list)))).Select(Function(r) CInt(r("PasswordID"))).OrderBy(Function(i) i).ToArray()
+
+        Assert.Equal({b}, search("Title=" & word & "&ExpiryDateRange=ExpiryDate%3E%3D2031-01-01"))
+        Assert.Equal({a}, search("Title=" & word & "&ExpiryDateRange=ExpiryDate%3E%3D2030-01-01,ExpiryDate%3C%3D2030-12-31"))
+        Assert.Equal({a, b}, search("UserName=erin&Description=" & word & "-desc&AndOr=OR"))
+        Dim none = Api.Send("GET", "api/searchpasswords/" & list.ID & "?UserName=erin&Description=" & word & "-desc&AndOr=AND", Nothing, Key(list))
+        Assert.Equal(Net.HttpStatusCode.NotFound, none.StatusCode)
+        Assert.Contains("return zero results", Api.Body(none))
+
+        Dim hidden = JArray.Parse(Api.Body(Api.Send("GET", "api/searchpasswords/" & list.ID & "?Search=" & word & "&ExcludePassword=true", Nothing, Key(list))))
+        Assert.Equal(2, hidden.Count)
+        Assert.All(hidden, Sub(r) Assert.Equal("", CStr(r("Password"))))
+
+        Dim malformed = Api.Send("GET", "api/searchpasswords/" & list.ID & "?Title=" & word & "&ExpiryDateRange=ExpiryDate%3E%3D2030-01-01;x", Nothing, Key(list))
+        Assert.Equal(Net.HttpStatusCode.Forbidden, malformed.StatusCode)
+        Assert.Contains("Input parameters malformed", Api.Body(malformed))
+        Dim wrongKey = Api.Send("GET", "api/searchpasswords/" & list.ID & "?Search=" & word, Nothing, New Dictionary(Of String, String) From {{"APIKey", "wrong"}})
+        ' A key that matches neither the list nor the system leaves every found record out.
+        Assert.Equal(Net.HttpStatusCode.OK, wrongKey.StatusCode)
+        Assert.Empty(JArray.Parse(Api.Body(wrongKey)))
+    End Sub
+
 End Class
