@@ -1,5 +1,4 @@
 Imports System.Text
-Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
 ''' <summary>
