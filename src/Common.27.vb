@@ -20,10 +20,16 @@ Partial Public Class Common
     End Function
 
     ''' <summary>
-    ''' Returns a sorted copy of the table. SortOrder is "ASC" or "DESC".
+    ''' Returns a sorted copy of the table. SortOrder is "ASC" or "DESC". A text column whose
+    ''' values are all dates (as the home page chart's LastDateMonth) is sorted as dates.
     ''' </summary>
     Public Shared Function SortDataTable(ByVal dt As DataTable, ByVal ColumnName As String, ByVal SortOrder As String) As DataTable
-        Dim dv As DataView = dt.DefaultView
+        Dim table As DataTable = dt.Clone()
+        If dt.Rows.Count > 0 AndAlso dt.Rows.Cast(Of DataRow).All(Function(r) IsDate(r(ColumnName))) Then table.Columns(ColumnName).DataType = GetType(DateTime)
+        For Each Row As DataRow In dt.Rows
+            table.ImportRow(Row)
+        Next
+        Dim dv As DataView = table.DefaultView
         dv.Sort = "[" & ColumnName & "] " & SortOrder
         Return dv.ToTable()
     End Function
