@@ -262,6 +262,20 @@ Public Class WebChartsTests
         refused("AuditingChart", UrlID, New Dictionary(Of String, String))
     End Sub
 
+    ' A password list id that names no list gives empty charts; one that is not a number fails the
+    ' password strength chart, whose policy look-up takes an Integer.
+    <Fact>
+    Public Sub ListChartsOfAnUnknownOrMalformedListId()
+        Dim unknown = CInt(Api.Exec("SELECT MAX(PasswordListID) FROM [PasswordLists]")) + 1000
+        For Each action In {"PasswordStrength", "TopActivity"}
+            Assert.Empty(Items(action, "1", , ListHeaders(unknown)))
+        Next
+        Dim headers = ListHeaders(0)
+        headers("PasswordListID") = "1 OR 1=1"
+        Dim r = Chart("PasswordStrength", "1", "", headers)
+        Assert.Equal(HttpStatusCode.InternalServerError, r.StatusCode)
+    End Sub
+
     ' HomePageStatistics over a single month (two items or fewer) answers one "No Data" item.
     <Fact>
     Public Sub HomePageStatisticsOfOneMonthHasNoData()
