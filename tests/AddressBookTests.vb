@@ -266,7 +266,7 @@ Public Class AddressBookTests
     Private Shared Function MakePasswordScriptHost(t As String) As (PasswordID As Integer, ScriptID As Integer, HostName As String)
         Dim listID = CInt(Exec("INSERT INTO [PasswordLists] (PasswordList, TreePath) VALUES (@n, '\'); SELECT SCOPE_IDENTITY()", "@n", "deps" & t))
         Dim passwordID = CInt(Exec("INSERT INTO [Passwords] (PasswordListID, Title, UserName) VALUES (@l, @t, 'svc'); SELECT SCOPE_IDENTITY()", "@l", listID, "@t", "dep" & t))
-        Dim scriptID = CInt(Exec("INSERT INTO [Scripts] (ScriptName) VALUES (@n); SELECT SCOPE_IDENTITY()", "@n", "script" & t))
+        Dim scriptID = CInt(Exec("INSERT INTO [Scripts] (ScriptName, Script) VALUES (@n, @s); SELECT SCOPE_IDENTITY()", "@n", "script" & t, "@s", Passwordstate.Crypto.AES_Encrypt("Write-Output " & t)))
         Exec("INSERT INTO [Hosts] (HostName, Folder) VALUES (@h, 0)", "@h", "host" & t)
         Return (passwordID, scriptID, "host" & t)
     End Function

@@ -121,7 +121,18 @@ Public Class PasswordsTests
         Assert.Equal("Beta-Pass-2", CStr(ById(rows, b)("Password")))
         Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE PasswordID = @id AND Activity = 'Password Retrieved'", "@id", a)))
 
-        Dim all = JArray.Parse(Api.Body(Api.Send("GET", "api/passwords?QueryAll", Nothing, New Dictionary(Of String, String) From {{"APIKey", Api.SystemKey}})))
+        ' The read of every list fails on any list that another test wrote through SQL in a shape of its
+        ' own, so the other shared lists are made private (left out) for this read and then put back.
+        Dim others = Api.Query("SELECT PasswordListID FROM [PasswordLists] WHERE PrivatePasswordList = 0 AND PasswordListID NOT IN (@l, @o)", "@l", list.ID, "@o", other.ID).Rows.Cast(Of DataRow)().Select(Function(row) CInt(row(0))).ToList()
+        Dim all As JArray
+        Try
+            Api.Exec("UPDATE [PasswordLists] SET PrivatePasswordList = 1 WHERE PrivatePasswordList = 0 AND PasswordListID NOT IN (@l, @o)", "@l", list.ID, "@o", other.ID)
+            all = JArray.Parse(Api.Body(Api.Send("GET", "api/passwords?QueryAll", Nothing, New Dictionary(Of String, String) From {{"APIKey", Api.SystemKey}})))
+        Finally
+            For Each id In others
+                Api.Exec("UPDATE [PasswordLists] SET PrivatePasswordList = 0 WHERE PasswordListID = @id", "@id", id)
+            Next
+        End Try
         Dim mine = all.Where(Function(r) {a, b, c}.Contains(CInt(r("PasswordID")))).ToList()
         Assert.Equal(3, mine.Count)
         Assert.Equal("Gamma-Pass-3", CStr(ById(mine, c)("Password")))

@@ -42,7 +42,7 @@ Public Class RemoteAgentTests
         ''' <summary>GET api/RemoteAgent/{action}, asserts 200 and returns the decrypted reply.</summary>
         Public Function GetData(action As String) As JArray
             Dim r = Api.Send("GET", "api/RemoteAgent/" & action & "?id=" & SiteID, Nothing, Checksum())
-            Assert.Equal(HttpStatusCode.OK, r.StatusCode)
+            Assert.True(HttpStatusCode.OK = r.StatusCode, action & " " & Api.Body(r))
             Return JArray.Parse(Decrypt(r))
         End Function
 
