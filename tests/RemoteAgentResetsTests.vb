@@ -113,4 +113,119 @@ Public Class RemoteAgentResetsTests
         Assert.Equal("00:00:07", site("AccountHeartbeatDuration"))
     End Sub
 
+    <Fact>
+    Public Sub HostHeartbeats_AgentReadsDueHostsAndPostsTheirResults()
+        Dim u = Unique(), key As Byte() = Nothing
+        Dim siteID = NewSite("Site " & u, key)
+        Dim up = NewHost("up" & u, siteID), down = NewHost("down" & u, siteID)
+        ' A host folder and a host not yet due are not sent.
+        Api.Exec("INSERT INTO [Hosts] (HostName, SiteID, Folder, NextAgentSchedule) VALUES (@n, @s, 1, DATEADD(hour, -1, GETDATE()))", "@n", "folder" & u, "@s", siteID)
+        Api.Exec("INSERT INTO [Hosts] (HostName, SiteID, Folder, NextAgentSchedule) VALUES (@n, @s, 0, DATEADD(hour, 1, GETDATE()))", "@n", "later" & u, "@s", siteID)
+        Api.Exec("UPDATE [Hosts] SET HeartbeatSuccess = '2001-01-01' WHERE HostID = @h", "@h", down)
+
+        Dim due = AgentGet("api/RemoteAgentHeartbeat/Hosts", siteID, key)
+        Assert.Equal({"down" & u & ":22", "up" & u & ":22"}, due.Select(Function(h) CStr(h("HostName")) & ":" & CStr(h("RemoteConnectionPortNumber"))).OrderBy(Function(h) h).ToArray())
+        Assert.True(CBool(Api.Exec("SELECT HostHeartbeatInProgress FROM [SiteLocations] WHERE SiteID = @s", "@s", siteID)))
+
+        AgentPost("api/RemoteAgentHeartbeat/Hosts", siteID, key, due.Select(Function(h) New With {.HostID = CInt(h("HostID")), .Results = If(CInt(h("HostID")) = up, "Success", "Timed out")}).ToArray(), "00:00:03")
+
+        Dim stored = Api.Query("SELECT HostID, HeartbeatStatus, HeartbeatSuccess, HeartbeatPoll, DATEDIFF(minute, GETDATE(), NextAgentSchedule) AS Ahead FROM [Hosts] WHERE HostID IN (@a, @b) ORDER BY HostID", "@a", up, "@b", down)
+        Assert.True(CBool(stored.Rows(0)("HeartbeatStatus")))
+        Assert.Equal(Date.Today, CDate(stored.Rows(0)("HeartbeatSuccess")).Date)
+        Assert.False(CBool(stored.Rows(1)("HeartbeatStatus")))
+        Assert.Equal(New Date(2001, 1, 1), CDate(stored.Rows(1)("HeartbeatSuccess")))
+        For Each row As DataRow In stored.Rows
+            Assert.NotEqual(DBNull.Value, row("HeartbeatPoll"))
+            Assert.InRange(CInt(row("Ahead")), 23 * 60 - 2, 23 * 60)
+        Next
+        Dim site = Api.Query("SELECT HostHeartbeatInProgress, HostHeartbeatDuration FROM [SiteLocations] WHERE SiteID = @s", "@s", siteID).Rows(0)
+        Assert.False(CBool(site("HostHeartbeatInProgress")))
+        Assert.Equal("00:00:03", site("HostHeartbeatDuration"))
+    End Sub
+
+    <Fact>
+    Public Sub GatewayMaintenance_AnswersAliveAndHandsOverRecordingsMarkedForDeletion()
+        Dim u = Unique(), key As Byte() = Nothing
+        Dim siteID = NewSite("Site " & u, key), otherSite = NewSite("Other " & u, key)
+        Assert.Equal(HttpStatusCode.OK, Api.Send("GET", "api/GatewayMaintenance/APIAlive/" & siteID).StatusCode)
+
+        For Each f In {New With {.Name = "a" & u, .Site = siteID, .Marked = 1}, New With {.Name = "b" & u, .Site = siteID, .Marked = 1},
+                       New With {.Name = "kept" & u, .Site = siteID, .Marked = 0}, New With {.Name = "other" & u, .Site = otherSite, .Marked = 1}}
+            Api.Exec("INSERT INTO [SessionRecordings] (FileName, SiteID, MarkedForDeletion) VALUES (@f, @s, @m)", "@f", f.Name & ".rdpr", "@s", f.Site, "@m", f.Marked)
+        Next
+
+        Dim r = Api.Send("GET", "api/GatewayMaintenance/RecordedSessions/" & siteID)
+        Dim text = Api.Body(r)
+        Assert.True(r.StatusCode = HttpStatusCode.OK, text)
+        Assert.Equal({"a" & u & ".rdpr", "b" & u & ".rdpr"}, JArray.Parse(text).Select(Function(f) CStr(f("FileName"))).OrderBy(Function(f) f).ToArray())
+        ' The handed-over recordings leave the database; the others stay.
+        Dim left = Api.Query("SELECT FileName FROM [SessionRecordings] WHERE FileName LIKE @f ORDER BY FileName", "@f", "%" & u & ".rdpr")
+        Assert.Equal({"kept" & u & ".rdpr", "other" & u & ".rdpr"}, left.Rows.Cast(Of DataRow).Select(Function(row) CStr(row(0))).ToArray())
+        Assert.Equal("[]", Api.Body(Api.Send("GET", "api/GatewayMaintenance/RecordedSessions/" & siteID)))
+    End Sub
+
+    <Fact>
+    Public Sub HighAvailability_PrimaryAnswersAndEachNodeIsRecordedThenUpdated()
+        Dim u = Unique()
+        Dim r = Api.Send("GET", "api/HighAvailability/PrimaryPoll/1")
+        Assert.Equal(HttpStatusCode.OK, r.StatusCode)
+        Assert.Equal("True", CStr(JObject.Parse(Api.Body(r))("success")))
+
+        Dim poll = Function(server As String, build As String) As HttpResponseMessage
+                       Return Api.Send("GET", "api/HighAvailability/HAPoll/1", Nothing, New Dictionary(Of String, String) From {
+                                       {"ServerName", server}, {"InstallPath", "C:\Inetpub\Passwords " & u}, {"BuildNo", build}, {"HAMode", "Passive"}})
+                   End Function
+        For Each server In {"node1-" & u, "node2-" & u}
+            r = poll(server, "9000")
+            Assert.Equal(HttpStatusCode.OK, r.StatusCode)
+            Assert.Equal("True", CStr(JObject.Parse(Api.Body(r))("success")))
+        Next
+        Api.Exec("UPDATE [HANodes] SET PollHeartbeatTime = '2001-01-01' WHERE ServerName = @s", "@s", "node1-" & u)
+        Assert.Equal(HttpStatusCode.OK, poll("node1-" & u, "9100").StatusCode)
+
+        Dim nodes = Api.Query("SELECT ServerName, InstallPath, BuildNo, HAMode, PollHeartbeatTime FROM [HANodes] WHERE ServerName LIKE @s ORDER BY ServerName", "@s", "%-" & u)
+        Assert.Equal(2, nodes.Rows.Count)
+        Assert.Equal({"9100", "9000"}, nodes.Rows.Cast(Of DataRow).Select(Function(n) CStr(n("BuildNo"))).ToArray())
+        For Each node As DataRow In nodes.Rows
+            ' The install path is kept in lower case.
+            Assert.Equal("c:\inetpub\passwords " & u, node("InstallPath"))
+            Assert.Equal("Passive", node("HAMode"))
+            Assert.Equal(Date.Today, CDate(node("PollHeartbeatTime")).Date)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AgentCalls_RefuseAWrongChecksumAnUnknownSiteAndAMissingHeader()
+        Dim u = Unique(), key As Byte() = Nothing, otherKey As Byte() = Nothing
+        Dim siteID = NewSite("Site " & u, key)
+        NewSite("Other " & u, otherKey)
+        Dim unknown = CInt(Api.Exec("SELECT MAX(SiteID) FROM [SiteLocations]")) + 1000
+        NewHost("refused" & u, siteID)
+
+        For Each url In {"api/RemoteAgentHeartbeat/Hosts", "api/RemoteAgentHeartbeat/Accounts", "api/RemoteAgentResets/passwordresets", "api/RemoteAgentResets/dependencies"}
+            ' The site ID encrypted with another site's key does not decrypt to the site ID.
+            Dim r = Api.Send("GET", url & "/" & siteID, Nothing, Checksum(CStr(siteID), otherKey))
+            Assert.Equal(HttpStatusCode.Unauthorized, r.StatusCode)
+            Assert.Contains("Checksum did not match", Api.Body(r))
+            ' An unknown site has no key to decrypt the checksum with: the failed call is audited, and
+            ' the error text (two lines) cannot be a reason phrase, so the refusal ends as a server error.
+            Dim lastAudit = CInt(Api.Exec("SELECT MAX(AuditID) FROM [Auditing]"))
+            r = Api.Send("GET", url & "/" & unknown, Nothing, Checksum(CStr(unknown), key))
+            Assert.Equal(HttpStatusCode.InternalServerError, r.StatusCode)
+            Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE AuditID > @a AND Activity = 'Failed API Call' AND Description LIKE '%trying to decrypt data%'", "@a", lastAudit)))
+            r = Api.Send("GET", url & "/" & siteID)
+            Assert.Equal(HttpStatusCode.Unauthorized, r.StatusCode)
+            Assert.Contains("No APIChecksum Header was found", Api.Body(r))
+            r = Api.Send("GET", url & "?id=", Nothing, Checksum(CStr(siteID), key))
+            Assert.Equal(HttpStatusCode.Unauthorized, r.StatusCode)
+            Assert.Contains("No SiteID was specified", Api.Body(r))
+        Next
+        ' A refused post changes nothing.
+        Dim host = CInt(Api.Exec("SELECT HostID FROM [Hosts] WHERE HostName = @n", "@n", "refused" & u))
+        Dim body = JObject.FromObject(New With {.EncryptedData = Crypto.ToHexString(Crypto.AES_Encrypt_Agent(JsonConvert.SerializeObject({New With {.HostID = host, .Results = "Success"}}), otherKey)), .ElapsedTime = "1"}).ToString()
+        Assert.Equal(HttpStatusCode.Unauthorized, Api.Send("POST", "api/RemoteAgentHeartbeat/Hosts/" & siteID, body, Checksum(CStr(siteID), otherKey)).StatusCode)
+        Assert.Equal(DBNull.Value, Api.Exec("SELECT HeartbeatStatus FROM [Hosts] WHERE HostID = @h", "@h", host))
+        Assert.False(CBool(Api.Exec("SELECT HostHeartbeatInProgress FROM [SiteLocations] WHERE SiteID = @s", "@s", siteID)))
+    End Sub
+
 End Class
