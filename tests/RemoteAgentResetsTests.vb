@@ -228,4 +228,104 @@ Public Class RemoteAgentResetsTests
         Assert.False(CBool(Api.Exec("SELECT HostHeartbeatInProgress FROM [SiteLocations] WHERE SiteID = @s", "@s", siteID)))
     End Sub
 
+    <Fact>
+    Public Sub PasswordResets_AgentReadsQueuedResetsAndDependenciesAndPostsTheirOutcomes()
+        Dim u = Unique(), key As Byte() = Nothing
+        Dim siteID = NewSite("Site " & u, key)
+        Dim listName = "Resets " & u
+        Dim listID = NewList(listName, siteID)
+        ' Resets are enabled on a list in the web site, not through the API.
+        Api.Exec("UPDATE [PasswordLists] SET PasswordResetEnabled = 1 WHERE PasswordListID = @l", "@l", listID)
+        Dim hostName = "rs" & u
+        Dim hostID = NewHost(hostName, siteID)
+        Dim typeID = CInt(Api.Exec("INSERT INTO [AccountTypes] (AccountType) VALUES (@t); SELECT SCOPE_IDENTITY()", "@t", "Linux " & u))
+        Dim scriptID = CInt(Api.Exec("INSERT INTO [Scripts] (ScriptName, Inbuilt, Template) VALUES (@n, 1, 0); SELECT SCOPE_IDENTITY()", "@n", "Reset " & u))
+        Dim ids = {"root", "admin"}.Select(Function(user) NewPassword(New With {.PasswordListID = CStr(listID), .Title = user & u, .UserName = user, .Password = "old-" & user,
+                                                                              .PasswordResetEnabled = "True", .ScriptID = CStr(scriptID), .AccountTypeID = CStr(typeID), .HostName = hostName})).ToArray()
+        ' Two dependencies of the first account: a service on the host and a task with no host.
+        Dim service = CInt(Api.Exec("INSERT INTO [ResetTasks] (PasswordID, HostID, ScriptID, DependencyType, DependencyName, OrderIndex) VALUES (@p, @h, @s, 'Windows Service', @n, 1); SELECT SCOPE_IDENTITY()", "@p", ids(0), "@h", hostID, "@s", scriptID, "@n", "svc" & u))
+        Dim task = CInt(Api.Exec("INSERT INTO [ResetTasks] (PasswordID, HostID, ScriptID, DependencyType, DependencyName, OrderIndex) VALUES (@p, 0, @s, 'Scheduled Task', @n, 2); SELECT SCOPE_IDENTITY()", "@p", ids(0), "@s", scriptID, "@n", "task" & u))
+
+        ' Subscribers: a user on the list, and a user in a security group on the first password.
+        Dim listUser = "list" & u, groupUser = "group" & u
+        For Each user In {listUser, groupUser}
+            Api.Exec("INSERT INTO [UserAccounts] (UserID, FirstName, Surname, EmailAddress, Enabled) VALUES (@u, @u, 'S', @e, 1)", "@u", user, "@e", user & "@example.com")
+        Next
+        Api.Exec("INSERT INTO [PasswordListsACL] (PasswordListID, UserID, Permissions) VALUES (@l, @u, 'M')", "@l", listID, "@u", listUser)
+        Dim groupID = CInt(Api.Exec("INSERT INTO [SecurityGroups] (SecurityGroupName) VALUES (@g); SELECT SCOPE_IDENTITY()", "@g", "Group " & u))
+        Api.Exec("INSERT INTO [SecurityGroupsMembership] (SecurityGroupID, UserID) VALUES (@g, @u)", "@g", groupID, "@u", groupUser)
+        Api.Exec("INSERT INTO [PasswordsACL] (PasswordID, SecurityGroupID, Permissions) VALUES (@p, @g, 'V')", "@p", ids(0), "@g", groupID)
+
+        ' A new password for a list with resets enabled is queued for the site's agent.
+        For Each id In ids
+            Dim r = Api.Send("PUT", "api/passwords", JObject.FromObject(New With {.PasswordID = CStr(id), .Password = "new-" & id}).ToString(), SystemKeyHeader())
+            Assert.True(r.StatusCode = HttpStatusCode.OK, Api.Body(r))
+        Next
+
+        Dim queued = AgentGet("api/RemoteAgentResets/passwordresets", siteID, key)
+        Assert.Equal(2, queued.Count)
+        Assert.Equal({ids(0), ids(1)}, queued.Select(Function(q) q("PasswordID").Value(Of Integer)()).ToArray())
+        Assert.Equal("new-" & ids(0), CStr(queued(0)("Password")))
+        Assert.Equal("old-root", CStr(queued(0)("OldPassword")))
+        Assert.Equal(hostName, CStr(queued(0)("HostName")))
+        Assert.Equal(CStr(scriptID), CStr(queued(0)("ScriptID")))
+        Assert.Equal("True", CStr(queued(0)("Inbuilt")))
+        Assert.True(CBool(Api.Exec("SELECT PasswordResetInProgress FROM [SiteLocations] WHERE SiteID = @s", "@s", siteID)))
+
+        Dim dependencies = AgentGet("api/RemoteAgentResets/dependencies", siteID, key)
+        Assert.Equal({service, task}, dependencies.Select(Function(d) d("TaskID").Value(Of Integer)()).ToArray())
+        Assert.Equal(hostName, CStr(dependencies(0)("HostName")))
+        Assert.Equal("", CStr(dependencies(1)("HostName")))
+
+        Dim first = queued(0)("ResetTaskQueueID").Value(Of Integer)(), second = queued(1)("ResetTaskQueueID").Value(Of Integer)()
+        Dim outcome = Function(queue As Integer, outcomeText As String, dependency As String, taskID As Integer, dependencyName As String) New With {
+            .ResetTaskQueueID = queue, .ExecutionTime = "00:00:02", .Outcome = outcomeText, .ScriptName = "Reset " & u, .ScriptResults = If(outcomeText = "Success", "", "Access denied"),
+            .HostID = CStr(hostID), .HostName = hostName, .TaskID = CStr(taskID), .Dependency = dependency, .DependencyType = If(dependency = "True", "Windows Service", ""), .DependencyName = dependencyName, .DependencyCount = "2"}
+        Dim historyBefore = {ids(0), ids(1)}.Select(Function(id) CInt(Api.Exec("SELECT COUNT(*) FROM [PasswordHistory] WHERE PasswordID = @p", "@p", id))).ToArray()
+        Dim mailServer = Api.Exec("SELECT MailServer FROM [SystemSettings]")
+        Api.Exec("INSERT INTO [EmailTemplates] (Category, EmailSubject, EmailBody, Enabled) VALUES ('Password Updated', 'Updated', 'Updated', 1)")
+        Api.Exec("UPDATE [SystemSettings] SET MailServer = '127.0.0.1'")
+        Api.Restart()
+        Try
+            AgentPost("api/RemoteAgentResets/passwordresets", siteID, key, {outcome(first, "Success", "False", 0, ""), outcome(first, "Success", "True", service, "svc" & u),
+                                                                            outcome(first, "Failed", "True", task, "task" & u), outcome(second, "Failed", "False", 0, "")}, "00:00:09")
+        Finally
+            Api.Exec("DELETE FROM [EmailTemplates] WHERE Category = 'Password Updated' AND EmailSubject = 'Updated'")
+            Api.Exec("UPDATE [SystemSettings] SET MailServer = @m", "@m", mailServer)
+            Api.Restart()
+        End Try
+
+        ' The first account has its new password, a history row and its subscribers' emails queued.
+        Dim stored = Api.Query("SELECT PasswordID, Password, ResetStatus, LastResetDate FROM [Passwords] WHERE PasswordListID = @l ORDER BY PasswordID", "@l", listID)
+        Assert.Equal(ids(0) & "¿new-" & ids(0), Crypto.AES_Decrypt(CType(stored.Rows(0)("Password"), Byte())))
+        Assert.True(CBool(stored.Rows(0)("ResetStatus")))
+        Dim history = Api.Query("SELECT Password, UserID, PasswordList FROM [PasswordHistory] WHERE PasswordID = @p ORDER BY PasswordHistoryID DESC", "@p", ids(0))
+        Assert.Equal(historyBefore(0) + 1, history.Rows.Count)
+        Assert.Equal("WebAPI", history.Rows(0)("UserID"))
+        Assert.Equal(ids(0) & "¿new-" & ids(0), Crypto.AES_Decrypt(CType(history.Rows(0)("Password"), Byte())))
+        Assert.Equal(listName, history.Rows(0)("PasswordList"))
+        Dim emails = Api.Query("SELECT ToUserID, ToEmailAddress, PasswordTitle FROM [QueuedEmail] WHERE Category = 'Password Updated' AND PasswordID = @p ORDER BY ToUserID", "@p", ids(0))
+        Assert.Equal({groupUser & ":" & groupUser & "@example.com", listUser & ":" & listUser & "@example.com"}, emails.Rows.Cast(Of DataRow).Select(Function(e) e("ToUserID") & ":" & e("ToEmailAddress")).ToArray())
+        Assert.Equal("root" & u, emails.Rows(0)("PasswordTitle"))
+        ' Each dependency records its own outcome.
+        Dim tasks = Api.Query("SELECT ResetStatus FROM [ResetTasks] WHERE TaskID IN (@a, @b) ORDER BY TaskID", "@a", service, "@b", task)
+        Assert.Equal({True, False}, tasks.Rows.Cast(Of DataRow).Select(Function(t) CBool(t(0))).ToArray())
+        ' The second account keeps its password; its failed job is kept as a failure.
+        Assert.Equal(ids(1) & "¿old-admin", Crypto.AES_Decrypt(CType(stored.Rows(1)("Password"), Byte())))
+        Assert.False(CBool(stored.Rows(1)("ResetStatus")))
+        Assert.Equal(historyBefore(1), CInt(Api.Exec("SELECT COUNT(*) FROM [PasswordHistory] WHERE PasswordID = @p", "@p", ids(1))))
+        Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [ResetTaskFailures] WHERE PasswordID = @p", "@p", ids(1))))
+        Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [ResetTaskFailures] WHERE PasswordID = @p", "@p", ids(0))))
+        Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [ResetTasksQueue] WHERE SiteID = @s", "@s", siteID)))
+        Dim audits = Api.Query("SELECT PasswordID, Activity FROM [Auditing] WHERE PasswordListID = @l AND Activity LIKE 'Password Reset%' AND Activity <> 'Password Reset Added to Queue' ORDER BY PasswordID, AuditID", "@l", listID)
+        Assert.Equal({ids(0) & " Password Reset Successful", ids(0) & " Password Reset Removed from Queue", ids(0) & " Password Reset Successful", ids(0) & " Password Reset Failed",
+                      ids(1) & " Password Reset Failed", ids(1) & " Password Reset Removed from Queue"},
+                     audits.Rows.Cast(Of DataRow).Select(Function(a) a("PasswordID") & " " & a("Activity")).ToArray())
+        Dim site = Api.Query("SELECT PasswordResetInProgress, PasswordResetDuration FROM [SiteLocations] WHERE SiteID = @s", "@s", siteID).Rows(0)
+        Assert.False(CBool(site("PasswordResetInProgress")))
+        Assert.Equal("00:00:09", site("PasswordResetDuration"))
+        ' Nothing is left for the agent.
+        Assert.Empty(AgentGet("api/RemoteAgentResets/passwordresets", siteID, key))
+    End Sub
+
 End Class
