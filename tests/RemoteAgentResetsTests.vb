@@ -74,7 +74,7 @@ Public Class RemoteAgentResetsTests
         Dim hostName = "hb" & u
         NewHost(hostName, siteID)
         Dim typeID = CInt(Api.Exec("INSERT INTO [AccountTypes] (AccountType) VALUES (@t); SELECT SCOPE_IDENTITY()", "@t", "Linux " & u))
-        Dim scriptID = CInt(Api.Exec("INSERT INTO [ValidationScripts] (ScriptName, Inbuilt) VALUES (@n, 1); SELECT SCOPE_IDENTITY()", "@n", "Validate " & u))
+        Dim scriptID = CInt(Api.Exec("INSERT INTO [ValidationScripts] (ScriptName, Script, Inbuilt) VALUES (@n, @s, 1); SELECT SCOPE_IDENTITY()", "@n", "Validate " & u, "@s", Crypto.AES_Encrypt("Write-Output validate")))
         Dim ids = {"root", "admin"}.Select(Function(user) NewPassword(New With {.PasswordListID = CStr(listID), .Title = user & u, .UserName = user, .Password = "pw-" & user,
                                                                               .HeartbeatEnabled = "True", .ValidationScriptID = CStr(scriptID), .AccountTypeID = CStr(typeID), .HostName = hostName})).ToArray()
         Api.Exec("UPDATE [Passwords] SET NextAgentSchedule = DATEADD(day, -3, GETDATE()) WHERE PasswordListID = @l", "@l", listID)
@@ -239,7 +239,7 @@ Public Class RemoteAgentResetsTests
         Dim hostName = "rs" & u
         Dim hostID = NewHost(hostName, siteID)
         Dim typeID = CInt(Api.Exec("INSERT INTO [AccountTypes] (AccountType) VALUES (@t); SELECT SCOPE_IDENTITY()", "@t", "Linux " & u))
-        Dim scriptID = CInt(Api.Exec("INSERT INTO [Scripts] (ScriptName, Inbuilt, Template) VALUES (@n, 1, 0); SELECT SCOPE_IDENTITY()", "@n", "Reset " & u))
+        Dim scriptID = CInt(Api.Exec("INSERT INTO [Scripts] (ScriptName, Script, Inbuilt, Template) VALUES (@n, @s, 1, 0); SELECT SCOPE_IDENTITY()", "@n", "Reset " & u, "@s", Crypto.AES_Encrypt("Write-Output reset")))
         Dim ids = {"root", "admin"}.Select(Function(user) NewPassword(New With {.PasswordListID = CStr(listID), .Title = user & u, .UserName = user, .Password = "old-" & user,
                                                                               .PasswordResetEnabled = "True", .ScriptID = CStr(scriptID), .AccountTypeID = CStr(typeID), .HostName = hostName})).ToArray()
         ' Two dependencies of the first account: a service on the host and a task with no host.
