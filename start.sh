@@ -71,8 +71,19 @@ pids+=($!)
     >"$DATA_DIR/smtp.log" 2>&1 &
 pids+=($!)
 
-fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:"$FASTCGI_PORT" \
-    >"$DATA_DIR/fastcgi.log" 2>&1 &
+# The web server is started again whenever it stops, as a service manager would: Mono can abort
+# after the application restarts, and a restart of the program stops this process (its pid is in
+# DATA_DIR/fastcgi.pid).
+(
+    trap 'kill "$(cat "$DATA_DIR/fastcgi.pid")" 2>/dev/null; exit' TERM
+    while :; do
+        fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:"$FASTCGI_PORT" \
+            >>"$DATA_DIR/fastcgi.log" 2>&1 &
+        echo $! >"$DATA_DIR/fastcgi.pid"
+        wait $! || true
+        sleep 1
+    done
+) &
 pids+=($!)
 
 cat >"$DATA_DIR/nginx/nginx.conf" <<CONF

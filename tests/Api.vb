@@ -39,18 +39,25 @@ Public Module Api
     End Function
 
     ''' <summary>
-    ''' Settings that the program reads only at start (Common.QuerySystemSettings) take effect after a
-    ''' restart: a change to Web.config restarts the application, as ASP.NET does.
+    ''' Settings that the program reads only at start (Common.QuerySystemSettings) take effect when it
+    ''' starts again: the test stops the web server's process, which start.sh starts again, and waits
+    ''' until the new one answers.
     ''' </summary>
     Public Sub Restart()
-        IO.File.SetLastWriteTimeUtc(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "src", "Web.config"), DateTime.UtcNow)
-        Threading.Thread.Sleep(2000)
-        For attempt = 1 To 60
+        Dim pidFile = IO.Path.Combine(Environment.GetEnvironmentVariable("DATA_DIR"), "fastcgi.pid")
+        Dim pid = IO.File.ReadAllText(pidFile).Trim()
+        Try
+            Process.GetProcessById(CInt(pid)).Kill()
+        Catch ex As Exception When TypeOf ex Is ArgumentException OrElse TypeOf ex Is InvalidOperationException
+            ' It had stopped already; start.sh starts it again all the same.
+        End Try
+        For attempt = 1 To 120
+            Threading.Thread.Sleep(1000)
+            If IO.File.ReadAllText(pidFile).Trim() = pid Then Continue For
             Try
                 If Client.GetAsync("").Result.IsSuccessStatusCode Then Return
             Catch ex As AggregateException
             End Try
-            Threading.Thread.Sleep(1000)
         Next
     End Sub
 

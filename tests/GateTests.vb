@@ -206,8 +206,8 @@ Public Class GateTests
 
     <Fact>
     Public Sub PassiveNode_SendsAuditRowsToTheSQLiteStore()
-        ' PassiveNode is read at start only; ASP.NET starts the application again when Web.config
-        ' changes, so the test switches it there and back.
+        ' PassiveNode is read at start only, so the test switches it in Web.config and starts the
+        ' program again, then switches it back.
         Dim webRoot = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "src"))
         Dim webConfig = Path.Combine(webRoot, "Web.config")
         Dim store = Path.Combine(webRoot, "App_Data", "HighAvailability.db")
@@ -215,6 +215,7 @@ Public Class GateTests
         Dim controller As String = Nothing
         Try
             File.WriteAllText(webConfig, original.Replace("<add key=""PassiveNode"" value=""False"" />", "<add key=""PassiveNode"" value=""True"" />"))
+            Api.Restart()
             For attempt = 1 To 120
                 controller = "gatepassive" & Guid.NewGuid().ToString("N")
                 Api.Send("GET", "api/" & controller)
@@ -225,6 +226,7 @@ Public Class GateTests
             Assert.Equal(0, AuditCount("%" & controller & "%"))
         Finally
             File.WriteAllText(webConfig, original)
+            Api.Restart()
         End Try
         For attempt = 1 To 120
             controller = "gateactive" & Guid.NewGuid().ToString("N")
