@@ -21,10 +21,6 @@ Public Class AddressBookTests
         Return Newtonsoft.Json.JsonConvert.SerializeObject(o)
     End Function
 
-    Private Shared Function KeyHeader(key As String) As Dictionary(Of String, String)
-        Return New Dictionary(Of String, String) From {{"APIKey", key}}
-    End Function
-
     Private Shared Function Phrase(response As HttpResponseMessage) As String
         Return CStr(JArray.Parse(Body(response))(0)("errors")(1)("phrase"))
     End Function

@@ -61,6 +61,15 @@ Public Module Api
         Next
     End Sub
 
+    Public Function KeyHeader(key As String) As Dictionary(Of String, String)
+        Return New Dictionary(Of String, String) From {{"APIKey", key}}
+    End Function
+
+    ''' <summary>A name no other test uses, for data that tests share one database with.</summary>
+    Public Function Unique(prefix As String) As String
+        Return prefix & "-" & Guid.NewGuid().ToString("N").Substring(0, 10)
+    End Function
+
     Public Function Body(response As HttpResponseMessage) As String
         Return response.Content.ReadAsStringAsync().Result
     End Function

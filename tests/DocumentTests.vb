@@ -9,10 +9,6 @@ Public Class DocumentTests
     Private Shared ReadOnly AllBytes As Byte() = Enumerable.Range(0, 256).Select(Function(i) CByte(i)).ToArray()
     Private Shared ReadOnly Key As New Dictionary(Of String, String) From {{"APIKey", SystemKey}}
 
-    Private Shared Function Unique(prefix As String) As String
-        Return prefix & "-" & Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
     ''' <summary>A password list (or folder) written through the stand-in, with its own API key when one is given.</summary>
     Private Shared Function NewList(folder As Boolean, Optional listKey As String = Nothing) As Integer
         Init()

@@ -6,14 +6,6 @@ Imports Newtonsoft.Json.Linq
 ''' </summary>
 Public Class FoldersTests
 
-    Friend Shared Function Unique(prefix As String) As String
-        Return prefix & "-" & Guid.NewGuid().ToString("N").Substring(0, 10)
-    End Function
-
-    Friend Shared Function KeyHeader(key As String) As Dictionary(Of String, String)
-        Return New Dictionary(Of String, String) From {{"APIKey", key}}
-    End Function
-
     ''' <summary>POSTs a FolderPost (JSON fields without braces) with the system key in the header.</summary>
     Friend Shared Function PostFolder(fields As String) As HttpResponseMessage
         Return Api.Send("POST", "api/folders", "{" & fields & "}", KeyHeader(Api.SystemKey))

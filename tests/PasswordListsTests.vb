@@ -6,14 +6,6 @@ Imports Newtonsoft.Json.Linq
 ''' </summary>
 Public Class PasswordListsTests
 
-    Private Shared Function Unique(prefix As String) As String
-        Return prefix & "-" & Guid.NewGuid().ToString("N").Substring(0, 10)
-    End Function
-
-    Private Shared Function KeyHeader(key As String) As Dictionary(Of String, String)
-        Return New Dictionary(Of String, String) From {{"APIKey", key}}
-    End Function
-
     ''' <summary>POSTs a PasswordListPost (JSON fields without braces) with the system key in the header.</summary>
     Private Shared Function Post(fields As String) As HttpResponseMessage
         Return Api.Send("POST", "api/passwordlists", "{" & fields & "}", KeyHeader(Api.SystemKey))

@@ -23,7 +23,7 @@ Public Class PermissionsTests
 
     ''' <summary>A password written through the stand-in as the program writes one (encrypted value, GUID over ID and list).</summary>
     Private Shared Function AddPassword(listID As Integer) As Integer
-        Dim id = CInt(Api.Exec("INSERT INTO [Passwords] (PasswordListID, Title, UserName) VALUES (@l, @t, 'admin'); SELECT SCOPE_IDENTITY()", "@l", listID, "@t", FoldersTests.Unique("Pw")))
+        Dim id = CInt(Api.Exec("INSERT INTO [Passwords] (PasswordListID, Title, UserName) VALUES (@l, @t, 'admin'); SELECT SCOPE_IDENTITY()", "@l", listID, "@t", Unique("Pw")))
         Api.Exec("UPDATE [Passwords] SET Password = @p, GUID = @g WHERE PasswordID = @id", "@p", Passwordstate.Crypto.AES_Encrypt(id & "¿secret"), "@g", Passwordstate.Crypto.GenerateHMACHash(id & listID), "@id", id)
         Return id
     End Function
@@ -39,10 +39,10 @@ Public Class PermissionsTests
     <Fact>
     Public Sub FolderPermissions_AddChangeRemove_ForUsersAndGroups_PropagatedToNestedList()
         Dim userA = FoldersTests.AddUser(), userB = FoldersTests.AddUser()
-        Dim groupName = FoldersTests.Unique("Group")
+        Dim groupName = Unique("Group")
         Dim group = FoldersTests.AddGroup(groupName, userA)
-        Dim folder = FoldersTests.CreateFolder(FoldersTests.Unique("Folder"), ",""PropagatePermissions"":true")
-        Dim list = FoldersTests.CreateList(FoldersTests.Unique("List"), ",""NestUnderFolderID"":""" & folder & """")
+        Dim folder = FoldersTests.CreateFolder(Unique("Folder"), ",""PropagatePermissions"":true")
+        Dim list = FoldersTests.CreateList(Unique("List"), ",""NestUnderFolderID"":""" & folder & """")
 
         Dim r = Send("POST", "folderpermissions", """FolderID"":""" & folder & """,""Permission"":""v"",""ApplyPermissionsForUserID"":""" & userA & """")
         Expect(Net.HttpStatusCode.Created, r)
@@ -68,9 +68,9 @@ Public Class PermissionsTests
     <Fact>
     Public Sub PasswordListPermissions_AddChangeRemove_ForUsersAndGroups()
         Dim userA = FoldersTests.AddUser(), userB = FoldersTests.AddUser()
-        Dim groupName = FoldersTests.Unique("Group")
+        Dim groupName = Unique("Group")
         Dim group = FoldersTests.AddGroup(groupName, userB)
-        Dim list = FoldersTests.CreateList(FoldersTests.Unique("List"))
+        Dim list = FoldersTests.CreateList(Unique("List"))
         Dim before = FoldersTests.Acl(list)
 
         Dim r = Send("POST", "passwordlistpermissions", """PasswordListID"":""" & list & """,""Permission"":""m"",""ApplyPermissionsForUserID"":""" & userA & """")
@@ -93,9 +93,9 @@ Public Class PermissionsTests
     <Fact>
     Public Sub PasswordPermissions_AddChangeRemove_ForUsersAndGroups()
         Dim userA = FoldersTests.AddUser(), userB = FoldersTests.AddUser()
-        Dim groupName = FoldersTests.Unique("Group")
+        Dim groupName = Unique("Group")
         Dim group = FoldersTests.AddGroup(groupName, userB)
-        Dim list = FoldersTests.CreateList(FoldersTests.Unique("List"))
+        Dim list = FoldersTests.CreateList(Unique("List"))
         Dim password = AddPassword(list)
         Dim listBefore = FoldersTests.Acl(list)
 
@@ -126,11 +126,11 @@ Public Class PermissionsTests
     <Fact>
     Public Sub FolderPermissions_Refusals_LeaveTheRowsAsTheyWere()
         Dim user = FoldersTests.AddUser(), remoteUser = FoldersTests.AddUser(3)
-        Dim twinName = FoldersTests.Unique("Twin")
+        Dim twinName = Unique("Twin")
         FoldersTests.AddGroup(twinName) : FoldersTests.AddGroup(twinName)
-        Dim folder = FoldersTests.CreateFolder(FoldersTests.Unique("Folder"), ",""PropagatePermissions"":true")
-        Dim derived = FoldersTests.CreateFolder(FoldersTests.Unique("Derived"))
-        Dim list = FoldersTests.CreateList(FoldersTests.Unique("List"))
+        Dim folder = FoldersTests.CreateFolder(Unique("Folder"), ",""PropagatePermissions"":true")
+        Dim derived = FoldersTests.CreateFolder(Unique("Derived"))
+        Dim list = FoldersTests.CreateList(Unique("List"))
         Dim f = """FolderID"":""" & folder & """,""ApplyPermissionsForUserID"":""" & user & """"
         Expect(Net.HttpStatusCode.Created, Send("POST", "folderpermissions", f & ",""Permission"":""V"""))
 
@@ -172,13 +172,13 @@ Public Class PermissionsTests
     <Fact>
     Public Sub PasswordListPermissions_Refusals_LeaveTheRowsAsTheyWere()
         Dim user = FoldersTests.AddUser(), owner = FoldersTests.AddUser(), remoteUser = FoldersTests.AddUser(4)
-        Dim twinName = FoldersTests.Unique("Twin")
+        Dim twinName = Unique("Twin")
         FoldersTests.AddGroup(twinName) : FoldersTests.AddGroup(twinName)
-        Dim list = FoldersTests.CreateList(FoldersTests.Unique("List"))
-        Dim folder = FoldersTests.CreateFolder(FoldersTests.Unique("Propagating"), ",""PropagatePermissions"":true")
-        Dim plainFolder = FoldersTests.CreateFolder(FoldersTests.Unique("Plain"))
-        Dim inherited = FoldersTests.CreateList(FoldersTests.Unique("Inherited"), ",""NestUnderFolderID"":""" & folder & """")
-        Dim privateList = FoldersTests.CreateList(FoldersTests.Unique("Private"), ",""PrivatePasswordList"":true,""ApplyPermissionsForUserID"":""" & owner & """,""Permission"":""A""")
+        Dim list = FoldersTests.CreateList(Unique("List"))
+        Dim folder = FoldersTests.CreateFolder(Unique("Propagating"), ",""PropagatePermissions"":true")
+        Dim plainFolder = FoldersTests.CreateFolder(Unique("Plain"))
+        Dim inherited = FoldersTests.CreateList(Unique("Inherited"), ",""NestUnderFolderID"":""" & folder & """")
+        Dim privateList = FoldersTests.CreateList(Unique("Private"), ",""PrivatePasswordList"":true,""ApplyPermissionsForUserID"":""" & owner & """,""Permission"":""A""")
         Dim l = """PasswordListID"":""" & list & """,""ApplyPermissionsForUserID"":""" & user & """"
         Expect(Net.HttpStatusCode.Created, Send("POST", "passwordlistpermissions", l & ",""Permission"":""M"""))
         Dim before = FoldersTests.Acl(list)
@@ -208,8 +208,8 @@ Public Class PermissionsTests
     <Fact>
     Public Sub PasswordPermissions_Refusals_LeaveTheRowsAsTheyWere()
         Dim user = FoldersTests.AddUser(), other = FoldersTests.AddUser(), remoteUser = FoldersTests.AddUser(6)
-        Dim remoteGroup = CInt(Api.Exec("INSERT INTO [SecurityGroups] (SecurityGroupName, ADSecurityGroup, SiteID) VALUES (@n, 0, 6); SELECT SCOPE_IDENTITY()", "@n", FoldersTests.Unique("Remote")))
-        Dim list = FoldersTests.CreateList(FoldersTests.Unique("List"))
+        Dim remoteGroup = CInt(Api.Exec("INSERT INTO [SecurityGroups] (SecurityGroupName, ADSecurityGroup, SiteID) VALUES (@n, 0, 6); SELECT SCOPE_IDENTITY()", "@n", Unique("Remote")))
+        Dim list = FoldersTests.CreateList(Unique("List"))
         Dim password = AddPassword(list)
         Dim p = """PasswordID"":""" & password & """,""ApplyPermissionsForUserID"":""" & user & """"
         Expect(Net.HttpStatusCode.Created, Send("POST", "passwordpermissions", p & ",""Permission"":""V"""))
@@ -228,7 +228,7 @@ Public Class PermissionsTests
 
         ' A private list takes no permissions on its passwords.
         Dim owner = FoldersTests.AddUser()
-        Dim privateList = FoldersTests.CreateList(FoldersTests.Unique("Private"), ",""PrivatePasswordList"":true,""ApplyPermissionsForUserID"":""" & owner & """,""Permission"":""A""")
+        Dim privateList = FoldersTests.CreateList(Unique("Private"), ",""PrivatePasswordList"":true,""ApplyPermissionsForUserID"":""" & owner & """,""Permission"":""A""")
         Dim privatePassword = AddPassword(privateList)
         Expect(Net.HttpStatusCode.Forbidden, Send("POST", "passwordpermissions", """PasswordID"":""" & privatePassword & """,""Permission"":""V"",""ApplyPermissionsForUserID"":""" & other & """"), "is a Private Password List")
         Assert.Empty(PasswordAcl(privatePassword))
