@@ -483,7 +483,7 @@ Partial Public Class Common
 
             If objDataReader.HasRows Then
                 Do While objDataReader.Read()
-                    QueueEmail("Access to Password List Changed", objDataReader("UserID"), objDataReader("EmailAddress").ToString, objDataReader("FirstName").ToString, strPasswordList, "", strFullPermission, "", "", "", intPasswordListID, "", "Passwordstate", "Web API")
+                    QueueEmail("Access to Password List Changed", objDataReader("UserID").ToString, objDataReader("EmailAddress").ToString, objDataReader("FirstName").ToString, strPasswordList, "", strFullPermission, "", "", "", intPasswordListID, "", "Passwordstate", "Web API")
                 Loop
             End If
 
@@ -616,7 +616,7 @@ Partial Public Class Common
             If objDataReader.HasRows Then
                 Do While objDataReader.Read()
 
-                    QueueEmail("Access to Password Changed", objDataReader("UserID"), objDataReader("EmailAddress").ToString, objDataReader("FirstName").ToString, strPasswordList, strTitle, strFullPermissions, "", "", "", intPasswordListID, intPasswordID, "Passwordstate", "Web API")
+                    QueueEmail("Access to Password Changed", objDataReader("UserID").ToString, objDataReader("EmailAddress").ToString, objDataReader("FirstName").ToString, strPasswordList, strTitle, strFullPermissions, "", "", "", intPasswordListID, intPasswordID, "Passwordstate", "Web API")
 
                     strEventDescription = "Web API Account (WebAPI) changed permissions For the Security Group '" & strSecurityGroupName & "' to " & strFullPermissions & " for the Password '" & strTitle & "' (" & strPasswordList & ")."
 

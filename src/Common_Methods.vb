@@ -359,7 +359,7 @@ Partial Public Class Common
 
             If MyDataReader.HasRows Then
                 While MyDataReader.Read()
-                    QueueEmail("Access to Password List Changed", MyDataReader("UserID"), MyDataReader("EmailAddress").ToString(), MyDataReader("FirstName").ToString(), strPasswordList, "", strPermissionName, "", "", "", intPasswordListID, "", "Passwordstate", "Web API")
+                    QueueEmail("Access to Password List Changed", MyDataReader("UserID").ToString(), MyDataReader("EmailAddress").ToString(), MyDataReader("FirstName").ToString(), strPasswordList, "", strPermissionName, "", "", "", intPasswordListID, "", "Passwordstate", "Web API")
                 End While
             End If
 

@@ -2632,7 +2632,7 @@ CheckReadPasswordAuditing:
             AuditDescriptionFriendly += " Reason = " & MyReason & "."
         End If
 
-        Common.AddAuditing("Password Deleted", AuditDescriptionFriendly, PasswordID, 0, 2, "", "WebAPI", "Web API", "Account")
+        Common.AddAuditing("Password Deleted", AuditDescriptionFriendly, PasswordListID, PasswordID, 2, "", "WebAPI", "Web API", "Account")
 
         ' now despite the name of below function, it will clean up all previous auditing history related to passwords
         Common.DeleteAuditRecordsForPassword(PasswordID)

@@ -49,7 +49,7 @@ Public Class RandomPassword
         End If
 
         ' Remove any excluded characters that have been specified for usage when generating passwords
-        For Each _char As String In PG_ExcludeChars
+        For Each _char As String In If(PG_ExcludeChars, "")
             Dim num As Integer
 
             If Int32.TryParse(_char, num) Then

@@ -3,6 +3,8 @@ Imports System.Data.SqlClient
 Imports System.Net
 Imports System.Text
 
+<Assembly: Api.JoinKeys>
+
 ''' <summary>
 ''' Reaches the program that tests/run.sh started: HTTP calls to its API, and SQL through the SQL
 ''' Server stand-in on the program's own connection string. The first use joins the encryption keys
@@ -25,6 +27,16 @@ Public Module Api
         Exec("UPDATE [SystemSettings] SET APIKey = @k", "@k", Passwordstate.Crypto.AES_Encrypt("GodMode¿" & SystemKey))
         Ready = True
     End Sub
+
+    ''' <summary>Joins the keys before each test, so that a test's helpers may use them whatever order xunit picks.</summary>
+    <AttributeUsage(AttributeTargets.Assembly)>
+    Public Class JoinKeysAttribute
+        Inherits Xunit.Sdk.BeforeAfterTestAttribute
+
+        Public Overrides Sub Before(methodUnderTest As Reflection.MethodInfo)
+            Init()
+        End Sub
+    End Class
 
     Public Function Send(method As String, url As String, Optional json As String = Nothing, Optional headers As Dictionary(Of String, String) = Nothing) As HttpResponseMessage
         Init()

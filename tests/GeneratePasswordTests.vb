@@ -217,42 +217,33 @@ Public Class GeneratePasswordTests
     End Sub
     <Fact>
     Public Sub CharacterSetsAndWordPlacement()
-        Dim words = {"qyinsert", "qyspaced"}
-        For Each w In words
-            Api.Exec("INSERT INTO [WordDictionary] (Word) VALUES (@w)", "@w", w)
-        Next
-        Try
-            WithGeneratorKey(
-                Sub(key)
-                    Dim generate = Function(options As String) Passwords(Api.Send("GET", "api/generatepassword?" & options & "&higherAlphaRatio=false&ExcludeChars=1&GeneratePattern=false&Pattern=", headers:=key)).Single()
-                    ' Each character is drawn once before any repeats, so a password as long as the set holds all of it:
-                    ' lower case with the ambiguous l and o, the special and the bracket characters.
-                    Dim all = Lower & "lo" & "!@" & "()"
-                    Dim p = generate("IncludeAlphaSpecial=true&IncludeWordPhrases=false&minLength=" & all.Length & "&maxLength=" & all.Length &
-                                     "&lowerCaseChars=true&upperCaseChars=false&numericChars=false&ambiguousChars=true&specialChars=true&specialCharsText=!@" &
-                                     "&bracketChars=true&bracketCharsText=()&NumberOfWords=0&MaxWordLength=0&PrefixAppend=&SeparateWords=")
-                    Assert.Equal(all.OrderBy(Function(c) c), p.OrderBy(Function(c) c))
+        WithGeneratorKey(
+            Sub(key)
+                ' Nothing excluded: Web API binds the empty ExcludeChars as Nothing.
+                Dim generate = Function(options As String) Passwords(Api.Send("GET", "api/generatepassword?" & options & "&higherAlphaRatio=false&ExcludeChars=&GeneratePattern=false&Pattern=", headers:=key)).Single()
+                ' Each character is drawn once before any repeats, so a password as long as the set holds all of it:
+                ' lower case with the ambiguous l and o, the special and the bracket characters.
+                Dim all = Lower & "lo" & "!@" & "()"
+                Dim p = generate("IncludeAlphaSpecial=true&IncludeWordPhrases=false&minLength=" & all.Length & "&maxLength=" & all.Length &
+                                 "&lowerCaseChars=true&upperCaseChars=false&numericChars=false&ambiguousChars=true&specialChars=true&specialCharsText=!@" &
+                                 "&bracketChars=true&bracketCharsText=()&NumberOfWords=0&MaxWordLength=0&PrefixAppend=&SeparateWords=")
+                Assert.Equal(all.OrderBy(Function(c) c), p.OrderBy(Function(c) c))
 
-                    ' Words only (the alpha part off), space-separated, the trailing space trimmed.
-                    Dim dictionary = Api.Query("SELECT Word FROM [WordDictionary] WHERE LEN(Word) <= 8").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Word"))).ToList()
-                    p = generate("IncludeAlphaSpecial=false&IncludeWordPhrases=true&minLength=0&maxLength=0&lowerCaseChars=false&upperCaseChars=false&numericChars=false" &
-                                 "&ambiguousChars=false&specialChars=false&specialCharsText=&bracketChars=false&bracketCharsText=&NumberOfWords=2&MaxWordLength=8&PrefixAppend=P&SeparateWords=S")
-                    Dim parts = p.Split(" "c)
-                    Assert.Equal(2, parts.Length)
-                    Assert.All(parts, Sub(w) Assert.Contains(w, dictionary))
+                ' Words only (the alpha part off), space-separated, the trailing space trimmed.
+                Dim dictionary = Api.Query("SELECT Word FROM [WordDictionary] WHERE LEN(Word) <= 8").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Word"))).ToList()
+                p = generate("IncludeAlphaSpecial=false&IncludeWordPhrases=true&minLength=0&maxLength=0&lowerCaseChars=false&upperCaseChars=false&numericChars=false" &
+                             "&ambiguousChars=false&specialChars=false&specialCharsText=&bracketChars=false&bracketCharsText=&NumberOfWords=2&MaxWordLength=8&PrefixAppend=P&SeparateWords=S")
+                Dim parts = p.Split(" "c)
+                Assert.Equal(2, parts.Length)
+                Assert.All(parts, Sub(w) Assert.Contains(w, dictionary))
 
-                    ' One word inserted, unseparated, somewhere inside 8 upper-case characters.
-                    p = generate("IncludeAlphaSpecial=true&IncludeWordPhrases=true&minLength=8&maxLength=8&lowerCaseChars=false&upperCaseChars=true&numericChars=false" &
-                                 "&ambiguousChars=false&specialChars=false&specialCharsText=&bracketChars=false&bracketCharsText=&NumberOfWords=1&MaxWordLength=8&PrefixAppend=I&SeparateWords=N")
-                    Dim word = Text.RegularExpressions.Regex.Match(p, "[a-z]+").Value
-                    Assert.Contains(word, dictionary)
-                    AssertMadeOf(p.Replace(word, ""), Upper, 8, 8)
-                    Assert.False(p.StartsWith(word), p)
-                End Sub)
-        Finally
-            For Each w In words
-                Api.Exec("DELETE FROM [WordDictionary] WHERE Word = @w", "@w", w)
-            Next
-        End Try
+                ' One word inserted, unseparated, somewhere inside 8 upper-case characters.
+                p = generate("IncludeAlphaSpecial=true&IncludeWordPhrases=true&minLength=8&maxLength=8&lowerCaseChars=false&upperCaseChars=true&numericChars=false" &
+                             "&ambiguousChars=false&specialChars=false&specialCharsText=&bracketChars=false&bracketCharsText=&NumberOfWords=1&MaxWordLength=8&PrefixAppend=I&SeparateWords=N")
+                Dim word = Text.RegularExpressions.Regex.Match(p, "[a-z]+").Value
+                Assert.Contains(word, dictionary)
+                AssertMadeOf(p.Replace(word, ""), Upper, 8, 8)
+                Assert.False(p.StartsWith(word), p)
+            End Sub)
     End Sub
 End Class

@@ -195,6 +195,8 @@ Public Class PasswordsTests
 
         Assert.Equal(Net.HttpStatusCode.NoContent, Api.Send("DELETE", "api/passwords/" & removed & "?MoveToRecycleBin=false", Nothing, Key(list)).StatusCode)
         Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [Passwords] WHERE PasswordID = @id", "@id", removed)))
+        ' Its audit row names its list (the password id itself is cleared with the password's other audit rows).
+        Assert.Equal(list.ID, CInt(Api.Exec("SELECT PasswordListID FROM [Auditing] WHERE Activity = 'Password Deleted' AND Description LIKE @d", "@d", "%'Gone box' (" & list.Name & ")%")))
 
         ' A password that does not exist is refused.
         Assert.Equal(Net.HttpStatusCode.NotFound, Api.Send("DELETE", "api/passwords/999999?MoveToRecycleBin=false", Nothing, Key(list)).StatusCode)

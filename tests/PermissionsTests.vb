@@ -63,6 +63,12 @@ Public Class PermissionsTests
         Expect(Net.HttpStatusCode.NoContent, Send("DELETE", "folderpermissions", """FolderID"":""" & folder & """,""Permission"":""V"",""ApplyPermissionsForSecurityGroupID"":""" & group & """"))
         Assert.Equal(Sorted(userA & ":A"), FoldersTests.Acl(folder))
         Assert.Equal(Sorted(userA & ":A"), FoldersTests.Acl(list))
+
+        ' A group without members changes as well; there is no one to tell.
+        Dim empty = FoldersTests.AddGroup(Unique("Empty"))
+        Expect(Net.HttpStatusCode.Created, Send("POST", "folderpermissions", """FolderID"":""" & folder & """,""Permission"":""V"",""ApplyPermissionsForSecurityGroupID"":""" & empty & """"))
+        Expect(Net.HttpStatusCode.OK, Send("PUT", "folderpermissions", """FolderID"":""" & folder & """,""Permission"":""M"",""ApplyPermissionsForSecurityGroupID"":""" & empty & """"))
+        Assert.Equal(Sorted(userA & ":A", "group:" & empty & ":M"), FoldersTests.Acl(list))
     End Sub
 
     <Fact>
@@ -88,6 +94,12 @@ Public Class PermissionsTests
         Expect(Net.HttpStatusCode.NoContent, Send("DELETE", "passwordlistpermissions", """PasswordListID"":""" & list & """,""Permission"":""V"",""ApplyPermissionsForUserID"":""" & userB & """"))
         Expect(Net.HttpStatusCode.NoContent, Send("DELETE", "passwordlistpermissions", """PasswordListID"":""" & list & """,""ApplyPermissionsForSecurityGroupName"":""" & groupName & """"))
         Assert.Equal(Sorted(before.Concat({userA & ":A"}).ToArray()), FoldersTests.Acl(list))
+
+        ' A group without members changes as well; there is no one to tell.
+        Dim empty = FoldersTests.AddGroup(Unique("Empty"))
+        Expect(Net.HttpStatusCode.Created, Send("POST", "passwordlistpermissions", """PasswordListID"":""" & list & """,""Permission"":""V"",""ApplyPermissionsForSecurityGroupID"":""" & empty & """"))
+        Expect(Net.HttpStatusCode.OK, Send("PUT", "passwordlistpermissions", """PasswordListID"":""" & list & """,""Permission"":""M"",""ApplyPermissionsForSecurityGroupID"":""" & empty & """"))
+        Assert.Equal(Sorted(before.Concat({userA & ":A", "group:" & empty & ":M"}).ToArray()), FoldersTests.Acl(list))
     End Sub
 
     <Fact>
@@ -119,6 +131,12 @@ Public Class PermissionsTests
         Assert.Equal(Sorted(userA & ":M"), PasswordAcl(password))
         ' Removing a member's last access to a password also removes its guest access to the list.
         Assert.Equal(Sorted(listBefore.Concat({userA & ":G"}).ToArray()), FoldersTests.Acl(list))
+
+        ' A group without members changes as well; there is no one to tell.
+        Dim empty = FoldersTests.AddGroup(Unique("Empty"))
+        Expect(Net.HttpStatusCode.Created, Send("POST", "passwordpermissions", """PasswordID"":""" & password & """,""Permission"":""V"",""ApplyPermissionsForSecurityGroupID"":""" & empty & """"))
+        Expect(Net.HttpStatusCode.OK, Send("PUT", "passwordpermissions", """PasswordID"":""" & password & """,""Permission"":""M"",""ApplyPermissionsForSecurityGroupID"":""" & empty & """"))
+        Assert.Equal(Sorted(userA & ":M", "group:" & empty & ":M"), PasswordAcl(password))
     End Sub
 
     ' ---------------------------------------------------------------- rules

@@ -1144,3 +1144,44 @@ GO
 INSERT INTO [dbo].[EmailTemplates] ([Category], [EmailSubject], [EmailBody], [Enabled], [Description1], [GenericMailboxes])
 VALUES ('Self Destruct Message Content', '', '<strong>[Title]</strong><br />[All Other Selected Fields]', 1, '', '')
 GO
+
+-- The words that word phrases are made of (IncludeWordPhrases).
+INSERT INTO [dbo].[WordDictionary] ([Word]) VALUES
+    ('able'), ('about'), ('above'), ('accept'), ('across'), ('action'), ('active'), ('actor'), ('add'), ('address'), ('admit'), ('adult'), ('advice'), ('afraid'),
+    ('after'), ('again'), ('agent'), ('agree'), ('ahead'), ('air'), ('allow'), ('almost'), ('alone'), ('along'), ('already'), ('also'), ('always'), ('amount'),
+    ('anchor'), ('angle'), ('animal'), ('answer'), ('apple'), ('area'), ('argue'), ('arm'), ('army'), ('around'), ('arrive'), ('art'), ('article'), ('artist'),
+    ('ask'), ('attack'), ('autumn'), ('avoid'), ('away'), ('baby'), ('back'), ('bacon'), ('badge'), ('bag'), ('bake'), ('balance'), ('ball'), ('banana'),
+    ('band'), ('bank'), ('barrel'), ('base'), ('basket'), ('battle'), ('beach'), ('bean'), ('bear'), ('beauty'), ('become'), ('bed'), ('before'), ('begin'),
+    ('behind'), ('believe'), ('bell'), ('below'), ('belt'), ('bench'), ('berry'), ('best'), ('better'), ('between'), ('bicycle'), ('big'), ('bird'), ('birthday'),
+    ('black'), ('blanket'), ('blue'), ('board'), ('boat'), ('body'), ('bone'), ('book'), ('border'), ('bottle'), ('bottom'), ('bowl'), ('box'), ('brain'),
+    ('branch'), ('brave'), ('bread'), ('break'), ('breakfast'), ('breeze'), ('brick'), ('bridge'), ('bright'), ('bring'), ('broad'), ('brother'), ('brown'), ('brush'),
+    ('bucket'), ('build'), ('bundle'), ('butter'), ('button'), ('cabin'), ('cable'), ('cactus'), ('cake'), ('calm'), ('camera'), ('camp'), ('candle'), ('canvas'),
+    ('captain'), ('car'), ('card'), ('care'), ('carpet'), ('carrot'), ('carry'), ('castle'), ('cat'), ('catch'), ('cattle'), ('cause'), ('celery'), ('center'),
+    ('chair'), ('chalk'), ('change'), ('chapter'), ('cheese'), ('cherry'), ('chicken'), ('child'), ('circle'), ('city'), ('class'), ('clean'), ('clear'), ('climb'),
+    ('clock'), ('cloud'), ('coast'), ('coffee'), ('coin'), ('cold'), ('collect'), ('color'), ('comet'), ('common'), ('copper'), ('corner'), ('cotton'), ('country'),
+    ('cousin'), ('cover'), ('cradle'), ('crane'), ('cream'), ('create'), ('crystal'), ('cup'), ('curtain'), ('custom'), ('cycle'), ('daily'), ('dance'), ('danger'),
+    ('dark'), ('daughter'), ('dawn'), ('day'), ('deep'), ('deer'), ('desert'), ('design'), ('desk'), ('detail'), ('diamond'), ('dinner'), ('direct'), ('doctor'),
+    ('dog'), ('dollar'), ('donkey'), ('door'), ('double'), ('dragon'), ('drawer'), ('dream'), ('dress'), ('drink'), ('driver'), ('drum'), ('duck'), ('eagle'),
+    ('early'), ('earth'), ('east'), ('easy'), ('echo'), ('edge'), ('effort'), ('egg'), ('eight'), ('elbow'), ('element'), ('elephant'), ('empty'), ('energy'),
+    ('engine'), ('enjoy'), ('enough'), ('entry'), ('equal'), ('escape'), ('evening'), ('event'), ('exact'), ('example'), ('family'), ('famous'), ('farm'), ('father'),
+    ('feather'), ('fence'), ('field'), ('figure'), ('finger'), ('finish'), ('fire'), ('fish'), ('flag'), ('flame'), ('flat'), ('flower'), ('fluid'), ('focus'),
+    ('follow'), ('forest'), ('fork'), ('fossil'), ('fountain'), ('fox'), ('frame'), ('fresh'), ('friend'), ('frog'), ('fruit'), ('funny'), ('future'), ('galaxy'),
+    ('garden'), ('garlic'), ('gate'), ('gentle'), ('giant'), ('ginger'), ('glass'), ('globe'), ('glove'), ('gold'), ('good'), ('grape'), ('grass'), ('gravel'),
+    ('great'), ('green'), ('ground'), ('group'), ('guitar'), ('habit'), ('hammer'), ('hand'), ('happy'), ('harbor'), ('harvest'), ('hat'), ('hawk'), ('health'),
+    ('heart'), ('heavy'), ('helmet'), ('hero'), ('hidden'), ('hill'), ('history'), ('hobby'), ('honey'), ('horse'), ('hotel'), ('house'), ('humble'), ('hunter'),
+    ('idea'), ('island'), ('ivory'), ('jacket'), ('jaguar'), ('jelly'), ('jewel'), ('journey'), ('juice'), ('jungle'), ('kettle'), ('key'), ('kind'), ('king'),
+    ('kitchen'), ('kite'), ('kitten'), ('knife'), ('label'), ('ladder'), ('lake'), ('lamp'), ('large'), ('laser'), ('lemon'), ('letter'), ('level'), ('library'),
+    ('light'), ('lion'), ('liquid'), ('little'), ('lizard'), ('lobster'), ('lucky'), ('lunch'), ('magnet'), ('mango'), ('maple'), ('marble'), ('market'), ('meadow'),
+    ('melon'), ('metal'), ('middle'), ('minute'), ('mirror'), ('modern'), ('moment'), ('monkey'), ('moon'), ('morning'), ('mountain'), ('mouse'), ('music'), ('narrow'),
+    ('nature'), ('needle'), ('nest'), ('never'), ('night'), ('noble'), ('noodle'), ('north'), ('number'), ('ocean'), ('office'), ('olive'), ('onion'), ('orange'),
+    ('orbit'), ('orchard'), ('outside'), ('oven'), ('owl'), ('paddle'), ('palace'), ('paper'), ('parent'), ('parrot'), ('party'), ('pencil'), ('pepper'), ('piano'),
+    ('picnic'), ('pillow'), ('pilot'), ('planet'), ('plastic'), ('pocket'), ('poem'), ('polar'), ('pony'), ('potato'), ('powder'), ('prince'), ('puzzle'), ('quick'),
+    ('quiet'), ('rabbit'), ('radio'), ('rain'), ('random'), ('rapid'), ('raven'), ('ready'), ('record'), ('river'), ('robot'), ('rocket'), ('roof'), ('rose'),
+    ('round'), ('ruler'), ('saddle'), ('sailor'), ('salad'), ('salmon'), ('sand'), ('season'), ('second'), ('secret'), ('seed'), ('shadow'), ('shelf'), ('shell'),
+    ('shiny'), ('silver'), ('simple'), ('sister'), ('sketch'), ('slow'), ('smile'), ('smooth'), ('snake'), ('soft'), ('soldier'), ('solid'), ('sound'), ('south'),
+    ('spark'), ('spider'), ('spoon'), ('spring'), ('square'), ('squirrel'), ('stable'), ('star'), ('station'), ('stone'), ('storm'), ('story'), ('strong'), ('sugar'),
+    ('summer'), ('sun'), ('sunset'), ('super'), ('swift'), ('table'), ('tiger'), ('timber'), ('toast'), ('today'), ('tomato'), ('tomorrow'), ('tower'), ('tractor'),
+    ('travel'), ('treasure'), ('tree'), ('tribe'), ('truck'), ('tulip'), ('tunnel'), ('turtle'), ('twelve'), ('umbrella'), ('uncle'), ('under'), ('unique'), ('valley'),
+    ('velvet'), ('village'), ('violin'), ('voice'), ('volcano'), ('wagon'), ('walnut'), ('water'), ('weather'), ('whale'), ('wheat'), ('window'), ('winter'), ('wizard'),
+    ('wolf'), ('wonder'), ('wooden'), ('yellow'), ('yogurt'), ('young'), ('zebra'), ('zero')
+GO
