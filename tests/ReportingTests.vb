@@ -208,7 +208,7 @@ Public Class ReportingTests
     ''' <summary>
     ''' Each report answers with the rows that follow from the data made for it, and the database then
     ''' holds the audit entry of the run (a call without the Platform header) with its Reason.
-    ''' Report 35 asks an outside web service over https and is left out (see the README).
+    ''' Report 35 asks the pwned-passwords service and has a test of its own.
     ''' </summary>
     <Theory>
     <MemberData(NameOf(ReportIds))>
@@ -224,6 +224,23 @@ Public Class ReportingTests
             Select(Function(row) String.Join("|", cols.Select(Function(c) row(c).ToString().Replace(D.T, "~")))).ToArray()
         Assert.Equal(Sorted(e.Item3), Sorted(got))
         Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE Activity = 'Reporting' AND UserID = 'WebAPI' AND Description LIKE @d", "@d", "The Web API (WebAPI) run the report '%'. Reason = " & reason & ".")))
+    End Sub
+
+    ''' <summary>
+    ''' Report 35, with SystemSettings.ProxyServer (read at start) at the pwned-passwords stand-in, lists
+    ''' the passwords that the stand-in's list holds: of this data p4's ("abc") alone.
+    ''' </summary>
+    <Fact>
+    Public Sub PwnedReport_ListsBreachedPasswords()
+        Dim previous = Api.Exec("SELECT ProxyServer FROM [SystemSettings]")
+        Api.Exec("UPDATE [SystemSettings] SET ProxyServer = @p", "@p", "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("PWNED_PORT"), "8082"))
+        Try
+            Api.Restart()
+            Assert.Equal({"~p4"}, Mine(Rows(35, ""), "Title").Select(Function(t) t.Replace(D.T, "~")))
+        Finally
+            Api.Exec("UPDATE [SystemSettings] SET ProxyServer = @p", "@p", If(previous Is DBNull.Value, Nothing, previous))
+            Api.Restart()
+        End Try
     End Sub
 
     ''' <summary>
