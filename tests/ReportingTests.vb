@@ -154,7 +154,7 @@ Public Class ReportingTests
         Dim audits = Function(activities As String) Tuple.Create("UserID={u1}&SiteID={site}&Duration=2", "UserID|Activity", activities.Split(","c).SelectMany(Function(a) {"~u1|" & a, "~u1|" & a}).ToArray())
         Dim titles = Function(q As String, list As String) Tuple.Create(q, "PasswordList|Title", list.Split(","c).Select(Function(p) "~list" & If(p < "p3", "1", "2") & "|~" & p).ToArray())
         Select Case id
-            Case 1 : Return Tuple.Create("UserID={u1}", "Title|UserID|View|Modify|Admin", {"~p1|~u1|||Yes", "~p1|~u1|Yes||", "~p2|~u1|||Yes", "~p2|~u1|Yes||", "~p3|~u1|Yes||", "~p4|~u1||Yes|"})
+            Case 1 : Return Tuple.Create("UserID={u1}", "Title|UserID|View|Modify|Admin|Mobile Access|Expires On Password Change", {"~p1|~u1|||Yes||", "~p1|~u1|Yes|||Yes|", "~p2|~u1|||Yes||", "~p2|~u1|Yes|||Yes|", "~p3|~u1|Yes||||", "~p4|~u1||Yes|||Yes"})
             Case 2 : Return Tuple.Create("UserID={u1}&SiteID={site}", "Title|Activity", {"~p1|Password Retrieved", "~p2|Password Viewed", "~p3|Password Viewed", "~p4|Password Retrieved"})
             Case 3
                 Dim all = audits("Password Viewed,Login Attempt Failed,Remote Session Connection,Emergency Access Event,User Identity Impersonated,Access Granted,Access Removed,Access to Password Approved,Access to Password List Approved,Access to Password Denied,Access to Password List Denied,Self Destruct Message Read,Self Destruct Message Sent,Browser Extension Login,Mobile Login,Password Retrieved")
@@ -175,7 +175,7 @@ Public Class ReportingTests
             Case 20 : Return titles("SiteID={site}", "p1,p2,p3,p4")
             Case 21 : Return titles("SiteID={site}", "p3,p4")
             Case 22 : Return Tuple.Create("SiteID={site}", "Title|Password Strength|Password Strength Compliant", {"~p1|Excellent|Yes", "~p2|Excellent|Yes", "~p3|Excellent|Yes", "~p4|Very Poor|No"})
-            Case 23 : Return Tuple.Create("SiteID={site}", "PasswordList|Title|User or Security Group|View|Modify|Admin", {"~list1||Ann ~one|Yes||", "~list1||~group (SG)|||Yes", "~list2||Bob ~two|||Yes", "~list2|~p3|~group (SG)|Yes||", "~list2|~p4|Ann ~one||Yes|"})
+            Case 23 : Return Tuple.Create("SiteID={site}", "PasswordList|Title|User or Security Group|View|Modify|Admin|Mobile Access|Expires On Password Change", {"~list1||Ann ~one|Yes|||Yes|", "~list1||~group (SG)|||Yes||", "~list2||Bob ~two|||Yes||", "~list2|~p3|~group (SG)|Yes||||", "~list2|~p4|Ann ~one||Yes|||Yes"})
             Case 24 : Return Tuple.Create("SiteID={site}&UserID={u1}", "PasswordList|Title|User or Security Group|View|Modify|Admin", {"~list1||Ann ~one|Yes||", "~list2|~p4|Ann ~one||Yes|"})
             Case 25 : Return Tuple.Create("SiteID={site}&SecurityGroupName={group}", "PasswordList|Title|User or Security Group|View|Modify|Admin", {"~list1||~group (SG)|||Yes", "~list2|~p3|~group (SG)|Yes||"})
             Case 26 : Return audits("Access Granted,Access Removed")
@@ -194,7 +194,7 @@ Public Class ReportingTests
             Case 40 : Return Tuple.Create("SiteID={site}", "SecurityGroupName|FirstName", {"~group|Ann", "~group|Bob"})
             Case 41 : Return Tuple.Create("SiteID={site}", "UserID|AuthenticationOption", {"~u1|Google Authenticator", "~u2|Separate Password"})
             Case 42 : Return Tuple.Create("SiteID={site}", "HostName|OperatingSystem", {"~host1|Windows Server 2019", "~host2|Windows Server 2019"})
-            Case 43 : Return Tuple.Create("SiteID={site}", "Title|UserID|View|Modify|Admin", {"~p1|~u1|||Yes", "~p1|~u1|Yes||", "~p1|~u2|||Yes", "~p2|~u1|||Yes", "~p2|~u1|Yes||", "~p2|~u2|||Yes", "~p3|~u1|Yes||", "~p3|~u2|||Yes", "~p3|~u2|Yes||", "~p4|~u1||Yes|", "~p4|~u2|||Yes"})
+            Case 43 : Return Tuple.Create("SiteID={site}", "Title|UserID|View|Modify|Admin|Mobile Access|Expires On Password Change", {"~p1|~u1|||Yes||", "~p1|~u1|Yes|||Yes|", "~p1|~u2|||Yes||", "~p2|~u1|||Yes||", "~p2|~u1|Yes|||Yes|", "~p2|~u2|||Yes||", "~p3|~u1|Yes||||", "~p3|~u2|||Yes||", "~p3|~u2|Yes||||", "~p4|~u1||Yes|||Yes", "~p4|~u2|||Yes||"})
             Case 44 : Return Tuple.Create("SiteID={site}", "FolderName|UserID", {"~hfolder1|~u1", "~hfolder2|~u1", "~hfolder2|~u2"})
             Case 45 : Return Tuple.Create("SiteID={site}", "FolderName|DocumentName|FileSize", {"~folder1|~doc1|2 KB", "~folder2|~doc2|2 KB"})
             Case 46 : Return Tuple.Create("SiteID={site}", "PasswordList|DocumentName", {"~list1|~doc1", "~list2|~doc2"})

@@ -51,6 +51,7 @@ Public Module Database
         Dim first = stmt.Split(" "c, "("c)(0).ToUpperInvariant()
         If ColumnTypes.Count = 0 Then LoadColumnTypes(conn)
         Dim targets = ParamTargets(stmt)
+        Dim later = TSqlRewriter.LaterSelects(stmt)
         Using cmd As New SQLiteCommand(stmt, conn)
             For Each p In params
                 If Regex.IsMatch(stmt, Regex.Escape(p.Key) & "(?![\w@#$])") Then cmd.Parameters.AddWithValue(p.Key, ToSqlite(Coerce(p.Value, If(targets.ContainsKey(p.Key), targets(p.Key), Nothing))))
@@ -71,8 +72,10 @@ Public Module Database
                 While r.Read()
                     Dim row(r.FieldCount - 1) As Object
                     For i = 0 To r.FieldCount - 1
+                        Dim a = r.GetFieldAffinity(i)
                         Try
-                            row(i) = r.GetValue(i)
+                            ' In a UNION, values go as stored, not converted to the first SELECT's column type.
+                            row(i) = If(later.Count = 0 OrElse a = TypeAffinity.Null OrElse a = TypeAffinity.Blob, r.GetValue(i), If(a = TypeAffinity.Text, r.GetString(i), If(a = TypeAffinity.Int64, CObj(r.GetInt64(i)), r.GetDouble(i))))
                         Catch
                             row(i) = r.GetString(i)
                         End Try
@@ -81,12 +84,25 @@ Public Module Database
                 End While
                 res.Count = res.Rows.Count
             End Using
+            ' A UNION's column takes the type of highest precedence among its SELECTs' columns.
+            For Each arm In later
+                cmd.CommandText = arm
+                Using r = cmd.ExecuteReader(Data.CommandBehavior.SchemaOnly)
+                    For i = 0 To res.Columns.Count - 1
+                        Dim t = Declared(r.GetDataTypeName(i), i)
+                        If Array.IndexOf(Precedence, t) > Array.IndexOf(Precedence, res.Columns(i).Type) Then res.Columns(i).Type = t : res.Columns(i).Scale = DeclaredScale(r.GetDataTypeName(i))
+                    Next
+                End Using
+            Next
         End Using
         For i = 0 To res.Columns.Count - 1
             If res.Columns(i).Type Is Nothing Then FromValues(res, i)
         Next
         Return res
     End Function
+
+    ' SQL Server's data type precedence, lowest first.
+    ReadOnly Precedence As String() = {"varbinary", "nvarchar", "guid", "bit", "tinyint", "smallint", "int", "bigint", "decimal", "float", "datetime"}
 
     ' Declared types by "table.column" and by "column" (empty when tables differ), from the file.
     ReadOnly ColumnTypes As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)

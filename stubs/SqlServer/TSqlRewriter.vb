@@ -292,6 +292,25 @@ Public Module TSqlRewriter
         toks.Insert(j, New Tok("w"c, " LIMIT " & n & " "))
     End Sub
 
+    ' The SELECTs after the first of a UNION, EXCEPT or INTERSECT in a SELECT statement, the last
+    ' without the ORDER BY and LIMIT that belong to the whole.
+    Public Function LaterSelects(stmt As String) As List(Of String)
+        Dim arms As New List(Of String), depth = 0
+        Dim toks = Tokenize(stmt)
+        If toks.Count = 0 OrElse Not toks(0).Is_("SELECT") Then Return arms
+        For Each t In toks
+            If t.Kind = "o"c AndAlso t.Text = "(" Then depth += 1
+            If t.Kind = "o"c AndAlso t.Text = ")" Then depth -= 1
+            If depth = 0 AndAlso (t.Is_("ORDER") OrElse t.Is_("LIMIT")) Then Exit For
+            If depth = 0 AndAlso (t.Is_("UNION") OrElse t.Is_("EXCEPT") OrElse t.Is_("INTERSECT")) Then
+                arms.Add("")
+            ElseIf arms.Count > 0 AndAlso Not (t.Is_("ALL") AndAlso arms.Last().Trim() = "") Then
+                arms(arms.Count - 1) &= t.Text
+            End If
+        Next
+        Return arms
+    End Function
+
     Function IsStringExpr(toks As List(Of Tok), first As Integer, last As Integer) As Boolean
         ' tokens first..last form one operand
         If first = last Then Return toks(first).Kind = "s"c
