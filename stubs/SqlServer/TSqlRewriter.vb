@@ -270,7 +270,8 @@ Public Module TSqlRewriter
         Next
     End Sub
 
-    ' SELECT TOP n ... becomes SELECT ... LIMIT n, the LIMIT at the end of that SELECT.
+    ' SELECT TOP n ... becomes SELECT ... LIMIT n, the LIMIT at the end of that SELECT; a SELECT of a
+    ' UNION, EXCEPT or INTERSECT goes into a subquery, as a LIMIT there would limit them all.
     Sub Top(toks As List(Of Tok), i As Integer)
         Dim a = Sig(toks, i, 1), last = a, n As String
         If toks(a).Text = "(" Then
@@ -280,6 +281,10 @@ Public Module TSqlRewriter
             n = toks(a).Text
         End If
         toks.RemoveRange(i, last - i + 1)
+        Dim s = Sig(toks, i, -1)
+        If toks(s).Is_("DISTINCT") Then s = Sig(toks, s, -1)
+        Dim b = Sig(toks, s, -1)
+        Dim inSet = b >= 0 AndAlso (toks(b).Is_("UNION") OrElse toks(b).Is_("ALL") OrElse toks(b).Is_("EXCEPT") OrElse toks(b).Is_("INTERSECT"))
         Dim depth = 0, j = i
         While j < toks.Count
             If toks(j).Kind = "o"c AndAlso toks(j).Text = "(" Then depth += 1
@@ -287,9 +292,14 @@ Public Module TSqlRewriter
                 depth -= 1
                 If depth < 0 Then Exit While
             End If
+            If depth = 0 AndAlso (toks(j).Is_("UNION") OrElse toks(j).Is_("EXCEPT") OrElse toks(j).Is_("INTERSECT") OrElse (inSet AndAlso toks(j).Is_("ORDER"))) Then
+                inSet = True
+                Exit While
+            End If
             j += 1
         End While
-        toks.Insert(j, New Tok("w"c, " LIMIT " & n & " "))
+        toks.Insert(j, New Tok("w"c, " LIMIT " & n & If(inSet, ") ", " ")))
+        If inSet Then toks.Insert(s, New Tok("w"c, "SELECT * FROM ("))
     End Sub
 
     ' The SELECTs after the first of a UNION, EXCEPT or INTERSECT in a SELECT statement, the last
