@@ -370,6 +370,12 @@ Public Class PasswordListsTests
         Assert.False(CBool(copyRow("AllowExport")))
         Assert.Equal(site, CInt(copyRow("SiteID")))
 
+        ' No list to copy from: none is added, and the tree path update of the id left at 0, its own
+        ' child in the tree, ends at SQL Server's recursion limit; the next call still answers.
+        Dim noSource = Post("""PasswordList"":""" & Unique("NoSource") & """,""Description"":""c"",""CopySettingsFromPasswordListID"":""987654""")
+        Assert.Equal(Net.HttpStatusCode.InternalServerError, noSource.StatusCode)
+        Api.Exec("DELETE FROM [TreeViewState] WHERE PasswordListID = 0")
+
         ' The parent folder's site wins over the SiteID asked for.
         Dim folder = AddFolder(Unique("SiteFolder"), False, otherSite)
         Dim nested = CreateList(Unique("Nested"), ",""NestUnderFolderID"":""" & folder & """,""SiteID"":""" & site & """")

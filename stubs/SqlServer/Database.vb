@@ -233,7 +233,7 @@ Public Module Database
     ' Functions that T-SQL has and SQLite lacks, under the names TSqlRewriter gives them.
     Public Sub RegisterFunctions()
         For Each f In {"DATEADD:3", "DATEDIFF:3", "CONVERT:-1", "MONTH:1", "YEAR:1", "DAY:1",
-                       "CHARINDEX:-1", "TSQL_LEN:1", "TSQL_LEFT:2", "TSQL_RIGHT:2", "NEWID:0"}
+                       "CHARINDEX:-1", "TSQL_LEN:1", "TSQL_LEFT:2", "TSQL_RIGHT:2", "NEWID:0", "TSQL_LEVEL:1"}
             Dim parts = f.Split(":"c)
             SQLiteFunction.RegisterFunction(parts(0), CInt(parts(1)), FunctionType.Scalar, Nothing, New SQLiteInvokeDelegate(Function(unused, args) Invoke(parts(0), args)), Nothing)
         Next
@@ -243,6 +243,7 @@ Public Module Database
         Dim isNull = args.Any(Function(a) a Is Nothing OrElse a Is DBNull.Value)
         Select Case name.ToUpperInvariant()
             Case "NEWID" : Return Guid.NewGuid().ToString().ToUpperInvariant()
+            Case "TSQL_LEVEL" : Return If(CLng(args(0)) > 100, CObj(New Exception("The statement terminated. The maximum recursion 100 has been exhausted before statement completion.")), args(0))
             Case "DATEADD"
                 If isNull Then Return DBNull.Value
                 Dim d = ToDate(args(2)), n = CLng(Math.Truncate(CDbl(args(1))))

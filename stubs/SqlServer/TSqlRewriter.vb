@@ -50,6 +50,7 @@ Public Module TSqlRewriter
         For Each stmt In Split(Tokenize(sql))
             If stmt.Count = 0 OrElse Dropped.Contains(stmt(0).Text) Then Continue For
             RewriteTokens(stmt)
+            If stmt(0).Is_("WITH") Then LimitRecursion(stmt)
             If stmt(0).Is_("CREATE") AndAlso stmt.Count > 2 AndAlso Sig(stmt, 0, 1) >= 0 AndAlso stmt(Sig(stmt, 0, 1)).Is_("TABLE") Then CreateTable(stmt)
             Dim sb As New Text.StringBuilder
             For Each t In stmt
@@ -300,6 +301,34 @@ Public Module TSqlRewriter
         End While
         toks.Insert(j, New Tok("w"c, " LIMIT " & n & If(inSet, ") ", " ")))
         If inSet Then toks.Insert(s, New Tok("w"c, "SELECT * FROM ("))
+    End Sub
+
+    ' A recursive CTE stops after 100 levels with the message of SQL Server's error 530, as by its
+    ' MAXRECURSION default (OPTION goes): each row carries its level in one more column, which
+    ' TSQL_LEVEL checks.
+    Sub LimitRecursion(toks As List(Of Tok))
+        Dim k = 0
+        While k >= 0 AndAlso k < toks.Count AndAlso (toks(k).Is_("WITH") OrElse toks(k).Text = ",")
+            Dim name = Sig(toks, k, 1), cols = Sig(toks, name, 1)
+            Dim open = Sig(toks, If(toks(cols).Text = "(", Sig(toks, Match(toks, cols), 1), cols), 1), close = Match(toks, open)
+            Dim depth = 0, union = -1, ref = -1, froms As New List(Of Integer)
+            For m = open + 1 To close - 1
+                If toks(m).Kind = "o"c AndAlso toks(m).Text = "(" Then depth += 1
+                If toks(m).Kind = "o"c AndAlso toks(m).Text = ")" Then depth -= 1
+                If depth = 0 AndAlso toks(m).Is_("FROM") Then froms.Add(m)
+                If depth = 0 AndAlso toks(m).Is_("UNION") Then union = m
+                If union >= 0 AndAlso ref < 0 AndAlso toks(m).Text.Trim("["c, "]"c).Equals(toks(name).Text.Trim("["c, "]"c), StringComparison.OrdinalIgnoreCase) Then ref = m
+            Next
+            k = Sig(toks, close, 1)
+            Dim count = toks.Count
+            If ref >= 0 Then
+                Dim a = Sig(toks, ref, 1)
+                toks.Insert(froms.First(Function(f) f > union), New Tok("w"c, ", TSQL_LEVEL(" & If(toks(a).Is_("AS"), toks(Sig(toks, a, 1)).Text, toks(ref).Text) & ".tsql_level + 1) AS tsql_level "))
+                toks.Insert(Math.Min(froms(0), union), New Tok("w"c, ", 0 AS tsql_level "))
+                If toks(cols).Text = "(" Then toks.Insert(Match(toks, cols), New Tok("w"c, ", tsql_level"))
+            End If
+            k += toks.Count - count
+        End While
     End Sub
 
     ' The SELECTs after the first of a UNION, EXCEPT or INTERSECT in a SELECT statement, the last
