@@ -42,7 +42,6 @@ Public Class AddressBookTests
 
     <Fact>
     Public Sub AddressBook_AddReadUpdateDelete()
-        Init()
         Dim old = SetSetting("SelfDestructAPIKey", Crypto.AES_Encrypt(BookKey))
         Try
             Dim t = Tag()
@@ -84,7 +83,6 @@ Public Class AddressBookTests
 
     <Fact>
     Public Sub AddressBook_KeyRules()
-        Init()
         Dim old = SetSetting("SelfDestructAPIKey", Crypto.AES_Encrypt(BookKey))
         Dim oldQS As Object = Nothing
         Try
@@ -117,7 +115,6 @@ Public Class AddressBookTests
 
     <Fact>
     Public Sub AddressBook_RequiredFieldsRefused()
-        Init()
         Dim old = SetSetting("SelfDestructAPIKey", Crypto.AES_Encrypt(BookKey))
         Try
             Dim count = CInt(Exec("SELECT COUNT(*) FROM [AddressBook]"))
@@ -142,7 +139,6 @@ Public Class AddressBookTests
 
     <Fact>
     Public Sub AddressBook_OnlyGlobalEntriesAreReachable()
-        Init()
         Dim old = SetSetting("SelfDestructAPIKey", Crypto.AES_Encrypt(BookKey))
         Try
             Dim t = Tag()
@@ -331,7 +327,6 @@ Public Class AddressBookTests
     Private Const SelfDestructKeyHex As String = "00112233445566778899aabbccddeeff00112233445566778899aabbccddeeff"
 
     Private Shared Sub WithSelfDestructSettings(body As Action)
-        Init()
         Dim columns = {"SelfDestructAPIKey", "SelfDestructURL", "MailServer", "MailServerPort", "SelfDestructEncryptionKey"}
         Dim values = {CObj(Crypto.AES_Encrypt(BookKey)), "http://127.0.0.1:" & SitePort, "127.0.0.1", CInt(SmtpPort), Crypto.AES_Encrypt(SelfDestructKeyHex)}
         Dim olds As New List(Of Object)

@@ -7,8 +7,9 @@ Imports System.Text
 
 ''' <summary>
 ''' Reaches the program that tests/run.sh started: HTTP calls to its API, and SQL through the SQL
-''' Server stand-in on the program's own connection string. The first use joins the encryption keys
-''' as the program does at start and gives SystemSettings a system-wide API key.
+''' Server stand-in on the program's own connection string. Init joins the encryption keys as the
+''' program does at start and gives SystemSettings a system-wide API key; JoinKeys calls it before
+''' each test, and a constructor, which runs before that, calls it itself.
 ''' </summary>
 Public Module Api
     Public ReadOnly BaseUrl As String = If(Environment.GetEnvironmentVariable("PASSWORDSTATE_URL"), "http://127.0.0.1:8080/")
@@ -39,7 +40,6 @@ Public Module Api
     End Class
 
     Public Function Send(method As String, url As String, Optional json As String = Nothing, Optional headers As Dictionary(Of String, String) = Nothing) As HttpResponseMessage
-        Init()
         Dim request As New HttpRequestMessage(New HttpMethod(method), url)
         If json IsNot Nothing Then request.Content = New StringContent(json, Encoding.UTF8, "application/json")
         If headers IsNot Nothing Then

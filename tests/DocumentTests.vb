@@ -11,7 +11,6 @@ Public Class DocumentTests
 
     ''' <summary>A password list (or folder) written through the stand-in, with its own API key when one is given.</summary>
     Private Shared Function NewList(folder As Boolean, Optional listKey As String = Nothing) As Integer
-        Init()
         Dim id = CInt(Exec("INSERT INTO [PasswordLists] (PasswordList, Folder) VALUES (@n, @f); SELECT SCOPE_IDENTITY()", "@n", Unique(If(folder, "Docs folder", "Docs list")), "@f", folder))
         If listKey IsNot Nothing Then Exec("UPDATE [PasswordLists] SET APIKey = @k, AuthorisedAPICalls = @c WHERE PasswordListID = @id", "@k", Passwordstate.Crypto.AES_Encrypt(id & "¿" & listKey), "@c", Passwordstate.Crypto.AES_Encrypt(id & "¿True:True:True:True:False:False"), "@id", id)
         Return id
@@ -22,7 +21,6 @@ Public Class DocumentTests
     End Function
 
     Private Shared Function Upload(route As String, id As Integer, name As String, description As String, content As Byte(), Optional headers As Dictionary(Of String, String) = Nothing) As HttpResponseMessage
-        Init()
         Using client As New HttpClient() With {.BaseAddress = New Uri(BaseUrl)}
             Dim request As New HttpRequestMessage(HttpMethod.Post, String.Format("api/document/{0}/{1}?DocumentName={2}&DocumentDescription={3}", route, id, Uri.EscapeDataString(name), Uri.EscapeDataString(description)))
             request.Content = New ByteArrayContent(content)

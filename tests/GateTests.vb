@@ -21,7 +21,6 @@ Public Class GateTests
     End Function
 
     Private Shared Function HttpsGet(url As String, Optional headers As Dictionary(Of String, String) = Nothing) As HttpResponseMessage
-        Api.Init()
         Dim request As New HttpRequestMessage(HttpMethod.Get, url)
         If headers IsNot Nothing Then
             For Each h In headers

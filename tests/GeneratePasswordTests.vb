@@ -11,7 +11,6 @@ Public Class GeneratePasswordTests
 
     ''' <summary>Sets the system-wide Password Generator API key for the body, then puts the old one back.</summary>
     Private Shared Sub WithGeneratorKey(body As Action(Of Dictionary(Of String, String)))
-        Api.Init()
         Dim oldKey = Api.Exec("SELECT PasswordGeneratorAPIKey FROM [SystemSettings]")
         Dim key = "gen" & Guid.NewGuid().ToString("N")
         Api.Exec("UPDATE [SystemSettings] SET PasswordGeneratorAPIKey = @k", "@k", Passwordstate.Crypto.AES_Encrypt(key))

@@ -18,7 +18,6 @@ Public Class HostsTests
 
     ''' <summary>Runs a test with the system-wide Hosts API key set, then puts the old value back.</summary>
     Private Shared Sub WithHostsKey(test As Action)
-        Api.Init()
         Dim old = Api.Exec("SELECT HostsAPIKey FROM [SystemSettings]")
         Api.Exec("UPDATE [SystemSettings] SET HostsAPIKey = @k", "@k", Passwordstate.Crypto.AES_Encrypt(HostsKey))
         Try
@@ -242,7 +241,6 @@ Public Class HostsTests
 
     ''' <summary>A password list with its own API key, made through the stand-in as the program stores it.</summary>
     Private Shared Function AddList(name As String, treePath As String, key As String, Optional privateList As Boolean = False) As Integer
-        Api.Init()
         Dim id = CInt(Api.Exec("INSERT INTO [PasswordLists] (PasswordList, Description, TreePath, ImageFileName, PrivatePasswordList) VALUES (@n, @d, @t, 'list.png', @p); SELECT SCOPE_IDENTITY()",
                                "@n", name, "@d", "about " & name, "@t", treePath, "@p", privateList))
         Api.Exec("UPDATE [PasswordLists] SET APIKey = @k, AuthorisedAPICalls = @c WHERE PasswordListID = @id", "@k", Passwordstate.Crypto.AES_Encrypt(id & "¿" & key),
@@ -330,7 +328,6 @@ Public Class HostsTests
 
     <Fact>
     Public Sub RemoteSessionLauncher_HandsOutParametersOnce()
-        Api.Init()
         Dim u = Unique()
         Dim sessions = {"sess1" & u, "sess2" & u}
         For Each id In sessions
@@ -351,7 +348,6 @@ Public Class HostsTests
 
     ''' <summary>A user with a remote session API key, and a password whose list has a Private Key generic field.</summary>
     Private Shared Function AddKeyedPassword(u As String, userID As String, apiKey As String, field As Integer, encrypted As Boolean, privateKey As String) As Integer
-        Api.Init()
         If CInt(Api.Exec("SELECT COUNT(*) FROM [UserAccounts] WHERE UserID = @u", "@u", userID)) = 0 Then
             Api.Exec("INSERT INTO [UserAccounts] (UserID, RemoteSessionAPIKey) VALUES (@u, @k)", "@u", userID, "@k", Passwordstate.Crypto.AES_Encrypt(userID & "¿" & apiKey))
         End If
@@ -419,7 +415,6 @@ Public Class HostsTests
 
     <Fact>
     Public Sub RemoteSessionWebProxy_DecryptsWithinWindowAndEndsRecordings()
-        Api.Init()
         Dim u = Unique()
         Dim now = DateTime.Now
         Assert.Equal("host=a" & u, Proxy("api/rslwebproxy/" & Stamp(now.ToString("yyyy-MM-dd HH:mm:ss")) & "?p2=" & Stamp("host=a" & u)))

@@ -17,7 +17,6 @@ Public Class PasswordsTests
     End Class
 
     Private Shared Function MakeList(Optional settings As String = "", Optional apiCalls As String = "True:True:True:True:False:False") As TestList
-        Api.Init()
         Dim list As New TestList With {.Name = "PW list " & Guid.NewGuid().ToString("N").Substring(0, 8), .Key = Guid.NewGuid().ToString("N")}
         list.ID = CInt(Api.Exec("INSERT INTO [PasswordLists] (PasswordList, Description, TreePath) VALUES (@n, @d, @t); SELECT SCOPE_IDENTITY()",
                                 "@n", list.Name, "@d", "made by PasswordsTests", "@t", "\" & list.Name))

@@ -9,7 +9,6 @@ Public Class PortalTests
     ' The portal key is read at start (Common.QuerySystemSettings), so the program restarts once.
     Private Shared Sub SetPortalKey()
         If KeySet Then Return
-        Api.Init()
         Api.Exec("UPDATE [PR_SystemSettings] SET APIKey = @k", "@k", Passwordstate.Crypto.AES_Encrypt(PortalKey))
         Api.Restart()
         KeySet = True

@@ -17,7 +17,6 @@ Public Class RemoteAgentResetsTests
 
     ''' <summary>A site location with a new in-transit key (stored as the program stores it) and no IP ranges.</summary>
     Private Shared Function NewSite(name As String, ByRef key As Byte()) As Integer
-        Api.Init()
         key = New Byte(31) {}
         System.Security.Cryptography.RandomNumberGenerator.Create().GetBytes(key)
         Return CInt(Api.Exec("INSERT INTO [SiteLocations] (SiteLocation, InTransitKey) VALUES (@n, @k); SELECT SCOPE_IDENTITY()",

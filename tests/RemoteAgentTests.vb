@@ -18,7 +18,6 @@ Public Class RemoteAgentTests
         Public Key(31) As Byte
 
         Public Sub New(Optional allowedIPRanges As String = "")
-            Api.Init()
             Using rng As New System.Security.Cryptography.RNGCryptoServiceProvider()
                 rng.GetBytes(Key)
             End Using

@@ -51,7 +51,6 @@ Public Class SecurityGroupTests
     ''' the AD sync flag that each added group sets.
     ''' </summary>
     Private Shared Sub WithGroupsKey(test As Action)
-        Api.Init()
         Dim old = Api.Query("SELECT SecurityGroupsAPIKey, OutOfBandADSync FROM [SystemSettings]").Rows(0)
         Api.Exec("UPDATE [SystemSettings] SET SecurityGroupsAPIKey = @k", "@k", Passwordstate.Crypto.AES_Encrypt(GroupsKey))
         Try
