@@ -72,10 +72,10 @@ Public Module Database
                 While r.Read()
                     Dim row(r.FieldCount - 1) As Object
                     For i = 0 To r.FieldCount - 1
-                        Dim a = r.GetFieldAffinity(i)
+                        ' In a UNION, values go as stored, not converted to the first SELECT's column type.
+                        Dim a = If(later.Count = 0, TypeAffinity.Null, r.GetFieldAffinity(i))
                         Try
-                            ' In a UNION, values go as stored, not converted to the first SELECT's column type.
-                            row(i) = If(later.Count = 0 OrElse a = TypeAffinity.Null OrElse a = TypeAffinity.Blob, r.GetValue(i), If(a = TypeAffinity.Text, r.GetString(i), If(a = TypeAffinity.Int64, CObj(r.GetInt64(i)), r.GetDouble(i))))
+                            row(i) = If(a = TypeAffinity.Null OrElse a = TypeAffinity.Blob, r.GetValue(i), If(a = TypeAffinity.Text, r.GetString(i), If(a = TypeAffinity.Int64, CObj(r.GetInt64(i)), r.GetDouble(i))))
                         Catch
                             row(i) = r.GetString(i)
                         End Try
