@@ -222,7 +222,7 @@ Public Class AddressBookController
             If MyAddressBook.Surname <> "" Then
                 cmd.Parameters.AddWithValue("Surname", Crypto.AES_Encrypt(MyAddressBook.Surname))
             Else
-                cmd.Parameters.AddWithValue("Surname", Nothing)
+                cmd.Parameters.AddWithValue("Surname", DBNull.Value)
             End If
 
             cmd.Parameters.AddWithValue("EmailAddress", Crypto.AES_Encrypt(MyAddressBook.EmailAddress))
@@ -230,61 +230,61 @@ Public Class AddressBookController
             If MyAddressBook.Company <> "" Then
                 cmd.Parameters.AddWithValue("Company", Crypto.AES_Encrypt(MyAddressBook.Company))
             Else
-                cmd.Parameters.AddWithValue("Company", Nothing)
+                cmd.Parameters.AddWithValue("Company", DBNull.Value)
             End If
 
             If MyAddressBook.BusinessPhone <> "" Then
                 cmd.Parameters.AddWithValue("BusinessPhone", Crypto.AES_Encrypt(MyAddressBook.BusinessPhone))
             Else
-                cmd.Parameters.AddWithValue("BusinessPhone", Nothing)
+                cmd.Parameters.AddWithValue("BusinessPhone", DBNull.Value)
             End If
 
             If MyAddressBook.PersonalPhone <> "" Then
                 cmd.Parameters.AddWithValue("PersonalPhone", Crypto.AES_Encrypt(MyAddressBook.PersonalPhone))
             Else
-                cmd.Parameters.AddWithValue("PersonalPhone", Nothing)
+                cmd.Parameters.AddWithValue("PersonalPhone", DBNull.Value)
             End If
 
             If MyAddressBook.Street <> "" Then
                 cmd.Parameters.AddWithValue("Street", Crypto.AES_Encrypt(MyAddressBook.Street))
             Else
-                cmd.Parameters.AddWithValue("Street", Nothing)
+                cmd.Parameters.AddWithValue("Street", DBNull.Value)
             End If
 
             If MyAddressBook.City <> "" Then
                 cmd.Parameters.AddWithValue("City", Crypto.AES_Encrypt(MyAddressBook.City))
             Else
-                cmd.Parameters.AddWithValue("City", Nothing)
+                cmd.Parameters.AddWithValue("City", DBNull.Value)
             End If
 
             If MyAddressBook.State <> "" Then
                 cmd.Parameters.AddWithValue("State", Crypto.AES_Encrypt(MyAddressBook.State))
             Else
-                cmd.Parameters.AddWithValue("State", Nothing)
+                cmd.Parameters.AddWithValue("State", DBNull.Value)
             End If
 
             If MyAddressBook.Zipcode <> "" Then
                 cmd.Parameters.AddWithValue("Zipcode", Crypto.AES_Encrypt(MyAddressBook.Zipcode))
             Else
-                cmd.Parameters.AddWithValue("Zipcode", Nothing)
+                cmd.Parameters.AddWithValue("Zipcode", DBNull.Value)
             End If
 
             If MyAddressBook.Country <> "" Then
                 cmd.Parameters.AddWithValue("Country", Crypto.AES_Encrypt(MyAddressBook.Country))
             Else
-                cmd.Parameters.AddWithValue("Country", Nothing)
+                cmd.Parameters.AddWithValue("Country", DBNull.Value)
             End If
 
             If MyAddressBook.Notes <> "" Then
                 cmd.Parameters.AddWithValue("Notes", Crypto.AES_Encrypt(MyAddressBook.Notes))
             Else
-                cmd.Parameters.AddWithValue("Notes", Nothing)
+                cmd.Parameters.AddWithValue("Notes", DBNull.Value)
             End If
 
             If MyAddressBook.Passphrase <> "" Then
                 cmd.Parameters.AddWithValue("Passphrase", Crypto.AES_Encrypt(MyAddressBook.Passphrase))
             Else
-                cmd.Parameters.AddWithValue("Passphrase", Nothing)
+                cmd.Parameters.AddWithValue("Passphrase", DBNull.Value)
             End If
 
             ' New entries are always marked global. Every query in this class that searches,
@@ -294,13 +294,16 @@ Public Class AddressBookController
             cmd.Parameters.AddWithValue("UserID", "")
 
             ' Want to get back the recently inserted identity value
-            con.Open()
-            ' The identity is held in an Integer, so a value above 2,147,483,647 raises an
-            ' OverflowException on this conversion.
-            NewAddressBookID = CLng(cmd.ExecuteScalar())
-            con.Close()
-            cmd.Dispose()
-            con.Dispose()
+            Try
+                con.Open()
+                ' The identity is held in an Integer, so a value above 2,147,483,647 raises an
+                ' OverflowException on this conversion.
+                NewAddressBookID = CLng(cmd.ExecuteScalar())
+            Finally
+                con.Close()
+                cmd.Dispose()
+                con.Dispose()
+            End Try
 
             ' And want to query the recently inserted Address Book entry from the database and return back to the caller for verification purposes
             Dim mySavedAddressBookEntry As New List(Of AddressBook)
