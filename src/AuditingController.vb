@@ -47,12 +47,14 @@ Public Class AuditingController
     End If
     thisCommand.Parameters.AddWithValue("HostID", thisHostID)
 
-    thisConnection.Open()
-    thisCommand.ExecuteNonQuery()
-    thisConnection.Close()
-
-    thisCommand.Dispose()
-    thisConnection.Dispose()
+    Try
+      thisConnection.Open()
+      thisCommand.ExecuteNonQuery()
+      thisConnection.Close()
+    Finally
+      thisCommand.Dispose()
+      thisConnection.Dispose()
+    End Try
 
     Return Request.CreateResponse(Of AuditingPost)(HttpStatusCode.Created, AuditRecord)
   End Function
