@@ -44,8 +44,7 @@ Partial Public Class Common
         End If
 
 
-        ' Handle single quotes in the search criteria (search for >3 days may pass the search criteria in with a "''", such as in:  ExpiryDateLessThanOrEqual%253D''3%2520days%2522%2522
-        SearchCriteria = SearchCriteria.Replace("'", "''")
+        ' Single quotes in the search criteria are kept as they are, because every value is bound as a parameter below
 
         ' Eight entries match index 7, the highest index read below. Each row replaces these
         ' arrays before they are read.
@@ -91,7 +90,10 @@ Partial Public Class Common
                 strSQL += "OR (Passwords.GenericField6 = @SearchCriteria) OR (Passwords.GenericField7 = @SearchCriteria) OR (Passwords.GenericField8 = @SearchCriteria) OR (Passwords.GenericField9 = @SearchCriteria) "
                 strSQL += "OR (Passwords.GenericField10 = @SearchCriteria) OR (Passwords.Notes = @SearchCriteria) OR (Passwords.URL = @SearchCriteria) OR (PasswordLists.TreePath = @SearchCriteria) OR (AccountTypes.AccountType = @SearchCriteria) OR (ADDomains.ADDomainNetBIOS = @SearchCriteria) OR (Hosts.HostName = @SearchCriteria)) "
             Else
-                strSQL &= "AND (" & BuildSearchPhrase(SearchCriteria) & ") "
+                Dim SearchPhrase As String = BuildSearchPhrase(SearchCriteria)
+                If SearchPhrase <> "" Then
+                    strSQL &= "AND (" & SearchPhrase & ") "
+                End If
             End If
             If SiteID <> "" Then
                 strSQL &= " AND (PasswordLists.SiteID = @SiteID) "
