@@ -113,12 +113,12 @@ Partial Public Class Common
                 End If
             End If
             ' AccountType is resolved to an ID when parameters are added, and both forms compare
-            ' against the same column and parameter name.
+            ' against the same column, each with its own parameter name.
             If Not IsNothing(SearchCriteria.AccountTypeID) Then
                 WhereClauseStatement += "(Passwords.AccountTypeID = @AccountTypeID) " & Criteria & " "
             End If
             If Not IsNothing(SearchCriteria.AccountType) Then
-                WhereClauseStatement += "(Passwords.AccountTypeID = @AccountTypeID) " & Criteria & " "
+                WhereClauseStatement += "(Passwords.AccountTypeID = @AccountTypeIDByName) " & Criteria & " "
             End If
             If Not IsNothing(SearchCriteria.GenericField1) Then
                 If Left(SearchCriteria.GenericField1, 1) = """" And Right(SearchCriteria.GenericField1, 1) = """" Then
@@ -338,7 +338,7 @@ Partial Public Class Common
             If Not IsNothing(SearchCriteria.AccountType) Then
                 Dim AccountTypeID As String = ""
                 AccountTypeID = QueryAccountTypeID(SearchCriteria.AccountType)
-                cmd.Parameters.AddWithValue("@AccountTypeID", AccountTypeID)
+                cmd.Parameters.AddWithValue("@AccountTypeIDByName", AccountTypeID)
             End If
             If Not IsNothing(SearchCriteria.GenericField1) Then
                 If Left(SearchCriteria.GenericField1, 1) = """" And Right(SearchCriteria.GenericField1, 1) = """" Then
@@ -719,7 +719,6 @@ Partial Public Class Common
                             SearchPasswordsResults.PasswordListID = rdr("PasswordListID").ToString
 
                             Dim PasswordList = rdr("PasswordList").ToString
-                            PasswordListID = rdr("PasswordListID").ToString
 
                             Dim AddTorRecordSet As Boolean = False
 
