@@ -76,8 +76,8 @@ Partial Public Class Common
 
             Dim ScheduleArr() As String = MyPassword.HeartbeatSchedule.Split(":")
             ' Split(":") must yield hour and minute parts, or indexing ScheduleArr(1) throws. For
-            ' example, "2:30" with CurrentTime at 10:00 gives 12:30.
-            Dim HeartbeatTime As DateTime = CurrentTime.AddHours(ScheduleArr(0)).AddMinutes(ScheduleArr(1))
+            ' example, "2:30" gives 02:30 on the date of CurrentTime.
+            Dim HeartbeatTime As DateTime = CurrentTime.Date.AddHours(ScheduleArr(0)).AddMinutes(ScheduleArr(1))
             NextAgentScheduleDate = HeartbeatTime
 
             ' A time that has already passed is moved to the same time on the next day.
@@ -123,6 +123,8 @@ Partial Public Class Common
 
         If Not IsNothing(MyPassword.ValidatewithPrivAccount) Then
             sql = sql & " ValidatewithPrivAccount = @ValidatewithPrivAccount,"
+            ' An omitted flag arrives as False, so only True counts as a change on its own.
+            If MyPassword.ValidatewithPrivAccount Then counter += 1
         End If
 
         ' Removes the trailing comma of the last clause so that WHERE follows a valid SET list.
