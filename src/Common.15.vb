@@ -818,8 +818,10 @@ Partial Public Class Common
 
         If PropertyCount > 0 Then
             ' The password passed to history is prefixed with the PasswordID and "¿", the same
-            ' shape used as encryption input above.
-            AddPasswordHistory(PasswordListID, NewPasswordDetails(0).Title, NewPasswordDetails(0).UserName, NewPasswordDetails(0).Description, NewPasswordDetails(0).GenericField1, NewPasswordDetails(0).GenericField2, NewPasswordDetails(0).GenericField3, NewPasswordDetails(0).GenericField4, NewPasswordDetails(0).GenericField5, NewPasswordDetails(0).GenericField6, NewPasswordDetails(0).GenericField7, NewPasswordDetails(0).GenericField8, NewPasswordDetails(0).GenericField9, NewPasswordDetails(0).GenericField10, NewPasswordDetails(0).AccountTypeID, NewPasswordDetails(0).Notes, NewPasswordDetails(0).URL, NewPasswordDetails(0).PasswordID & "¿" & NewPasswordDetails(0).Password, NewPasswordDetails(0).ExpiryDate, PasswordListFromDB(0).PasswordList, NewPasswordDetails(0).PasswordID, "WebAPI", "Passwordstate", "Web API")
+            ' shape used as encryption input above. It is the written value, or the stored one
+            ' when the password was not changed, whatever ExcludePassword and HashType say.
+            Dim HistoryPassword As String = If(IsNothing(MyPassword.Password), PasswordFromDB(0).Password, MyPassword.Password)
+            AddPasswordHistory(PasswordListID, NewPasswordDetails(0).Title, NewPasswordDetails(0).UserName, NewPasswordDetails(0).Description, NewPasswordDetails(0).GenericField1, NewPasswordDetails(0).GenericField2, NewPasswordDetails(0).GenericField3, NewPasswordDetails(0).GenericField4, NewPasswordDetails(0).GenericField5, NewPasswordDetails(0).GenericField6, NewPasswordDetails(0).GenericField7, NewPasswordDetails(0).GenericField8, NewPasswordDetails(0).GenericField9, NewPasswordDetails(0).GenericField10, NewPasswordDetails(0).AccountTypeID, NewPasswordDetails(0).Notes, NewPasswordDetails(0).URL, NewPasswordDetails(0).PasswordID & "¿" & HistoryPassword, NewPasswordDetails(0).ExpiryDate, PasswordListFromDB(0).PasswordList, NewPasswordDetails(0).PasswordID, "WebAPI", "Passwordstate", "Web API")
         End If
 
         Return NewPasswordDetails
