@@ -437,7 +437,7 @@ Partial Public Class Common
 
         Dim query As String = ""
 
-        Dim PasswordstateConnection As New OleDbConnection("Provider=SQLNCLI11;" + ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+        Using PasswordstateConnection As New OleDbConnection("Provider=SQLNCLI11;" + ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
 
         query = "UPDATE [Passwords] SET LastUpdated = GETDATE() "
         query += "WHERE (PasswordID = ?)"
@@ -451,6 +451,7 @@ Partial Public Class Common
         PasswordstateConnection.Close()
         PasswordstateCommand.Dispose()
         PasswordstateConnection.Dispose()
+        End Using
 
     End Sub
     
