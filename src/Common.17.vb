@@ -80,6 +80,8 @@ Partial Public Class Common
                 If reader.HasRows Then
                     Do While reader.Read()
 
+                        If IsDBNull(reader("UserID")) Then Continue Do
+
                         QueueEmail("Password Access Expired - Password Changed", CStr(reader("UserID")), reader("EmailAddress").ToString, reader("FirstName").ToString, PasswordList, Title, "", "", "", "", "", "", "Passwordstate", "Web API")
 
                         EventDetails = "The Web API (WebAPI) removed " + reader("FirstName").ToString & " " & reader("Surname").ToString & "'s access to the Password called '" & Title & "' (" & PasswordList & ")."
@@ -252,7 +254,7 @@ Partial Public Class Common
     Public Shared Sub DeleteAuditRecordsForPassword(ByVal PasswordID As Integer)
         Dim strSQL As String = ""
 
-        Dim connection As New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+        Using connection As New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
 
         strSQL = "UPDATE [Auditing] SET PasswordID = NULL WHERE PasswordID = ?"
         Dim command As New OleDbCommand(strSQL, connection)
@@ -262,6 +264,7 @@ Partial Public Class Common
         connection.Close()
         command.Dispose()
         connection.Dispose()
+        End Using
     End Sub
     #End Region
 
@@ -410,7 +413,7 @@ Partial Public Class Common
     Public Shared Sub DeleteRecordedSessions(ByVal SiteID As String)
         Dim strSQL As String = ""
 
-        Dim connection As New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+        Using connection As New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
 
         strSQL = "DELETE FROM [SessionRecordings] WHERE (MarkedForDeletion = 1) AND (SiteID = ?)"
         Dim command As New OleDbCommand(strSQL, connection)
@@ -420,6 +423,7 @@ Partial Public Class Common
         connection.Close()
         command.Dispose()
         connection.Dispose()
+        End Using
     End Sub
     #End Region
 
