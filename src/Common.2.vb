@@ -76,12 +76,14 @@ Partial Public Class Common
 
         cmd1.Parameters.AddWithValue("SiteID", SiteID)
 
-        sqlConnection1.Open()
-        cmd1.ExecuteNonQuery()
-        sqlConnection1.Close()
-
-        cmd1.Dispose()
-        sqlConnection1.Dispose()
+        Try
+            sqlConnection1.Open()
+            cmd1.ExecuteNonQuery()
+            sqlConnection1.Close()
+        Finally
+            cmd1.Dispose()
+            sqlConnection1.Dispose()
+        End Try
 
     End Sub
 
@@ -138,12 +140,14 @@ Partial Public Class Common
             cmd1.Parameters.AddWithValue("HostID", HostID)
         End If
 
-        sqlConnection1.Open()
-        cmd1.ExecuteNonQuery()
-        sqlConnection1.Close()
-
-        cmd1.Dispose()
-        sqlConnection1.Dispose()
+        Try
+            sqlConnection1.Open()
+            cmd1.ExecuteNonQuery()
+            sqlConnection1.Close()
+        Finally
+            cmd1.Dispose()
+            sqlConnection1.Dispose()
+        End Try
 
     End Sub
 
