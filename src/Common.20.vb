@@ -393,7 +393,7 @@ Partial Public Class Common
 
         Dim SQLQuery As String = ""
         ' Ready starts True and each failed check clears it. When the settings row or the
-        ' credential row is missing, no check runs and Ready is not cleared by this method.
+        ' credential row is missing, no check runs; a missing credential row still clears Ready.
         Dim Ready As Boolean = True
 
         ' Grab Password List Settings
@@ -466,6 +466,9 @@ Partial Public Class Common
                                 End If
 
                             Loop
+                        Else
+                            Ready = False
+                            Common.ShowHttpResponseMessage(HttpStatusCode.NotFound, String.Format("PasswordID '{0}' Not Found in the database table Passwords.", PasswordID), False)
                         End If
 
                         reader2.Dispose()
