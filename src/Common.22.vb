@@ -117,12 +117,14 @@ Partial Public Class Common
 
 		End If
 
-		PasswordstateADConnection.Open()
-		PasswordstateADCmd.ExecuteNonQuery()
-		PasswordstateADConnection.Close()
-
-		PasswordstateADCmd.Dispose()
-		PasswordstateADConnection.Dispose()
+		Try
+			PasswordstateADConnection.Open()
+			PasswordstateADCmd.ExecuteNonQuery()
+			PasswordstateADConnection.Close()
+		Finally
+			PasswordstateADCmd.Dispose()
+			PasswordstateADConnection.Dispose()
+		End Try
 
 		' Folder grants stop here. They get no folder synchronisation, no e-mails and no audit
 		' record. Only password lists go on to those steps.
@@ -309,12 +311,14 @@ Partial Public Class Common
 
 		End If
 
-		PasswordstateADConnection.Open()
-		PasswordstateADCmd.ExecuteNonQuery()
-		PasswordstateADConnection.Close()
-
-		PasswordstateADCmd.Dispose()
-		PasswordstateADConnection.Dispose()
+		Try
+			PasswordstateADConnection.Open()
+			PasswordstateADCmd.ExecuteNonQuery()
+			PasswordstateADConnection.Close()
+		Finally
+			PasswordstateADCmd.Dispose()
+			PasswordstateADConnection.Dispose()
+		End Try
 
 	End Sub
 
@@ -365,12 +369,14 @@ Partial Public Class Common
 
 		End If
 
-		PasswordstateADConnection.Open()
-		PasswordstateADCmd.ExecuteNonQuery()
-		PasswordstateADConnection.Close()
-
-		PasswordstateADCmd.Dispose()
-		PasswordstateADConnection.Dispose()
+		Try
+			PasswordstateADConnection.Open()
+			PasswordstateADCmd.ExecuteNonQuery()
+			PasswordstateADConnection.Close()
+		Finally
+			PasswordstateADCmd.Dispose()
+			PasswordstateADConnection.Dispose()
+		End Try
 	End Sub
 
 	''' <summary>
