@@ -34,7 +34,7 @@ Partial Public Class Common
         Dim parentListID As Integer = 0
         Dim listPath As String = ""
 
-        Dim PasswordstateConnection As New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+        Using PasswordstateConnection As New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
         PasswordstateConnection.Open()
 
         cteQuery = ";"
@@ -51,9 +51,9 @@ Partial Public Class Common
         cteQuery &= "SELECT DISTINCT PasswordListID, ParentListID, PasswordList FROM [cteTreeViewState]OPTION (MAXRECURSION 0);"
 
         Dim PasswordListPathList As New List(Of PasswordListPath)
-        Dim command As OleDbCommand = New OleDbCommand(cteQuery, PasswordstateConnection)
+        Using command As OleDbCommand = New OleDbCommand(cteQuery, PasswordstateConnection)
         command.Parameters.AddWithValue("@PasswordListID", PasswordListID)
-        Dim reader As OleDbDataReader = command.ExecuteReader()
+        Using reader As OleDbDataReader = command.ExecuteReader()
 
         If reader.HasRows Then
             While reader.Read
@@ -101,6 +101,9 @@ Partial Public Class Common
         reader.Dispose()
         command.Dispose()
         PasswordstateConnection.Dispose()
+        End Using
+        End Using
+        End Using
 
         QueryPasswordListPath = listPath
 
@@ -294,7 +297,7 @@ Partial Public Class Common
     Public Shared Sub UpdateFolderSyncPermissions(ByVal Permissions As String, ByVal UserID As Object, ByVal SecurityGroupID As Object, ByVal PasswordListID As Integer, ByVal MobileAccess As Boolean)
         Dim sqlQuery As String = ""
 
-        Dim PasswordstateConnection As New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+        Using PasswordstateConnection As New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
         ' OleDb binds "?" markers by position, not by name. The parameters below must be added in
         ' exactly this order: the six SET values, then PasswordListID, then the key column chosen
         ' in the WHERE clause.
@@ -306,10 +309,10 @@ Partial Public Class Common
         Else
             sqlQuery &= "WHERE (PasswordListID = ?) AND (UserID = ?)"
         End If
-        Dim command As OleDbCommand = New OleDbCommand(sqlQuery, PasswordstateConnection)
+        Using command As OleDbCommand = New OleDbCommand(sqlQuery, PasswordstateConnection)
         command.Parameters.AddWithValue("Permissions", Permissions)
         command.Parameters.AddWithValue("MobileAccess", MobileAccess)
-        command.Parameters.AddWithValue("UserID", LCase(UserID))
+        command.Parameters.AddWithValue("UserID", If(IsDBNull(UserID), UserID, LCase(UserID)))
         command.Parameters.AddWithValue("SecurityGroupID", SecurityGroupID)
         command.Parameters.AddWithValue("PasswordListID", PasswordListID)
         If UserID.ToString <> "" Then
@@ -330,6 +333,8 @@ Partial Public Class Common
         PasswordstateConnection.Open()
         command.ExecuteNonQuery()
         PasswordstateConnection.Close()
+        End Using
+        End Using
 
     End Sub
 
