@@ -51,7 +51,7 @@ Partial Public Class Common
         Try
 
             ' Need to query against the group assigned to a security group, as well as any groups nested in AD/LDAP
-            Dim myConnection As New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+            Using myConnection As New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
 
             myConnection.Open()
 
@@ -82,12 +82,12 @@ Partial Public Class Common
             sql = sql & "WHERE (PR_VerificationPoliciesACL.UserID = '0') AND (PR_VerificationPoliciesACL.SecurityGroupID = 0) "
             sql = sql & "ORDER BY PR_VerificationPolicies.OrderIndex, PR_VerificationPolicies.PolicyName "
 
-            Dim myCommand As New OleDbCommand(sql, myConnection)
+            Using myCommand As New OleDbCommand(sql, myConnection)
             ' OLE DB binds parameters by position, not name, so UserID is added once for each of
             ' the two ? placeholders, in order. The "everyone" part takes no parameter.
             myCommand.Parameters.AddWithValue("UserID", UserID)
             myCommand.Parameters.AddWithValue("UserID", UserID)
-            Dim myReader As OleDbDataReader = myCommand.ExecuteReader()
+            Using myReader As OleDbDataReader = myCommand.ExecuteReader()
 
             If myReader.HasRows Then
                 While myReader.Read()
@@ -95,9 +95,12 @@ Partial Public Class Common
                 End While
             End If
             myReader.Dispose()
+            End Using
 
             myCommand.Dispose()
+            End Using
             myConnection.Dispose()
+            End Using
 
         Catch ex As Exception
 
