@@ -234,18 +234,21 @@ Public Shared Function QueryParentFolderPropagatingPermissions(ByVal PasswordLis
 	Dim myCommand1 As OleDb.OleDbCommand = New OleDb.OleDbCommand(sSQL, myConnection)
 	myCommand1.CommandTimeout = 0
 	myCommand1.Parameters.AddWithValue("@PasswordListID", PasswordListID)
-	Dim myReader1 As OleDb.OleDbDataReader
-	myReader1 = myCommand1.ExecuteReader()
+	Dim myReader1 As OleDb.OleDbDataReader = Nothing
+	Try
+		myReader1 = myCommand1.ExecuteReader()
 
-	If myReader1.HasRows Then
-		While myReader1.Read()
-			dt.Rows.Add(New Object() {myReader1("PasswordListID"), myReader1("PasswordList").ToString(), myReader1("PropagatePermissions"), myReader1("SiteID")})
-		End While
-	End If
+		If myReader1.HasRows Then
+			While myReader1.Read()
+				dt.Rows.Add(New Object() {myReader1("PasswordListID"), myReader1("PasswordList").ToString(), myReader1("PropagatePermissions"), myReader1("SiteID")})
+			End While
+		End If
 
-	myReader1.Dispose()
-	myCommand1.Dispose()
-	myConnection.Dispose()
+	Finally
+		If myReader1 IsNot Nothing Then myReader1.Dispose()
+		myCommand1.Dispose()
+		myConnection.Dispose()
+	End Try
 
 	Return dt
 
@@ -630,12 +633,15 @@ Public Shared Sub CFP_GrantFolderAccess(ByVal MemberType As String, ByVal IDValu
 
 	End If
 
-	myConnection.Open()
-	myCommand.ExecuteNonQuery()
-	myConnection.Close()
+	Try
+		myConnection.Open()
+		myCommand.ExecuteNonQuery()
+		myConnection.Close()
 
-	myCommand.Dispose()
-	myConnection.Dispose()
+	Finally
+		myCommand.Dispose()
+		myConnection.Dispose()
+	End Try
 
 End Sub
 
