@@ -70,11 +70,14 @@ Partial Public Class Common
             myCommand.Parameters.AddWithValue("MobileAccess", MobileAccess)
         End If
 
-        myConnection.Open()
-        myCommand.ExecuteNonQuery()
-        myConnection.Close()
-        myCommand.Dispose()
-        myConnection.Dispose()
+        Try
+            myConnection.Open()
+            myCommand.ExecuteNonQuery()
+        Finally
+            myConnection.Close()
+            myCommand.Dispose()
+            myConnection.Dispose()
+        End Try
 
         Dim Details As String = ""
         Dim Permissions As String = ""
@@ -427,11 +430,14 @@ Partial Public Class Common
         myCommand.Parameters.AddWithValue("GenericField10_Settings", GenericField10_Settings)
         myCommand.Parameters.AddWithValue("PasswordListID", PasswordListID)
 
-        myConnection.Open()
-        myCommand.ExecuteNonQuery()
-        myConnection.Close()
-        myCommand.Dispose()
-        myConnection.Dispose()
+        Try
+            myConnection.Open()
+            myCommand.ExecuteNonQuery()
+        Finally
+            myConnection.Close()
+            myCommand.Dispose()
+            myConnection.Dispose()
+        End Try
 
     End Sub
 
