@@ -89,14 +89,17 @@ Partial Public Class Common
         objCommand.Parameters.AddWithValue("OneTimePasswords", OneTimePasswords)
         objCommand.Parameters.AddWithValue("NoApprovers", NoApprovers)
         objCommand.Parameters.AddWithValue("DisableNotifications", DisableNotifications)
-        objConnection.Open()
-        ' @@IDENTITY comes back as a numeric value. It is widened to Long and then narrowed to
-        ' Int32, so an ID above Int32.MaxValue throws an OverflowException. The list row is
-        ' already inserted by then.
-        PasswordListID = CInt(CLng(objCommand.ExecuteScalar()))
-        objConnection.Close()
-        objCommand.Dispose()
-        objConnection.Dispose()
+        Try
+            objConnection.Open()
+            ' @@IDENTITY comes back as a numeric value. It is widened to Long and then narrowed to
+            ' Int32, so an ID above Int32.MaxValue throws an OverflowException. The list row is
+            ' already inserted by then.
+            PasswordListID = CInt(CLng(objCommand.ExecuteScalar()))
+        Finally
+            objConnection.Close()
+            objCommand.Dispose()
+            objConnection.Dispose()
+        End Try
 
         Dim objConnection2 As New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
         Dim objCommand2 As OleDbCommand
@@ -114,18 +117,21 @@ Partial Public Class Common
         Else
             ' An empty authentication password is stored as no value rather than as an encrypted
             ' empty string.
-            objCommand2.Parameters.AddWithValue("AuthenticationPassword", Nothing)
+            objCommand2.Parameters.AddWithValue("AuthenticationPassword", DBNull.Value)
         End If
         ' This is always encrypted, even when AuthorisedAPICalls is empty. For list 42 that
         ' encrypts "42¿".
         objCommand2.Parameters.AddWithValue("AuthorisedAPICalls", Passwordstate.Crypto.AES_Encrypt(PasswordListID & "¿" & AuthorisedAPICalls))
         objCommand2.Parameters.AddWithValue("GUID", Passwordstate.Crypto.GenerateHMACHash(GUIDValue))
         objCommand2.Parameters.AddWithValue("PasswordListID", PasswordListID)
-        objConnection2.Open()
-        objCommand2.ExecuteNonQuery()
-        objConnection2.Close()
-        objCommand2.Dispose()
-        objConnection2.Dispose()
+        Try
+            objConnection2.Open()
+            objCommand2.ExecuteNonQuery()
+        Finally
+            objConnection2.Close()
+            objCommand2.Dispose()
+            objConnection2.Dispose()
+        End Try
 
         ' The list name and reason are embedded as given, with no quoting or escaping beyond the
         ' surrounding quotes.
@@ -226,6 +232,7 @@ Partial Public Class Common
 
                         ' The stored value is a numeric code and callers receive only the label. A
                         ' new code needs a Case here to get its own label.
+                        AuthenticationTypeText = ""
                         Select Case rdr("AuthenticationType").ToString()
                             Case 0 : AuthenticationTypeText = "None Required"
                             Case 1 : AuthenticationTypeText = "Use Separate Password"
