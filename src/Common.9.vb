@@ -469,11 +469,14 @@ Partial Public Class Common
         ' OleDb binds "?" placeholders by position, not by name. The name given here has no
         ' effect, and the single value fills the single placeholder.
         oleDbCommand1.Parameters.AddWithValue(strFieldName, strFieldValue)
-        oleDbConnection1.Open()
-        oleDbCommand1.ExecuteNonQuery()
-        oleDbConnection1.Close()
-        oleDbCommand1.Dispose()
-        oleDbConnection1.Dispose()
+        Try
+            oleDbConnection1.Open()
+            oleDbCommand1.ExecuteNonQuery()
+        Finally
+            oleDbConnection1.Close()
+            oleDbCommand1.Dispose()
+            oleDbConnection1.Dispose()
+        End Try
 
     End Sub
 #End Region
