@@ -258,6 +258,8 @@ Partial Public Class Common
         Dim objConnection As New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
         Dim objCommand As New OleDbCommand(strSQL, objConnection)
 
+        blnPrivatePasswordList = QueryPrivatePasswordListStatus(intPasswordListID)
+
         If strMemberType = "User Account" Then
             ' Same positional rule as the folder variant: six SET values, then the two WHERE
             ' values repeated in order.
