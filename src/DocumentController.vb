@@ -722,6 +722,8 @@ Public Class DocumentController
         ' Client provider, so it has to stay valid in both forms.
         Dim sqlConnection1 As New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
         Dim myCmd As New OleDbCommand(SQL, sqlConnection1)
+        Dim myReader As OleDbDataReader = Nothing
+        Try
         sqlConnection1.Open()
 
         SQL = "SELECT DocumentID "
@@ -732,7 +734,7 @@ Public Class DocumentController
         myCmd = New OleDbCommand(SQL, sqlConnection1)
         myCmd.Parameters.AddWithValue("PasswordID", PasswordID)
         myCmd.Parameters.AddWithValue("DocumentName", DocumentName)
-        Dim myReader As OleDbDataReader = myCmd.ExecuteReader()
+        myReader = myCmd.ExecuteReader()
 
         ' Upload is an upsert keyed on PasswordID plus DocumentName. A matching name replaces that
         ' document's content and keeps its DocumentID. If several rows match, the last one read is
@@ -743,10 +745,12 @@ Public Class DocumentController
             End While
         End If
 
+        Finally
         ' The lookup connection is released before the insert or update opens its own connection.
-        myReader.Dispose()
+        If myReader IsNot Nothing Then myReader.Dispose()
         myCmd.Dispose()
         sqlConnection1.Dispose()
+        End Try
 
         ' DocumentID stays 0 only when no row matched, and that selects the insert branch.
         If DocumentID = 0 Then
@@ -763,6 +767,7 @@ Public Class DocumentController
             ' OLE DB binds the ? markers by position, so these AddWithValue calls must stay in the
             ' column order of the INSERT. The names passed to AddWithValue are ignored.
             Dim sqlCmd2 As New OleDbCommand(SQL, sqlConnection2)
+            Try
             sqlCmd2.Parameters.AddWithValue("DocumentName", DocumentName)
             sqlCmd2.Parameters.AddWithValue("DocumentDescription", DocumentDescription)
             ' The bytes are turned into a string with Encoding.Default before encryption. The
@@ -783,8 +788,10 @@ Public Class DocumentController
             DocumentID = sqlCmd2.ExecuteScalar()
             sqlConnection2.Close()
 
+            Finally
             sqlCmd2.Dispose()
             sqlConnection2.Dispose()
+            End Try
         Else
             ' Update existing record
             Dim sqlConnection2 As New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
@@ -796,6 +803,7 @@ Public Class DocumentController
             ' Same positional binding: the six SET values come first, then DocumentID for the
             ' WHERE clause last.
             Dim sqlCmd2 As New OleDbCommand(SQL, sqlConnection2)
+            Try
             sqlCmd2.Parameters.AddWithValue("DocumentName", DocumentName)
             sqlCmd2.Parameters.AddWithValue("DocumentDescription", DocumentDescription)
             sqlCmd2.Parameters.AddWithValue("DocumentContent", Passwordstate.Crypto.AES_Encrypt(Text.Encoding.Default.GetString(DocumentContent)))
@@ -808,8 +816,10 @@ Public Class DocumentController
             sqlCmd2.ExecuteNonQuery()
             sqlConnection2.Close()
 
+            Finally
             sqlCmd2.Dispose()
             sqlConnection2.Dispose()
+            End Try
 
         End If
 
@@ -835,6 +845,8 @@ Public Class DocumentController
 
         Dim sqlConnection1 As New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
         Dim myCmd As New OleDbCommand(SQL, sqlConnection1)
+        Dim myReader As OleDbDataReader = Nothing
+        Try
         sqlConnection1.Open()
 
         SQL = "SELECT DocumentID "
@@ -844,7 +856,7 @@ Public Class DocumentController
         myCmd = New OleDbCommand(SQL, sqlConnection1)
         myCmd.Parameters.AddWithValue("PasswordListID", PasswordListID)
         myCmd.Parameters.AddWithValue("DocumentName", DocumentName)
-        Dim myReader As OleDbDataReader = myCmd.ExecuteReader()
+        myReader = myCmd.ExecuteReader()
 
         If myReader.HasRows Then
             While myReader.Read()
@@ -852,9 +864,11 @@ Public Class DocumentController
             End While
         End If
 
-        myReader.Dispose()
+        Finally
+        If myReader IsNot Nothing Then myReader.Dispose()
         myCmd.Dispose()
         sqlConnection1.Dispose()
+        End Try
 
         If DocumentID = 0 Then
             ' Add record
@@ -868,6 +882,7 @@ Public Class DocumentController
             ' Positional binding again: the parameter order must match the INSERT column list,
             ' ending with PasswordListID and GUID.
             Dim sqlCmd2 As New OleDbCommand(SQL, sqlConnection2)
+            Try
             sqlCmd2.Parameters.AddWithValue("DocumentName", DocumentName)
             sqlCmd2.Parameters.AddWithValue("DocumentDescription", DocumentDescription)
             sqlCmd2.Parameters.AddWithValue("DocumentContent", Passwordstate.Crypto.AES_Encrypt(Text.Encoding.Default.GetString(DocumentContent)))
@@ -881,8 +896,10 @@ Public Class DocumentController
             DocumentID = sqlCmd2.ExecuteScalar()
             sqlConnection2.Close()
 
+            Finally
             sqlCmd2.Dispose()
             sqlConnection2.Dispose()
+            End Try
         Else
             ' Update existing record
             Dim sqlConnection2 As New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
@@ -892,6 +909,7 @@ Public Class DocumentController
             SQL += "WHERE (DocumentID = ?) "
 
             Dim sqlCmd2 As New OleDbCommand(SQL, sqlConnection2)
+            Try
             sqlCmd2.Parameters.AddWithValue("DocumentName", DocumentName)
             sqlCmd2.Parameters.AddWithValue("DocumentDescription", DocumentDescription)
             sqlCmd2.Parameters.AddWithValue("DocumentContent", Passwordstate.Crypto.AES_Encrypt(Text.Encoding.Default.GetString(DocumentContent)))
@@ -904,8 +922,10 @@ Public Class DocumentController
             sqlCmd2.ExecuteNonQuery()
             sqlConnection2.Close()
 
+            Finally
             sqlCmd2.Dispose()
             sqlConnection2.Dispose()
+            End Try
 
         End If
 
