@@ -167,8 +167,8 @@ Public Class GeneratePasswordController
                     Dim NewPassword As New GeneratePassword
                     NewPassword.Password = RandomPassword.Generate(IncludeAlphaSpecial, IncludeWordPhrases, minLength, maxLength, lowerCaseChars, upperCaseChars, numericChars, higherAlphaRatio, ambiguousChars, specialChars, specialCharsText, bracketChars, bracketCharsText, NumberOfWords, MaxWordLength, PrefixAppend, SeparateWords, 0, ExcludeChars, GeneratePattern, Pattern)
 
-                    If Array.IndexOf(PasswordArray, NewPassword) = -1 Then
-                        PasswordArray(CInt(i)) = NewPassword.ToString()
+                    If NewPassword.Password = "" OrElse Array.IndexOf(PasswordArray, NewPassword.Password) = -1 Then
+                        PasswordArray(CInt(i)) = NewPassword.Password
                         Passwords.Add(NewPassword)
                     Else
                         ' if we hit a duplicate password, decrement the loop by the counter by one so we attempt to generate this password again
