@@ -137,12 +137,14 @@ Public Class HighAvailabilityController
             cmd.Parameters.AddWithValue("PollHeartbeatTime", Common.GetCurrentDateTime())
             cmd.Parameters.AddWithValue("HAMode", HAMode)
 
-            SQLconn.Open()
-            cmd.ExecuteNonQuery()
-            SQLconn.Close()
-
-            cmd.Dispose()
-            SQLconn.Dispose()
+            Try
+                SQLconn.Open()
+                cmd.ExecuteNonQuery()
+                SQLconn.Close()
+            Finally
+                cmd.Dispose()
+                SQLconn.Dispose()
+            End Try
         Else
             Dim con As New SqlConnection(ConfigurationManager.ConnectionStrings.Item("PasswordstateConnectionString").ConnectionString)
             sql = "UPDATE [HANodes] SET ServerName = @ServerName, InstallPath = @InstallPath, BuildNo = @BuildNo, PollHeartbeatTime = GetDate(), HAMode = @HAMode WHERE (HANodeID = @HANodeID)"
