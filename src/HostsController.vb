@@ -102,6 +102,13 @@ Public Class HostsController
             End If
 
 
+            If MyHost.RemoteConnectionPortNumber = "" Then
+                Select Case MyHost.HostType
+                    Case "Linux", "Router", "Switch", "Unix" : MyHost.RemoteConnectionPortNumber = "22"
+                    Case "Windows" : MyHost.RemoteConnectionPortNumber = "3389"
+                End Select
+            End If
+
             ' A host counts as a duplicate only if the name, port, site and SQL instance all
             ' match. The same name on a different port or site is accepted.
             If QueryHostExists(MyHost.HostName, MyHost.RemoteConnectionPortNumber, SiteID, SQLInstanceName) = True Then
@@ -147,7 +154,7 @@ Public Class HostsController
             ' first dot. For example, a stored "web01.corp.local" blocks a new "web01". Appending
             ' '.' inside CHARINDEX makes names without a dot compare as a whole. Unmanaged rows
             ' are not excluded, which is why the error mentions Unmanaged.
-            SQL += "WHERE (Folder = 0) AND (SiteID = @SiteID) AND (SQLInstanceName = @SQLInstanceName) AND ((HostName = @HostName) OR ((SUBSTRING(HostName,1,(CHARINDEX('.', HostName + '.')-1)) = @HostName))) AND (RemoteConnectionPortNumber = @RemoteConnectionPortNumber)"
+            SQL += "WHERE (Folder = 0) AND (SiteID = @SiteID) AND (ISNULL(SQLInstanceName, '') = @SQLInstanceName) AND ((HostName = @HostName) OR ((SUBSTRING(HostName,1,(CHARINDEX('.', HostName + '.')-1)) = @HostName))) AND (RemoteConnectionPortNumber = @RemoteConnectionPortNumber)"
 
             Dim myCommand2 As SqlCommand = New SqlCommand(SQL, conn)
             myCommand2.Parameters.AddWithValue("@SiteID", SiteID)
@@ -254,7 +261,7 @@ Public Class HostsController
             If RemoteConnectionType.ToLower = "rdp" Then RemoteConnectionType = "RDP"
             If RemoteConnectionType.ToLower = "ssh" Then RemoteConnectionType = "SSH"
             If RemoteConnectionType.ToLower = "teamviewer" Then RemoteConnectionType = "Teamviewer"
-            If RemoteConnectionType.ToLower = "telnet" Then RemoteConnectionType = "Telnet "
+            If RemoteConnectionType.ToLower = "telnet" Then RemoteConnectionType = "Telnet"
             If RemoteConnectionType.ToLower = "vnc" Then RemoteConnectionType = "VNC"
 
         End If
@@ -337,13 +344,16 @@ Public Class HostsController
         MyCommand.Parameters.AddWithValue("DatabaseServerType", DatabaseServerType)
         MyCommand.Parameters.AddWithValue("SessionRecording", SessionRecording)
 
-        conn.Open()
-        ' @@IDENTITY comes back as a decimal. After CLng the value is narrowed into Integer, so an
-        ' identity above 2,147,483,647 raises OverflowException.
-        GeneratedHostID = CLng(MyCommand.ExecuteScalar())
-        conn.Close()
-        MyCommand.Dispose()
-        conn.Dispose()
+        Try
+            conn.Open()
+            ' @@IDENTITY comes back as a decimal. After CLng the value is narrowed into Integer, so an
+            ' identity above 2,147,483,647 raises OverflowException.
+            GeneratedHostID = CLng(MyCommand.ExecuteScalar())
+            conn.Close()
+        Finally
+            MyCommand.Dispose()
+            conn.Dispose()
+        End Try
 
 
         Dim dt2 As New DataTable
@@ -488,14 +498,14 @@ Public Class HostsController
                     ' HostNameMatch and TagMatch are semicolon lists of substrings. HostNameMatch
                     ' hits if the host name or the Title contains any entry. TagMatch hits if the
                     ' Tag contains any entry. A trailing ";" yields an empty entry, and
-                    ' Contains("") is always true, so every host then matches. A Nothing Title or
-                    ' Tag raises an exception here when the folder's list is non-empty.
+                    ' Contains("") is always true, so every host then matches. A Nothing Title is
+                    ' skipped, and a Nothing Tag raises an exception here when the folder's list is non-empty.
                     Dim HostNameMatch As String = myData("HostNameMatch").ToString()
                     If HostNameMatch <> "" Then
                         Dim MatchArray() As String = HostNameMatch.Split(";")
                         Dim i As Integer = 0
                         For i = 0 To MatchArray.Count - 1
-                            If HostName.Contains(MatchArray(i)) Or Title.Contains(MatchArray(i)) Then HostNameFound = True
+                            If HostName.Contains(MatchArray(i)) Or (Title IsNot Nothing AndAlso Title.Contains(MatchArray(i))) Then HostNameFound = True
                         Next
                     End If
 
@@ -549,11 +559,14 @@ Public Class HostsController
         Dim MyCommand As New OleDbCommand(SQL, conn)
         MyCommand.Parameters.AddWithValue("HostID", HostID)
         MyCommand.Parameters.AddWithValue("ParentHostID", ParentHostID)
-        conn.Open()
-        MyCommand.ExecuteNonQuery()
-        conn.Close()
-        MyCommand.Dispose()
-        conn.Dispose()
+        Try
+            conn.Open()
+            MyCommand.ExecuteNonQuery()
+            conn.Close()
+        Finally
+            MyCommand.Dispose()
+            conn.Dispose()
+        End Try
 
     End Sub
 
