@@ -213,8 +213,7 @@ Public Class PasswordListsController
             Common.ShowHttpResponseMessage(HttpStatusCode.Forbidden, String.Format("IP Address was not authorized to access the API (Allowed IP Ranges feature)."), True)
         End If
 
-        ' NewPasswordID keeps 0 if no AddPasswordList branch adds a row. For example, a
-        ' CopySettingsFromPasswordListID that matches no list leaves it at 0.
+        ' NewPasswordID keeps 0 until an AddPasswordList branch adds a row.
         Dim NewPasswordID As Integer = 0
         Dim Sql As String = ""
         Dim LocalADGroup As String = ""
@@ -347,6 +346,9 @@ Public Class PasswordListsController
                     ' Existence is all that is checked. The UserID value read back is not
                     ' used.
                     If Not drApplyPermissionsFor.HasRows Then
+                        drApplyPermissionsFor.Dispose()
+                        cmApplyPermissionsFor.Dispose()
+                        cnApplyPermissionsFor.Dispose()
                         Common.ShowHttpResponseMessage(HttpStatusCode.BadRequest, String.Format("UserID of '{0}' was not found in the database when trying to add the new Password List called '{1}'.", MyPasswordList.ApplyPermissionsForUserID, MyPasswordList.PasswordList), True)
                     End If
                     drApplyPermissionsFor.Dispose()
@@ -380,6 +382,9 @@ Public Class PasswordListsController
                             End If
                         End While
                     Else
+                        drApplyPermissionsFor.Dispose()
+                        cmApplyPermissionsFor.Dispose()
+                        cnApplyPermissionsFor.Dispose()
                         Common.ShowHttpResponseMessage(HttpStatusCode.BadRequest, String.Format("SecurityGroupID of '{0}' was not found in the database when trying to add the new Password List called '{1}'.", MyPasswordList.ApplyPermissionsForSecurityGroupID, MyPasswordList.PasswordList), True)
                     End If
                     drApplyPermissionsFor.Dispose()
@@ -416,6 +421,9 @@ Public Class PasswordListsController
                             TotalCount += 1
                         End While
                     Else
+                        drApplyPermissionsFor.Dispose()
+                        cmApplyPermissionsFor.Dispose()
+                        cnApplyPermissionsFor.Dispose()
                         Common.ShowHttpResponseMessage(HttpStatusCode.BadRequest, String.Format("ApplyPermissionsForSecurityGroupName of '{0}' was not found in the database when trying to add the new Password List called '{1}'.", MyPasswordList.ApplyPermissionsForSecurityGroupName, MyPasswordList.PasswordList), True)
                     End If
 
@@ -552,6 +560,10 @@ Public Class PasswordListsController
                                                                      row("DisableNotifications"))
                 Next
 
+                If NewPasswordID = 0 Then
+                    Common.ShowHttpResponseMessage(HttpStatusCode.BadRequest, String.Format("CopySettingsFromPasswordListID of '{0}' was not found in the database when trying to add the new Password List called '{1}'.", MyPasswordList.CopySettingsFromPasswordListID, MyPasswordList.PasswordList), True)
+                End If
+
                 ' The column settings can only be added after the list exists, because they
                 ' are keyed on NewPasswordID.
                 dt = Common.QueryPasswordListColumnSettingsDataTable(MyPasswordList.CopySettingsFromPasswordListID)
@@ -618,6 +630,10 @@ Public Class PasswordListsController
                                                                      row("DisableNotifications"))
                 Next
 
+                If NewPasswordID = 0 Then
+                    Common.ShowHttpResponseMessage(HttpStatusCode.BadRequest, String.Format("CopySettingsFromTemplateID of '{0}' was not found in the database when trying to add the new Password List called '{1}'.", MyPasswordList.CopySettingsFromTemplateID, MyPasswordList.PasswordList), True)
+                End If
+
                 ' The column settings are written against the NewPasswordID set in the loop
                 ' above.
                 dt = Common.QueryPasswordListTemplateColumnSettingsDataTable(MyPasswordList.CopySettingsFromTemplateID)
@@ -681,8 +697,8 @@ Public Class PasswordListsController
 
                 Dim URL_Settings As String = ""
                 ' The local PrivatePasswordList is set only in the two copy branches. In this
-                ' branch it still holds its initial value from the top of the method.
-                If PrivatePasswordList = True Then
+                ' branch the request's own flag is read instead.
+                If MyPasswordList.PrivatePasswordList = True Then
                     URL_Settings = "True;False;;;;;;;False"
                 Else
                     URL_Settings = "False;False;;;;;;;False"
