@@ -384,14 +384,20 @@ Public Class PasswordPermissionsController
                 End If
 
                 Dim Reader As SqlClient.SqlDataReader = command.ExecuteReader
+                Dim GroupCount As Int32 = 0
 
                 ' Delete skips the site check, which is where duplicate group names are
-                ' rejected. Here the last matching row decides which group ID is used.
+                ' rejected. Here more than one matching row is refused as well.
                 If Reader.HasRows Then
                     While Reader.Read()
                         SecurityGroupID = Reader("SecurityGroupID").ToString()
                         SecurityGroupName = Reader("SecurityGroupName").ToString()
+                        GroupCount += 1
                     End While
+                End If
+
+                If GroupCount > 1 Then
+                    Common.ShowHttpResponseMessage(HttpStatusCode.BadRequest, String.Format("There is more than one Security Group with the name of '" & [PasswordPermission].ApplyPermissionsForSecurityGroupName & "' found. You will instead need to delete permissions using the 'ApplyPermissionsForSecurityGroupID' property to ensure the correct permissions are removed."), True)
                 End If
 
             End Using
