@@ -16,7 +16,7 @@ Public Class Crypto
         Dim abytResult As Byte()
 
         Using rng = New RNGCryptoServiceProvider()
-            ReDim abytResult(KeySize)
+            ReDim abytResult(KeySize - 1)
 
             rng.GetBytes(abytResult)
         End Using
@@ -212,7 +212,7 @@ Public Class Crypto
             End Select
 
             If IsValidHash = True Then
-                Dim arrBytes As Byte() = GetHash(input, hashType.ToUpper())
+                Dim arrBytes As Byte() = GetHash(input, hashType)
                 Dim stringBuilder As New System.Text.StringBuilder()
 
                 For Each theByte As Byte In arrBytes
@@ -254,26 +254,26 @@ Public Class Crypto
         Dim tmpSecret4 = ""
         Dim SQLQuery = ""
 
-        Dim objConnection As New OleDb.OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
-        objConnection.Open()
+        Using objConnection As New OleDb.OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+            objConnection.Open()
 
-        SQLQuery = "SELECT Secret3, Secret4 FROM [SystemSettings]"
+            SQLQuery = "SELECT Secret3, Secret4 FROM [SystemSettings]"
 
-        Dim objCommand As New OleDb.OleDbCommand(SQLQuery, objConnection)
-        Dim objReader As OleDb.OleDbDataReader = objCommand.ExecuteReader
+            Using objCommand As New OleDb.OleDbCommand(SQLQuery, objConnection)
+                Using objReader As OleDb.OleDbDataReader = objCommand.ExecuteReader
 
-        If objReader.HasRows Then
-            ' If SystemSettings has several rows, the last row read wins. If it has none, Secret3
-            ' and Secret4 stay "" and the combine step receives only one share.
-            Do While objReader.Read()
-                tmpSecret3 = objReader.Item("Secret3").ToString
-                tmpSecret4 = objReader.Item("Secret4").ToString
-            Loop
-        End If
+                    If objReader.HasRows Then
+                        ' If SystemSettings has several rows, the last row read wins. If it has none, Secret3
+                        ' and Secret4 stay "" and the combine step receives only one share.
+                        Do While objReader.Read()
+                            tmpSecret3 = objReader.Item("Secret3").ToString
+                            tmpSecret4 = objReader.Item("Secret4").ToString
+                        Loop
+                    End If
 
-        objReader.Dispose()
-        objCommand.Dispose()
-        objConnection.Dispose()
+                End Using
+            End Using
+        End Using
 
         Dim appSettings = TryCast(WebConfigurationManager.OpenWebConfiguration("~").GetSection("appSettings"), AppSettingsSection)
 
@@ -336,24 +336,24 @@ Public Class Crypto
         Dim tmpSecret4 = ""
         Dim SQLQuery = ""
 
-        Dim objConnection As New OleDb.OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
-        objConnection.Open()
+        Using objConnection As New OleDb.OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+            objConnection.Open()
 
-        SQLQuery = "SELECT Secret3, Secret4 FROM [SystemSettings]"
+            SQLQuery = "SELECT Secret3, Secret4 FROM [SystemSettings]"
 
-        Dim objCommand As New OleDb.OleDbCommand(SQLQuery, objConnection)
-        Dim objReader As OleDb.OleDbDataReader = objCommand.ExecuteReader
+            Using objCommand As New OleDb.OleDbCommand(SQLQuery, objConnection)
+                Using objReader As OleDb.OleDbDataReader = objCommand.ExecuteReader
 
-        If objReader.HasRows Then
-            Do While objReader.Read()
-                tmpSecret3 = objReader.Item("Secret3").ToString
-                tmpSecret4 = objReader.Item("Secret4").ToString
-            Loop
-        End If
+                    If objReader.HasRows Then
+                        Do While objReader.Read()
+                            tmpSecret3 = objReader.Item("Secret3").ToString
+                            tmpSecret4 = objReader.Item("Secret4").ToString
+                        Loop
+                    End If
 
-        objReader.Dispose()
-        objCommand.Dispose()
-        objConnection.Dispose()
+                End Using
+            End Using
+        End Using
 
         Dim appSettings = TryCast(WebConfigurationManager.OpenWebConfiguration("~").GetSection("appSettings"), AppSettingsSection)
 
@@ -547,16 +547,15 @@ Public Class Crypto
                     aes.KeySize = 256
                     aes.BlockSize = 256
 
-                    Dim FullCipher As String = System.Text.Encoding.Default.GetString(myByte)
-                    ' The IV is the last 32 characters of the decoded string, matching the 32-byte
+                    ' The IV is the last 32 bytes, matching the 32-byte
                     ' IV that the non-FIPS encrypt appends after the ciphertext.
-                    Dim IV As String = Right(FullCipher, 32)
-                    Dim Cipher As String = Left(FullCipher, FullCipher.Length - 32)
-
-                    Dim cipherBytes() As Byte = System.Text.Encoding.Default.GetBytes(Cipher)
+                    Dim IV(31) As Byte
+                    Array.Copy(myByte, myByte.Length - 32, IV, 0, 32)
+                    Dim cipherBytes(myByte.Length - 33) As Byte
+                    Array.Copy(myByte, cipherBytes, cipherBytes.Length)
 
                     aes.Key = CType(EncryptionKey, Byte())
-                    aes.IV = System.Text.Encoding.Default.GetBytes(IV)
+                    aes.IV = IV
 
                     DecryptedBytes = decryptStringFromBytes_AES(cipherBytes, aes.Key, aes.IV)
 
@@ -576,14 +575,13 @@ Public Class Crypto
                     AES_FIPS.Mode = CipherMode.CBC
                     AES_FIPS.Padding = PaddingMode.PKCS7
 
-                    Dim FullCipher As String = System.Text.Encoding.Default.GetString(myByte)
                     ' The FIPS layout carries a 16-byte IV at the end, so the same bytes cannot be
                     ' read in non-FIPS mode.
-                    Dim IV As String = Right(FullCipher, 16) ' Must be 16 bytes for CBC Mode
-                    AES_FIPS.IV = System.Text.Encoding.Default.GetBytes(IV)
+                    Dim IV(15) As Byte ' Must be 16 bytes for CBC Mode
+                    Array.Copy(myByte, myByte.Length - 16, IV, 0, 16)
+                    AES_FIPS.IV = IV
 
-                    Dim Cipher As String = Left(FullCipher, FullCipher.Length - 16)
-                    myByte = System.Text.Encoding.Default.GetBytes(Cipher)
+                    ReDim Preserve myByte(myByte.Length - 17)
 
                     Using decryptor As ICryptoTransform = AES_FIPS.CreateDecryptor()
                         Dim decbytes = decryptor.TransformFinalBlock(myByte, 0, myByte.Length)
@@ -639,16 +637,15 @@ Public Class Crypto
                     aes.KeySize = 256
                     aes.BlockSize = 256
 
-                    Dim FullCipher As String = System.Text.Encoding.Default.GetString(myByte)
-                    ' Takes the trailing 32 characters as the IV, mirroring the IV that
+                    ' Takes the trailing 32 bytes as the IV, mirroring the IV that
                     ' AES_Encrypt appends.
-                    Dim IV As String = Right(FullCipher, 32)
-                    Dim Cipher As String = Left(FullCipher, FullCipher.Length - 32)
-
-                    Dim cipherBytes() As Byte = System.Text.Encoding.Default.GetBytes(Cipher)
+                    Dim IV(31) As Byte
+                    Array.Copy(myByte, myByte.Length - 32, IV, 0, 32)
+                    Dim cipherBytes(myByte.Length - 33) As Byte
+                    Array.Copy(myByte, cipherBytes, cipherBytes.Length)
 
                     aes.Key = SystemSettings.EncryptionKey
-                    aes.IV = System.Text.Encoding.Default.GetBytes(IV)
+                    aes.IV = IV
 
                     DecryptedBytes = decryptStringFromBytes_AES(cipherBytes, aes.Key, aes.IV)
 
@@ -668,14 +665,13 @@ Public Class Crypto
                     AES_FIPS.Mode = CipherMode.CBC
                     AES_FIPS.Padding = PaddingMode.PKCS7
 
-                    Dim FullCipher As String = System.Text.Encoding.Default.GetString(myByte)
-                    ' Take the last 16 characters as the IV, mirroring the 16-byte IV appended by
+                    ' Take the last 16 bytes as the IV, mirroring the 16-byte IV appended by
                     ' the FIPS encrypt path.
-                    Dim IV As String = Right(FullCipher, 16) ' Must be 16 bytes for CBC Mode
-                    AES_FIPS.IV = System.Text.Encoding.Default.GetBytes(IV)
+                    Dim IV(15) As Byte ' Must be 16 bytes for CBC Mode
+                    Array.Copy(myByte, myByte.Length - 16, IV, 0, 16)
+                    AES_FIPS.IV = IV
 
-                    Dim Cipher As String = Left(FullCipher, FullCipher.Length - 16)
-                    myByte = System.Text.Encoding.Default.GetBytes(Cipher)
+                    ReDim Preserve myByte(myByte.Length - 17)
 
                     Using decryptor As ICryptoTransform = AES_FIPS.CreateDecryptor()
                         Dim decbytes = decryptor.TransformFinalBlock(myByte, 0, myByte.Length)
