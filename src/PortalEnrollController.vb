@@ -76,7 +76,7 @@ Public Class PortalEnrollController
             Dim AutoEnrollADAttribute As String = ""
             Dim SendAutoEnrollmentEmail As String = ""
 
-            Dim objConnection As New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+            Using objConnection As New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
             Dim objCommand As New OleDbCommand(sql, objConnection)
             objConnection.Open()
 
@@ -88,7 +88,7 @@ Public Class PortalEnrollController
             objCommand.Parameters.AddWithValue("UserID", PortalEnroll.UserID)
             ' Every PR_UserAccounts row with this UserID is enrolled in turn. The policy
             ' variables are declared outside the loop, so they are not reset between rows.
-            Dim PRUserAccountsDR As OleDbDataReader = objCommand.ExecuteReader()
+            Using PRUserAccountsDR As OleDbDataReader = objCommand.ExecuteReader()
             If PRUserAccountsDR.HasRows Then
                 While PRUserAccountsDR.Read
 
@@ -283,8 +283,10 @@ Public Class PortalEnrollController
             End If
 
             PRUserAccountsDR.Dispose()
+            End Using
             objCommand.Dispose()
             objConnection.Dispose()
+            End Using
 
         End If
 
