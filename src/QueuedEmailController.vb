@@ -35,7 +35,7 @@ Public Class QueuedEmailController
         myCommand.Parameters.AddWithValue("PasswordList", Left(QueuedEmail.PasswordList, 1000))
         myCommand.Parameters.AddWithValue("PasswordTitle", QueuedEmail.PasswordTitle)
         myCommand.Parameters.AddWithValue("PermissionType", QueuedEmail.PermissionType)
-        myCommand.Parameters.AddWithValue("AccessExpiresAt", QueuedEmail.AccessExpiresAt)
+        myCommand.Parameters.AddWithValue("AccessExpiresAt", If(CObj(QueuedEmail.AccessExpiresAt), DBNull.Value))
         ' Always stored as False, whatever the request carries.
         myCommand.Parameters.AddWithValue("AccessExpiresOnPasswordChange", False)
         myCommand.Parameters.AddWithValue("AdditionalBodyText", Left(QueuedEmail.AdditionalBodyText, 8000))
@@ -60,16 +60,18 @@ Public Class QueuedEmailController
 
         myCommand.Parameters.AddWithValue("PasswordListID", PasswordListID)
         myCommand.Parameters.AddWithValue("PasswordID", PasswordID)
-        myCommand.Parameters.AddWithValue("ToUserID", QueuedEmail.ToUserID)
+        myCommand.Parameters.AddWithValue("ToUserID", If(CObj(QueuedEmail.ToUserID), DBNull.Value))
 
-        objConnection.Open()
+        Try
+            objConnection.Open()
 
-        myCommand.ExecuteNonQuery()
+            myCommand.ExecuteNonQuery()
+        Finally
+            objConnection.Close()
 
-        objConnection.Close()
-
-        myCommand.Dispose()
-        objConnection.Dispose()
+            myCommand.Dispose()
+            objConnection.Dispose()
+        End Try
 
         ' Returns the request as received, not the truncated values that were stored.
         Dim response = Request.CreateResponse(Of QueuedEmailPost)(HttpStatusCode.Created, QueuedEmail)
