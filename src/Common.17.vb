@@ -500,7 +500,7 @@ Partial Public Class Common
                     For i As Integer = 0 To CInt(Qty) - 1
                         returnPassword = RandomPassword.Generate(CBool(reader("PG_IncludeAlphaSpecial")), CBool(reader("PG_IncludeWordPhrases")), CInt(reader("PG_MinLength")), CInt(reader("PG_MaxLength")), CBool(reader("PG_LowerCaseChars")), CBool(reader("PG_UpperCaseChars")), CBool(reader("PG_NumericChars")), CBool(reader("PG_HigherAlphaRatio")), CBool(reader("PG_AmbiguousChars")), CBool(reader("PG_SpecialChars")), CStr(reader("PG_SpecialCharsText")), CBool(reader("PG_BracketChars")), CStr(reader("PG_BracketCharsText")), CInt(reader("PG_NumberOfWords")), CInt(reader("PG_MaximumWordLength")), CStr(reader("PG_PrefixAppendWords")), CStr(reader("PG_SeparateWordsWith")), PasswordListID, reader("PG_ExcludeChars").ToString(), CBool(reader("PG_GeneratePattern")), reader("PG_Pattern").ToString())
 
-                        If Array.IndexOf(strArray, returnPassword) = -1 Then
+                        If returnPassword = "" OrElse Array.IndexOf(strArray, returnPassword) = -1 Then
                             strArray(i) = returnPassword
 
                             Dim result As New GeneratePassword

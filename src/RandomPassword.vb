@@ -18,6 +18,7 @@ Public Class RandomPassword
     Private Shared PASSWORD_CHARS_AMBIGUOUS_LCASE As String = "lo"
     Private Shared PASSWORD_CHARS_AMBIGUOUS_UCASE As String = "IO"
     Private Shared PASSWORD_CHARS_AMBIGUOUS_NUMERIC As String = "01"
+    Private Shared ReadOnly GenerateLock As New Object()
 
     Public Shared Function Generate(ByVal IncludeAlphaSpecial As Boolean, ByVal IncludeWordPhrases As Boolean, ByVal minLength As Integer, ByVal maxLength As Integer, ByVal lowerCaseChars As Boolean, ByVal upperCaseChars As Boolean, ByVal numericChars As Boolean, ByVal higherAlphaRatio As Boolean, ByVal ambiguousChars As Boolean, ByVal specialChars As Boolean, ByVal specialCharsText As String, ByVal bracketChars As Boolean, ByVal bracketCharsText As String, ByVal NumberOfWords As Integer, ByVal MaxWordLength As Integer, ByVal PrefixAppend As String, ByVal SeparateWords As String, ByVal PasswordListID As Integer, ByVal PG_ExcludeChars As String, ByVal GeneratePattern As Boolean, ByVal Pattern As String) As String
         Dim bResponse As String = ""
@@ -29,6 +30,7 @@ Public Class RandomPassword
         dtWordDictionary = New DataTable
         dtWordDictionary.Columns.Add("Word")
 
+        SyncLock GenerateLock
         ' always reset these to our defaults before generating a password
         RandomPassword.DEFAULT_MIN_PASSWORD_LENGTH = 8
         RandomPassword.DEFAULT_MAX_PASSWORD_LENGTH = 10
@@ -55,12 +57,17 @@ Public Class RandomPassword
             If Int32.TryParse(_char, num) Then
                 ' Excluded character is a number
                 RandomPassword.PASSWORD_CHARS_NUMERIC = RandomPassword.PASSWORD_CHARS_NUMERIC.Replace(_char, "")
-            ElseIf _char = _char.ToUpper Then
+            ElseIf _char <> _char.ToLower Then
                 ' Excluded character is an uppercase alpha
                 RandomPassword.PASSWORD_CHARS_UCASE = RandomPassword.PASSWORD_CHARS_UCASE.Replace(_char, "")
-            Else
+            ElseIf _char <> _char.ToUpper Then
                 ' Excluded character is a lowercase alpha
                 RandomPassword.PASSWORD_CHARS_LCASE = RandomPassword.PASSWORD_CHARS_LCASE.Replace(_char, "")
+            Else
+                ' Excluded character is a symbol
+                RandomPassword.PASSWORD_CHARS_SPECIALCHARS = If(RandomPassword.PASSWORD_CHARS_SPECIALCHARS, "").Replace(_char, "")
+                specialCharsText = If(specialCharsText, "").Replace(_char, "")
+                bracketCharsText = If(bracketCharsText, "").Replace(_char, "")
             End If
         Next
 
@@ -166,6 +173,7 @@ Public Class RandomPassword
 
         ' Make sure the datatable is cleared out, so that the next time the code runs, we are not adding duplicate values to this
         dtWordDictionary = Nothing
+        End SyncLock
 
         Return bResponse
     End Function
@@ -182,7 +190,7 @@ Public Class RandomPassword
 
             ' Cannot do much, if no parameters have been defined correctly
             If (minLength <= 0 Or maxLength <= 0 Or minLength > maxLength) Then
-                GeneratePassword = Nothing
+                Return ""
             End If
 
             ' Build the set of characters from which we will be choosing the random password. 
@@ -224,6 +232,10 @@ Public Class RandomPassword
                 If lowerCaseChars Then _chars &= PASSWORD_CHARS_LCASE
                 If upperCaseChars Then _chars &= PASSWORD_CHARS_UCASE
                 If numericChars Then _chars &= PASSWORD_CHARS_NUMERIC
+            End If
+
+            If _chars.Length = 0 Then
+                Return ""
             End If
 
             ' create a local char array containing the chosen set of chars
