@@ -185,10 +185,9 @@ Public Class RemoteAgentDiscoveryController
             sql &= "INNER JOIN [PrivilegedAccounts] ON PrivilegedAccounts.PrivilegedAccountID = DiscoveryJobs.PrivilegedAccountID "
             sql &= "FULL OUTER JOIN [ADDomains] ON ADDomains.ADDomainID = DiscoveryJobs.ADDomainID "
             ' Non-Hosts jobs also need a list with PasswordResetEnabled = 1. A job is due when
-            ' RunNow is set or NextAgentSchedule has passed. InProgress is not part of the filter,
-            ' and NextAgentSchedule only moves when results are posted, so a due scheduled job is
-            ' handed out on every poll until its results arrive.
-            sql &= "WHERE (DiscoveryJobs.Enabled = 1) AND ((DiscoveryJobs.JobType <> 'Hosts' AND PasswordLists.PasswordResetEnabled = 1) OR (DiscoveryJobs.JobType = 'Hosts')) AND (DiscoveryJobs.SiteID = @SiteID) AND ((DiscoveryJobs.RunNow = 1) OR (NextAgentSchedule <= GetDate())) "
+            ' RunNow is set, or when NextAgentSchedule has passed and the job is not already in
+            ' progress. NextAgentSchedule only moves when results are posted.
+            sql &= "WHERE (DiscoveryJobs.Enabled = 1) AND ((DiscoveryJobs.JobType <> 'Hosts' AND PasswordLists.PasswordResetEnabled = 1) OR (DiscoveryJobs.JobType = 'Hosts')) AND (DiscoveryJobs.SiteID = @SiteID) AND ((DiscoveryJobs.RunNow = 1) OR ((NextAgentSchedule <= GetDate()) AND (ISNULL(DiscoveryJobs.InProgress, 0) = 0))) "
             SQLCmd = New SqlCommand(sql, SQLConn)
             SQLCmd.Parameters.AddWithValue("@SiteID", SiteID)
             Dim SQLReader As SqlDataReader = SQLCmd.ExecuteReader()
@@ -660,17 +659,19 @@ Public Class RemoteAgentDiscoveryController
 
                                 ' Mac OS X accounts are added without password resets and are not
                                 ' reset afterwards.
+                                Dim AccountResetEnabled As Boolean = PasswordResetEnabled
+                                Dim AccountResetPassword As Boolean = ResetPassword
                                 If Row("OperatingSystem").ToLower() = "mac os x" Then
-                                    PasswordResetEnabled = False
-                                    ResetPassword = False
+                                    AccountResetEnabled = False
+                                    AccountResetPassword = False
                                 End If
 
                                 ' Add new Account to Passwordstate
                                 HostID = AddPassword("0", Row("HostID"), Row("HostName").ToString(), Row("OperatingSystem").ToString(), Row("NewTitle").ToString(), Row("UserName").ToString(), Row("AccountTypeID"), InitialPassword,
-                                 PasswordList, PasswordListID, EnablePasswordResetSchedule, PasswordResetSchedule, AddDaysToExpiryDate, PasswordResetEnabled, Row("NewDescription").ToString(), PrivilegedAccountID, ScriptID, RequiresCheckOut,
+                                 PasswordList, PasswordListID, EnablePasswordResetSchedule, PasswordResetSchedule, AddDaysToExpiryDate, AccountResetEnabled, Row("NewDescription").ToString(), PrivilegedAccountID, ScriptID, RequiresCheckOut,
                                  ChangeOnCheckin, CheckInSchedule, ValidationScriptID, SiteID, HeartbeatEnabled)
 
-                                If ResetPassword = True Then
+                                If AccountResetPassword = True Then
                                     ' HostID here holds the new PasswordID. ResetPassword applies
                                     ' InitialPassword to it, queuing a reset task when the
                                     ' password is reset-enabled.
@@ -1269,7 +1270,7 @@ Public Class RemoteAgentDiscoveryController
                                 Else
                                     If SimulationMode = False Then
                                         If Row("AccountType").ToString() = "Active Directory" Then
-                                            HostID = AddPassword(ADDomainID, "0", "", Row("HostName").ToString(), Row("NewTitle").ToString(), Row("UserName").ToString(), Row("AccountTypeID").ToString(), InitialPassword, PasswordList, PasswordListID, EnablePasswordResetSchedule, PasswordResetSchedule, AddDaysToExpiryDate, PasswordResetEnabled,
+                                            HostID = AddPassword(ADDomainID, "0", Row("HostName").ToString(), "", Row("NewTitle").ToString(), Row("UserName").ToString(), Row("AccountTypeID").ToString(), InitialPassword, PasswordList, PasswordListID, EnablePasswordResetSchedule, PasswordResetSchedule, AddDaysToExpiryDate, PasswordResetEnabled,
                                          Row("NewDescription").ToString(), PrivilegedAccountID, "0", RequiresCheckOut, ChangeOnCheckin, CheckInSchedule, Row("ValidationScriptID").ToString(), SiteID, HeartbeatEnabled)
                                         Else
                                             Dim WindowsResetPasswordScriptID As String = ""
@@ -1838,9 +1839,9 @@ Public Class RemoteAgentDiscoveryController
         Dim NextAgentSchedule As DateTime = DateTime.MinValue
         Dim CurrentDateTime As Date = Common.GetCurrentDateTime()
         Dim Heartarr() As String = RandomHeartbeatTime.Split(":")
-        ' The heartbeat string is added to the current time as an offset, not used as a clock
-        ' time. Example: at 10:00, a value of "07:30" gives 17:30 the same day.
-        NextAgentSchedule = CurrentDateTime.AddHours(Heartarr(0)).AddMinutes(Heartarr(1))
+        ' The heartbeat string is used as a clock time today, or tomorrow if it has passed.
+        ' Example: at 10:00, a value of "07:30" gives 07:30 the next day.
+        NextAgentSchedule = CurrentDateTime.Date.AddHours(Heartarr(0)).AddMinutes(Heartarr(1))
         If NextAgentSchedule < Common.GetCurrentDateTime Then
             NextAgentSchedule = NextAgentSchedule.AddHours(24)
         End If
@@ -2285,9 +2286,8 @@ Public Class RemoteAgentDiscoveryController
             If DayOfMonth = "0" Then	' This will mean the last day of the month
                 dTemp = GetLastDayOfMonth(myMonth, myYear)
                 NextAgentSchedule = dTemp.AddHours(DiscoveryHour).AddMinutes(DiscoveryMinute)
-                ' AddMonths clamps the day, so a passed 31 January moves to the last day of
-                ' February.
-                If NextAgentSchedule < Common.GetCurrentDateTime Then NextAgentSchedule = NextAgentSchedule.AddMonths(1)
+                ' A passed last day moves to the last day of the following month.
+                If NextAgentSchedule < Common.GetCurrentDateTime Then NextAgentSchedule = GetLastDayOfMonth(myMonth + 1, myYear).AddHours(DiscoveryHour).AddMinutes(DiscoveryMinute)
             Else
                 ' A day number that does not exist in the current month falls back to the month's
                 ' last day. Example: DayOfMonth = 31 in April fails IsDate for "2024-4-31" and
