@@ -14,7 +14,7 @@ Public Class RemoteDesktopManager
         Using _SQLConnection As New SqlConnection(ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
             _SQLConnection.Open()
 
-            _SQL = "SELECT PasswordListID, APIKey FROM [PasswordLists] WHERE (APIKey IS NOT NULL) OR (APIKey <> '')"
+            _SQL = "SELECT PasswordListID, APIKey FROM [PasswordLists] WHERE (APIKey IS NOT NULL) AND (APIKey <> '')"
 
             Dim command As SqlCommand = New SqlCommand(_SQL, _SQLConnection)
             Dim dataReader As SqlDataReader = command.ExecuteReader
@@ -71,7 +71,7 @@ Public Class RemoteDesktopManager
         Using _SQLConnection As New SqlConnection(ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
             _SQLConnection.Open()
 
-            _SQL = "SELECT PasswordListID, APIKey FROM [PasswordLists] WHERE (APIKey IS NOT NULL) OR (APIKey <> '')"
+            _SQL = "SELECT PasswordListID, APIKey FROM [PasswordLists] WHERE (APIKey IS NOT NULL) AND (APIKey <> '')"
 
             Dim command As SqlCommand = New SqlCommand(_SQL, _SQLConnection)
             Dim dataReader As SqlDataReader = command.ExecuteReader
