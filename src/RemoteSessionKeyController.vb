@@ -135,6 +135,9 @@ Public Class RemoteSessionKeyController
         End Using
 
         ''Return the Private Key
+        If MyPrivateKeys.Count = 0 Then
+            Common.ShowHttpResponseMessage(HttpStatusCode.NotFound, String.Format("PasswordID '{0}' not found.", strPasswordID), True)
+        End If
         Return Request.CreateResponse(HttpStatusCode.OK, MyPrivateKeys.Item(0))
 
     End Function
