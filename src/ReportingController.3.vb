@@ -169,7 +169,7 @@ Partial Public Class ReportingController
         dt.Columns.Add("High Availability Nodes")
 
 
-        Dim SqlConnection As New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+        Using SqlConnection As New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
 
         ' Open Connection
         SqlConnection.Open()
@@ -258,6 +258,7 @@ Partial Public Class ReportingController
         SqlReader.Dispose()
         SqlCmd.Dispose()
         SqlConnection.Dispose()
+        End Using
 
         Return dt
     End Function
