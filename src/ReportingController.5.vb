@@ -356,14 +356,15 @@ Partial Public Class ReportingController
         If AuthenticationOptionDT.Rows.Count <> "0" Then
             'Get Users on the Reporting Datatable
             For Each User As Object In ReportDT.Rows
+                User("AuthenticationOption") = GetAuthenticationDescription(AuthenticationOptionClient, User("AuthenticationValue"), PostSAMLAuthentication)
                 'Get the Users Authentication Option from the Users Authentication Policy Settings Datatable
                 For Each Row As DataRow In AuthenticationOptionDT.Rows
                     ' Every matching row overwrites the previous one, so the last match wins.
                     ' Because rows arrive ordered by OrderIndex ascending, that is the highest
                     ' OrderIndex. For example, if policies with OrderIndex 1 and 3 both cover
-                    ' a user, the value from 3 is kept. A matching policy also replaces
-                    ' whatever the user's own AuthenticationValue held.
-                    If User("UserID") = Row("UserID") Then
+                    ' a user, the value from 3 is kept. A matching policy applies only when
+                    ' the user's own AuthenticationValue is empty.
+                    If User("UserID") = Row("UserID") AndAlso User("AuthenticationValue").ToString = "" Then
                         'Add the User Account Policy Authentication Option to the Users' row
                         User("AuthenticationOption") = GetAuthenticationDescription(AuthenticationOptionClient, Row("AuthenticationValue"), PostSAMLAuthentication)
                     End If
