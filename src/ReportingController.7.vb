@@ -194,7 +194,7 @@ Partial Public Class ReportingController
         datPasswords.Columns.Add("AccessNotes")
 
 
-        Dim dbConnection As New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+        Using dbConnection As New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
         dbConnection.Open()
 
         strSQL = "SELECT PasswordLists.*, REPLACE(PasswordLists.TreePath + '\' + PasswordLists.PasswordList, '\\', '\') AS CombinedTreePath "
@@ -245,7 +245,7 @@ Partial Public Class ReportingController
 
         reader.Dispose()
         command.Dispose()
-        dbConnection.Dispose()
+        End Using
 
         Return datPasswords
 
