@@ -466,7 +466,7 @@ End Class
                    SessionTime = EndTime.Subtract(row("StartTime"))
 
                    ' Format the output to the same as SQL Server Job History Step Duration ("HH:mm:ss")
-                   SessionTimeFormatted = SessionTime.Hours.ToString().PadLeft(2, "0"c) + ":" + SessionTime.Minutes.ToString().PadLeft(2, "0"c) + ":" + SessionTime.Seconds.ToString().PadLeft(2, "0"c)
+                   SessionTimeFormatted = CLng(Math.Floor(SessionTime.TotalHours)).ToString().PadLeft(2, "0"c) + ":" + SessionTime.Minutes.ToString().PadLeft(2, "0"c) + ":" + SessionTime.Seconds.ToString().PadLeft(2, "0"c)
 
                    Using connection As OleDbConnection = New OleDbConnection("Provider=SQLNCLI11;" + ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
 
