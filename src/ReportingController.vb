@@ -403,6 +403,7 @@ Partial Public Class ReportingController
             Query = Query & "ORDER BY Auditing.AuditID DESC"
 
             sqlCmd = New SqlCommand(Query, SqlConn)
+            sqlCmd.CommandTimeout = 0
 
             If UserID <> "" Then sqlCmd.Parameters.AddWithValue("@UserID", UserID)
             If Duration <> "" Then
