@@ -135,9 +135,9 @@ Public Class ResetPassword
                         End If
                         Common.AddDebugInfoData("Password Reset Portal Error", AuditMessage, "Error")
                     Else
+                        myReturn.Success = True
                         UpdateLastUsedPortal(UserName)
                         SetUserAuthState(UserName, False)
-                        myReturn.Success = True
                     End If
                     userentry.Close()
                     userentry = Nothing
@@ -147,8 +147,11 @@ Public Class ResetPassword
                 searcher = Nothing
             End Using
         Catch ex As Exception
-            myReturn.Success = False
-            myReturn.ReturnFlag = "F"
+            Common.AddDebugInfoData("Password Reset Portal Error", "An unexpected error has occurred performing a Password reset for UserID '" & UserName & "'. Error = " & ex.Message, "Error")
+            If Not myReturn.Success Then
+                myReturn.ReturnFlag = "F"
+                myReturn.Message = "An unexpected error has occurred. Please ask your Administrators to investigate."
+            End If
         End Try
         Return myReturn
     End Function
@@ -298,8 +301,11 @@ Public Class ResetPassword
         Comm.Parameters.AddWithValue("State", State)
         Comm.Parameters.AddWithValue("UserID", UserID)
         objConn.Open()
-        Comm.ExecuteNonQuery()
-        objConn.Close()
+        Try
+            Comm.ExecuteNonQuery()
+        Finally
+            objConn.Close()
+        End Try
 
     End Sub
 
@@ -314,8 +320,11 @@ Public Class ResetPassword
         Dim Comm As New OleDbCommand(sSQL, objConn)
         Comm.Parameters.AddWithValue("UserID", UserID)
         objConn.Open()
-        Comm.ExecuteNonQuery()
-        objConn.Close()
+        Try
+            Comm.ExecuteNonQuery()
+        Finally
+            objConn.Close()
+        End Try
 
     End Sub
 
