@@ -100,12 +100,14 @@ Public Class SecurityGroupController
                     oCommand.Parameters.AddWithValue("ObjectSID", strSecurityGroupSID)
                     oCommand.Parameters.AddWithValue("SiteID", "0")
 
-                    oConnection.Open()
-                    ' Takes the first column of the first row, which is the new identity, and
-                    ' converts it to a number for the lookup at the end.
-                    intNewSecurityGroupID = CLng(oCommand.ExecuteScalar())
-
-                    oConnection.Close() : oCommand.Dispose() : oConnection.Dispose()
+                    Try
+                        oConnection.Open()
+                        ' Takes the first column of the first row, which is the new identity, and
+                        ' converts it to a number for the lookup at the end.
+                        intNewSecurityGroupID = CLng(oCommand.ExecuteScalar())
+                    Finally
+                        oConnection.Close() : oCommand.Dispose() : oConnection.Dispose()
+                    End Try
 
                     ' Add auditing record specifying what id was updated/added
                     Dim auditDescription = "The Web API Account (WebAPI) added the Active Directory Security Group '" & SecurityGroup.SecurityGroupName & "' to Passwordstate."
@@ -190,12 +192,14 @@ Public Class SecurityGroupController
                 strADDomainFQDN = strADDomainFQDN + ":636"
             End If
 
-            Dim colResults As System.DirectoryServices.SearchResultCollection
+            Dim colResults As DirectoryServices.SearchResultCollection = Nothing
 
             Dim objDirectory As New DirectoryServices.DirectoryEntry
             objDirectory = New DirectoryServices.DirectoryEntry("LDAP://" & strADDomainFQDN, UserName, Password, strValue)
 
-            Dim objADSearch As DirectoryServices.DirectorySearcher = New DirectoryServices.DirectorySearcher(objDirectory)
+            Dim objADSearch As DirectoryServices.DirectorySearcher = Nothing
+            Try
+            objADSearch = New DirectoryServices.DirectorySearcher(objDirectory)
             ' Setting a page size makes the searcher page through results instead of stopping
             ' at the server's size limit.
             objADSearch.PageSize = 1000 'So we can return more than the normal 1,000 record limit 
@@ -214,11 +218,17 @@ Public Class SecurityGroupController
             objADSearch.Filter = "(&(objectClass=group)(cn=" + strSearch + "))"
 
             ' If several groups share the cn, the SID of the last result is returned.
-            For Each objSearchResult As DirectoryServices.SearchResult In objADSearch.FindAll()
+            colResults = objADSearch.FindAll()
+            For Each objSearchResult As DirectoryServices.SearchResult In colResults
                 ' objectSID is binary; SecurityIdentifier turns it into the S-1-... text form
                 ' stored in ObjectSID.
                 strResult = New System.Security.Principal.SecurityIdentifier(objSearchResult.Properties("objectSID")(0), 0).ToString
             Next
+            Finally
+                If colResults IsNot Nothing Then colResults.Dispose()
+                If objADSearch IsNot Nothing Then objADSearch.Dispose()
+                objDirectory.Dispose()
+            End Try
         End If
 
         Return strResult

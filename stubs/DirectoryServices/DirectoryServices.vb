@@ -13,6 +13,7 @@ Namespace DirectoryServices
     End Enum
 
     Public Class DirectoryEntry
+        Implements IDisposable
         Public Path As String = ""
         Public Username As String
         Public Password As String
@@ -24,13 +25,26 @@ Namespace DirectoryServices
         Public Sub New(path As String, username As String, password As String, authenticationType As System.DirectoryServices.AuthenticationTypes)
             Me.Path = path : Me.Username = username : Me.Password = password : Me.AuthenticationType = authenticationType
         End Sub
+
+        ' Holds nothing to release: the searcher keeps one connection per server.
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     Public Class SearchResult
         Public ReadOnly Properties As New Dictionary(Of String, List(Of Object))(StringComparer.OrdinalIgnoreCase)
     End Class
 
+    Public Class SearchResultCollection
+        Inherits List(Of SearchResult)
+        Implements IDisposable
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
     Public Class DirectorySearcher
+        Implements IDisposable
         Private Shared ReadOnly BinaryAttributes As String() = {"objectSid", "objectGUID"}
         Private Shared ReadOnly Connections As New Dictionary(Of String, LdapConnection)
         Public SearchRoot As DirectoryEntry
@@ -44,11 +58,11 @@ Namespace DirectoryServices
         End Sub
 
         ''' <summary>Searches below the path's DN (LDAP://host[:port][/DN]; none: the server's default base).</summary>
-        Public Function FindAll() As List(Of SearchResult)
+        Public Function FindAll() As SearchResultCollection
             Dim address As New Uri(SearchRoot.Path)
             Dim ssl = (SearchRoot.AuthenticationType And System.DirectoryServices.AuthenticationTypes.SecureSocketsLayer) <> 0
             Dim port = If(address.Port > 0, address.Port, If(ssl, 636, 389))
-            Dim results As New List(Of SearchResult)
+            Dim results As New SearchResultCollection
             ' Novell's reader thread can fail with ObjectDisposedException after a disconnect, which
             ' ends the whole process; so each server's connection stays open and is used again.
             SyncLock Connections
@@ -82,5 +96,8 @@ Namespace DirectoryServices
             End SyncLock
             Return results
         End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 End Namespace
