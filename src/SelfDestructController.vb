@@ -87,7 +87,7 @@ Public Class SelfDestructController
             Dim ExpiresAt As String = ""
            
             ' ExpiresAt
-            If IsNothing (SelfDestruct.ExpiresAt)  
+            If String.IsNullOrEmpty(SelfDestruct.ExpiresAt)  
                 Common.ShowHttpResponseMessage(System.Net.HttpStatusCode.BadRequest, String.Format("The ExpiresAt field is mandatory and must have a value specified."),True)      
             Else
 
@@ -291,6 +291,7 @@ Public Class SelfDestructController
         End If        
         dr.Dispose()
         cmd.Dispose()
+        conn.Dispose()
         
         Return SelfDestructTable
     End Function
@@ -696,7 +697,7 @@ Public Class SelfDestructController
         If SystemSettings.SelfDestructSiteEmbedded = "True"
             SelfDestructAddressURL = SystemSettings.SelfDestructURL.TrimEnd("/"c) & "/selfdestruct/api/selfdestruct/"
         Else
-            SelfDestructAddressURL = SystemSettings.SelfDestructURL.TrimEnd("/"c) & "//api/selfdestruct/"
+            SelfDestructAddressURL = SystemSettings.SelfDestructURL.TrimEnd("/"c) & "/api/selfdestruct/"
         End If
 
         EncryptedMessage = Passwordstate.Crypto.AES_Encrypt_SelfDestruct(MessageContent, SelfDestructEncryptionKey)
