@@ -8,7 +8,7 @@ Public Class Transcoder
 
     Private Const IN_BYTE_SIZE As Integer = 8
     Private Const OUT_BYTE_SIZE As Integer = 5
-    Private Const Base32Alphabet As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ234567 "
+    Private Const Base32Alphabet As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ234567"
     Private Shared alphabet As Char() = "ABCDEFGHIJKLMNOPQRSTUVWXYZ234567".ToCharArray()
 
 
