@@ -1921,7 +1921,7 @@ Public Class WebChartsController
             oleDBConnection.Dispose()
         ' No, so we need to find all PasswordListID's and its children for the current user
         Else
-            Dim oleDBConnection As New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+            Using oleDBConnection As New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
             oleDBConnection.Open()
 
             Sql = ";WITH cteTreeViewState(PasswordListID, ParentListID) AS ( " & _
@@ -1957,6 +1957,7 @@ Public Class WebChartsController
             reader.Dispose()
             command.Dispose()
             oleDBConnection.Dispose()
+            End Using
         End If
 
         ' Check all variables have a value to avoid SQL errors
