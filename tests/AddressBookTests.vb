@@ -453,6 +453,7 @@ Public Class AddressBookTests
                     Assert.Equal(HttpStatusCode.BadRequest, r.StatusCode)
                     Assert.Equal("The " & name & " field is mandatory and must have a value specified.", Phrase(r))
                 Next
+                Assert.Equal(HttpStatusCode.BadRequest, Send("POST", "api/selfdestruct", Json(Plus(fields, "ExpiresAt", ""))).StatusCode)
                 Dim r2 = Send("POST", "api/selfdestruct", Json(Without(fields, "Message")))
                 Assert.Equal(HttpStatusCode.BadRequest, r2.StatusCode)
                 Assert.Contains("The Message field is mandatory", Phrase(r2))

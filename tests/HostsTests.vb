@@ -395,6 +395,7 @@ Public Class HostsTests
         Assert.Equal(HttpStatusCode.Unauthorized, PostSessionKey("nobody" & u, passwordID, "rskey" & u).StatusCode)
         Assert.Contains("APIKey not specified", Api.Body(PostSessionKey(userID, passwordID, Nothing)))
         Assert.Contains("UserID not specified", Api.Body(PostSessionKey(Nothing, passwordID, "rskey" & u)))
+        Assert.Equal(HttpStatusCode.NotFound, PostSessionKey(userID, 0, "rskey" & u).StatusCode)
 
         ' A stored field whose inner PasswordID is another password's is a data integrity error.
         Api.Exec("UPDATE [Passwords] SET GenericField2 = @v WHERE PasswordID = @p", "@v", Passwordstate.Crypto.ToHexString(Passwordstate.Crypto.AES_Encrypt("0¿KEY")), "@p", passwordID)
