@@ -222,6 +222,7 @@ Public Class SearchPasswordListsController
                     objPasswordList.CodePage = Common.GetCodePageName(Reader("CodePage").ToString)
                     objPasswordList.PreventPasswordReuse = Reader("PreventPasswordReuse").ToString
 
+                    currentAuthType = ""
                     Select Case Reader("AuthenticationType").ToString
                         Case 0
                             currentAuthType = "None Required"
