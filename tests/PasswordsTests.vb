@@ -205,7 +205,7 @@ Public Class PasswordsTests
     Public Sub SearchPasswords_InOneListAndInAll()
         Dim list = MakeList()
         Dim word = "srch" & Guid.NewGuid().ToString("N").Substring(0, 8)
-        Dim a = CInt(AddPassword(list, New With {.Title = word & " one", .UserName = "carol", .Password = "Search-Pass-1"})("PasswordID"))
+        Dim a = CInt(AddPassword(list, New With {.Title = word & " one's", .UserName = "carol", .Password = "Search-Pass-1"})("PasswordID"))
         Dim b = CInt(AddPassword(list, New With {.Title = word & " two", .UserName = "dave", .Password = "Search-Pass-2"})("PasswordID"))
         AddPassword(list, New With {.Title = "unrelated", .Password = "Search-Pass-3"})
 
@@ -216,6 +216,7 @@ Public Class PasswordsTests
         Assert.Equal({a, b}, rows.Select(Function(r) CInt(r("PasswordID"))).OrderBy(Function(i) i).ToArray())
         Assert.Equal("Search-Pass-1", CStr(ById(rows, a)("Password")))
         Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE PasswordID = @id AND Activity = 'Password Retrieved'", "@id", a)))
+        Assert.Equal(a, CInt(JArray.Parse(Api.Body(Api.Send("GET", "api/searchpasswords/" & list.ID & "?Search=one's", Nothing, Key(list)))).Single()("PasswordID")))
 
         Dim system = New Dictionary(Of String, String) From {{"APIKey", Api.SystemKey}}
         Dim everywhere = JArray.Parse(Api.Body(Api.Send("GET", "api/searchpasswords?Search=" & word, Nothing, system)))
@@ -415,6 +416,17 @@ Public Class PasswordsTests
         Dim none = Api.Send("GET", "api/searchpasswords/" & list.ID & "?UserName=erin&Description=" & word & "-desc&AndOr=AND", Nothing, Key(list))
         Assert.Equal(Net.HttpStatusCode.NotFound, none.StatusCode)
         Assert.Contains("return zero results", Api.Body(none))
+        ' A search of every list leaves out the rows of a list that shuts out the caller's address.
+        Dim fenced = MakeList()
+        AddPassword(fenced, New With {.Title = word & " c", .Password = "Crit-Pass-3"})
+        Api.Exec("UPDATE [PasswordLists] SET APIAllowedIPRanges = @r WHERE PasswordListID = @id", "@r", Passwordstate.Crypto.AES_Encrypt("203.0.113.*"), "@id", fenced.ID)
+        Api.Exec("UPDATE [SystemSettings] SET XForwardedAddresses = @x", "@x", Passwordstate.Crypto.AES_Encrypt("10.255.255.1"))
+        Try
+            Dim everywhere = Api.Send("GET", "api/searchpasswords?Title=" & word, Nothing, New Dictionary(Of String, String) From {{"APIKey", Api.SystemKey}, {"X-Forwarded-For", "198.51.100.9"}})
+            Assert.Equal({a, b}, JArray.Parse(Api.Body(everywhere)).Select(Function(r) CInt(r("PasswordID"))).OrderBy(Function(i) i).ToArray())
+        Finally
+            Api.Exec("UPDATE [SystemSettings] SET XForwardedAddresses = NULL")
+        End Try
 
         Dim hidden = JArray.Parse(Api.Body(Api.Send("GET", "api/searchpasswords/" & list.ID & "?Search=" & word & "&ExcludePassword=true", Nothing, Key(list))))
         Assert.Equal(2, hidden.Count)
