@@ -1645,7 +1645,7 @@ CheckReadPasswordAuditing:
                 sMinutes = strheartbeat(1).ToString.PadLeft(2, "0")
 
                 ' get new time for heartbeat
-                HeartbeatTime = CurrentTime.AddHours(sHours)
+                HeartbeatTime = CurrentTime.Date.AddHours(sHours)
                 HeartbeatTime = HeartbeatTime.AddMinutes(sMinutes)
 
                 ' check if we need to add additional day - or we have not run in the last 24 hours - in which case the majority of the time values would be in the past
@@ -1667,7 +1667,7 @@ CheckReadPasswordAuditing:
                 sMinutes = strheartbeat(1).ToString.PadLeft(2, "0")
 
                 ' get new time for heartbeat
-                HeartbeatTime = CurrentTime.AddHours(sHours)
+                HeartbeatTime = CurrentTime.Date.AddHours(sHours)
                 HeartbeatTime = HeartbeatTime.AddMinutes(sMinutes)
 
                 ' check if we need to add additional day - or we have not run in the last 24 hours - in which case the majority of the time values would be in the past
