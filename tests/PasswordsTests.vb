@@ -59,8 +59,8 @@ Public Class PasswordsTests
 
     <Fact>
     Public Sub AddPassword_StoresEncryptedValueAndHistory()
-        Dim list = MakeList()
-        Dim first = AddPassword(list, New With {.Title = "Router", .UserName = "admin", .Password = "Blue-Ocean-42", .GenericField1 = "green"})
+        Dim list = MakeList("SiteID = 1")
+        Dim first = AddPassword(list, New With {.Title = "Router", .UserName = "admin", .Password = "Blue-Ocean-42", .GenericField1 = "green", .HeartbeatSchedule = "2:30"})
         Dim second = AddPassword(list, New With {.Title = "Switch", .GeneratePassword = True})
         Dim firstID = CInt(first("PasswordID"))
         Dim secondID = CInt(second("PasswordID"))
@@ -71,6 +71,7 @@ Public Class PasswordsTests
         Assert.Equal(firstID & "¿Blue-Ocean-42", StoredPassword(firstID))
         Assert.Equal(secondID & "¿" & CStr(second("Password")), StoredPassword(secondID))
         Assert.Equal(list.ID, CInt(Api.Exec("SELECT PasswordListID FROM [Passwords] WHERE PasswordID = @id", "@id", firstID)))
+        Assert.Equal(New TimeSpan(2, 30, 0), CDate(Api.Exec("SELECT NextAgentSchedule FROM [Passwords] WHERE PasswordID = @id", "@id", firstID)).TimeOfDay)
         Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [PasswordHistory] WHERE PasswordID = @id", "@id", secondID)))
         Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE PasswordID = @id AND Activity = 'Password Added'", "@id", firstID)))
 
@@ -158,9 +159,12 @@ Public Class PasswordsTests
 
     <Fact>
     Public Sub UpdatePassword_KeepsOldValueInHistory()
-        Dim list = MakeList()
+        Dim list = MakeList("SiteID = 1")
         Dim first = CInt(AddPassword(list, New With {.Title = "Db", .UserName = "sa", .Password = "Old-Value-11"})("PasswordID"))
         Dim second = CInt(AddPassword(list, New With {.Title = "Ftp", .Password = "Old-Value-22"})("PasswordID"))
+        ' Access that ends on a password change goes, also that of a group without members.
+        Dim group = CInt(Api.Exec("INSERT INTO [SecurityGroups] (SecurityGroupName, ADSecurityGroup) VALUES (@n, 0); SELECT SCOPE_IDENTITY()", "@n", list.Name))
+        Api.Exec("INSERT INTO [PasswordsACL] (PasswordID, SecurityGroupID, Permissions, AccessExpiresOnPasswordChange) VALUES (@p, @g, 'V', 1)", "@p", first, "@g", group)
 
         Dim response = Api.Send("PUT", "api/passwords", "{""PasswordID"":""" & first & """,""Password"":""New-Value-11"",""Notes"":""rotated""}", Key(list))
         Dim text = Api.Body(response)
@@ -173,10 +177,20 @@ Public Class PasswordsTests
         Dim history = Api.Query("SELECT Password FROM [PasswordHistory] WHERE PasswordID = @id ORDER BY PasswordHistoryID", "@id", first)
         Assert.Equal(2, history.Rows.Count)
         Assert.Equal(first & "¿Old-Value-11", Passwordstate.Crypto.AES_Decrypt(DirectCast(history.Rows(0)(0), Byte())))
+        Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [PasswordsACL] WHERE PasswordID = @id", "@id", first)))
+
+        ' A password left out of the answer is still kept in history; a heartbeat time is a time of day.
+        Assert.Equal(Net.HttpStatusCode.OK, Api.Send("PUT", "api/passwords?ExcludePassword=true", "{""PasswordID"":""" & first & """,""Password"":""New-Value-12"",""HeartbeatSchedule"":""2:30""}", Key(list)).StatusCode)
+        Assert.Equal(first & "¿New-Value-12", Passwordstate.Crypto.AES_Decrypt(DirectCast(Api.Exec("SELECT Password FROM [PasswordHistory] WHERE PasswordID = @id ORDER BY PasswordHistoryID DESC", "@id", first), Byte())))
+        Assert.Equal(New TimeSpan(2, 30, 0), CDate(Api.Exec("SELECT NextAgentSchedule FROM [Passwords] WHERE PasswordID = @id", "@id", first)).TimeOfDay)
+
+        ' The validation flag alone is stored, and a later change of other fields keeps it.
+        Api.Send("PUT", "api/passwords", "{""PasswordID"":""" & second & """,""ValidatewithPrivAccount"":true}", Key(list))
 
         Dim generated = JArray.Parse(Api.Body(Api.Send("PUT", "api/passwords", "{""PasswordID"":""" & second & """,""GeneratePassword"":true}", Key(list))))(0)
         Assert.NotEqual("Old-Value-22", CStr(generated("Password")))
         Assert.Equal(second & "¿" & CStr(generated("Password")), StoredPassword(second))
+        Assert.True(CBool(Api.Exec("SELECT ValidatewithPrivAccount FROM [Passwords] WHERE PasswordID = @id", "@id", second)))
 
         ' A password that does not exist is refused.
         Assert.Equal(Net.HttpStatusCode.NotFound, Api.Send("PUT", "api/passwords", "{""PasswordID"":""999999"",""Title"":""x""}", Key(list)).StatusCode)
