@@ -369,8 +369,8 @@ Public Class PasswordListPermissionsController
         End Using
 
 
-        ' Delete skips the site check, so duplicate group names are not counted on this path; the
-        ' last row read supplies the ID used below.
+        ' Delete skips the site check, where duplicate group names are counted, so more than one
+        ' matching row is refused here as well.
         If PLPermission.ApplyPermissionsForUserID = "" Then
 
             ' Check Security Group type
@@ -393,10 +393,12 @@ Public Class PasswordListPermissionsController
                 End If
 
                 Dim SQLReader As SqlDataReader = SQLCmd.ExecuteReader()
+                Dim GroupCount As Int32 = 0
                 If SQLReader.HasRows Then
                     While SQLReader.Read
                         SecurityGroupID = SQLReader("SecurityGroupID").ToString
                         SecurityGroupName = SQLReader("SecurityGroupName").ToString
+                        GroupCount += 1
 
                         If SQLReader("ADSecurityGroup").ToString = "True" Then
                             AccessType = "Active Directory Security Group"
@@ -404,6 +406,9 @@ Public Class PasswordListPermissionsController
                             AccessType = "Local Security Group"
                         End If
                     End While
+                End If
+                If GroupCount > 1 Then
+                    Common.ShowHttpResponseMessage(HttpStatusCode.BadRequest, String.Format("There is more than one Security Group with the name of '" & PLPermission.ApplyPermissionsForSecurityGroupName & "' found. You will instead need to delete permissions using the 'ApplyPermissionsForSecurityGroupID' property to ensure the correct permissions are removed."), True)
                 End If
             End Using
         End If
