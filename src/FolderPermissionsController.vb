@@ -244,19 +244,23 @@ Public Class FolderPermissionsController
                 End If
 
                 Dim sqlReader As SqlDataReader = sqlCmd.ExecuteReader()
+                Dim GroupCount As Int32 = 0
                 If sqlReader.HasRows Then
                     While sqlReader.Read()
                         SecurityGroupID = sqlReader("SecurityGroupID").ToString() : SecurityGroupName = sqlReader("SecurityGroupName").ToString()
                         ADSecurityGroup = sqlReader("ADSecurityGroup").ToString()
+                        GroupCount += 1
                         ' ADSecurityGroup is a bit column, and its Boolean.ToString form is
-                        ' "True" or "False". If the name or ID matches several rows, the last
-                        ' row read sets the ID, the name and the group type.
+                        ' "True" or "False".
                         If ADSecurityGroup = "True" Then
                             ActiveDirectory = "Active Directory Security Group"
                         Else
                             ActiveDirectory = "Local Security Group"
                         End If
                     End While
+                End If
+                If GroupCount > 1 Then
+                    Common.ShowHttpResponseMessage(HttpStatusCode.BadRequest, String.Format("There is more than one Security Group with the name of '" & FolderPermission.ApplyPermissionsForSecurityGroupName & "' found. You will instead need to delete permissions using the 'ApplyPermissionsForSecurityGroupID' property to ensure the correct permissions are removed."), True)
                 End If
             End Using
         End If
