@@ -92,6 +92,9 @@ Public Class GeneratePasswordTests
                     Assert.Contains(parts(1), shortWords)
                     Assert.Contains(parts(2), shortWords)
                     Assert.Equal(4, Passwords(Api.Send("GET", "api/generatepassword?" & options & "&Qty=4", headers:=key)).Count)
+                    ' The passwords of one call differ: 24 of one lower-case letter are the 24 letters.
+                    Dim letters = Passwords(Api.Send("GET", "api/generatepassword?" & options.Replace("IncludeWordPhrases=true&minLength=6&maxLength=6", "IncludeWordPhrases=false&minLength=1&maxLength=1").Replace("ExcludeChars=xyz", "ExcludeChars=") & "&Qty=24", headers:=key))
+                    Assert.Equal(Lower, String.Concat(letters.OrderBy(Function(c) c)))
 
                     ' A generator of 16 to 20 upper-case and numeric characters, without A, B, C, 2, 3, 4.
                     Dim five = Passwords(Api.Send("GET", "api/generatepassword?PasswordGeneratorID=" & upperDigits & "&Qty=5", headers:=key))
@@ -227,6 +230,10 @@ Public Class GeneratePasswordTests
                                  "&lowerCaseChars=true&upperCaseChars=false&numericChars=false&ambiguousChars=true&specialChars=true&specialCharsText=!@" &
                                  "&bracketChars=true&bracketCharsText=()&NumberOfWords=0&MaxWordLength=0&PrefixAppend=&SeparateWords=")
                 Assert.Equal(all.OrderBy(Function(c) c), p.OrderBy(Function(c) c))
+                ' Excluded symbols leave the special and the bracket characters: "!" and ")" twice each.
+                p = Passwords(Api.Send("GET", "api/generatepassword?IncludeAlphaSpecial=true&IncludeWordPhrases=false&minLength=4&maxLength=4&lowerCaseChars=false&upperCaseChars=false&numericChars=false&higherAlphaRatio=false" &
+                                   "&ambiguousChars=false&specialChars=true&specialCharsText=!@&bracketChars=true&bracketCharsText=()&NumberOfWords=0&MaxWordLength=0&PrefixAppend=&SeparateWords=&ExcludeChars=@(&GeneratePattern=false&Pattern=", headers:=key)).Single()
+                Assert.Equal("!!))", String.Concat(p.OrderBy(Function(c) c)))
 
                 ' Words only (the alpha part off), space-separated, the trailing space trimmed.
                 Dim dictionary = Api.Query("SELECT Word FROM [WordDictionary] WHERE LEN(Word) <= 8").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Word"))).ToList()

@@ -124,6 +124,13 @@ Public Class HostsTests
                 Assert.Equal(HttpStatusCode.BadRequest, dup.StatusCode)
                 Assert.Contains("The Host Name 'win" & u & "' already exists", Api.Body(dup))
                 Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Hosts] WHERE HostName LIKE @n", "@n", "win" & u & "%")))
+                ' Posted again with an empty port and no SQL instance, the Linux host is a duplicate too.
+                Assert.Equal(HttpStatusCode.BadRequest, PostHost(New With {.HostName = "lin" & u, .HostType = "Linux", .OperatingSystem = "Debian " & u, .RemoteConnectionPortNumber = "", .Tag = "", .Title = ""}).StatusCode)
+
+                ' A host without a Title still joins the folder its name matches.
+                Dim r3 = PostHost(New With {.HostName = "lin" & u & "b", .HostType = "Linux", .OperatingSystem = "Linux", .RemoteConnectionPortNumber = "", .Tag = ""})
+                Assert.Equal(HttpStatusCode.Created, r3.StatusCode)
+                Assert.Equal({byType}, Folders(CInt(JObject.Parse(Api.Body(r3))("HostID"))).Intersect(mine))
             End Sub)
     End Sub
 

@@ -370,11 +370,11 @@ Public Class PasswordListsTests
         Assert.False(CBool(copyRow("AllowExport")))
         Assert.Equal(site, CInt(copyRow("SiteID")))
 
-        ' No list to copy from: none is added, and the tree path update of the id left at 0, its own
-        ' child in the tree, ends at SQL Server's recursion limit; the next call still answers.
+        ' No list or template to copy from: refused, and nothing is written for a list id of 0.
         Dim noSource = Post("""PasswordList"":""" & Unique("NoSource") & """,""Description"":""c"",""CopySettingsFromPasswordListID"":""987654""")
-        Assert.Equal(Net.HttpStatusCode.InternalServerError, noSource.StatusCode)
-        Api.Exec("DELETE FROM [TreeViewState] WHERE PasswordListID = 0")
+        AssertRefused(noSource, Net.HttpStatusCode.BadRequest, "CopySettingsFromPasswordListID of '987654' was not found")
+        AssertRefused(Post("""PasswordList"":""" & Unique("NoTemplate") & """,""Description"":""c"",""CopySettingsFromTemplateID"":""987654"""), Net.HttpStatusCode.BadRequest, "CopySettingsFromTemplateID of '987654' was not found")
+        Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [TreeViewState] WHERE PasswordListID = 0")))
 
         ' The parent folder's site wins over the SiteID asked for.
         Dim folder = AddFolder(Unique("SiteFolder"), False, otherSite)

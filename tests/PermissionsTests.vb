@@ -160,6 +160,7 @@ Public Class PermissionsTests
         Expect(Net.HttpStatusCode.Forbidden, Send("POST", "folderpermissions", """FolderID"":""" & folder & """,""Permission"":""V"",""ApplyPermissionsForUserID"":""nobody-here"""), "UserID of nobody-here was not found")
         Expect(Net.HttpStatusCode.Forbidden, Send("POST", "folderpermissions", """FolderID"":""" & folder & """,""Permission"":""V"",""ApplyPermissionsForSecurityGroupID"":""999999"""), "SecurityGroupID of 999999 was not found")
         Expect(Net.HttpStatusCode.BadRequest, Send("POST", "folderpermissions", """FolderID"":""" & folder & """,""Permission"":""V"",""ApplyPermissionsForSecurityGroupName"":""" & twinName & """"), "more than one Security Group")
+        Expect(Net.HttpStatusCode.BadRequest, Send("DELETE", "folderpermissions", """FolderID"":""" & folder & """,""ApplyPermissionsForSecurityGroupName"":""" & twinName & """"), "more than one Security Group")
         ' The request's own shape.
         Expect(Net.HttpStatusCode.Forbidden, Send("POST", "folderpermissions", f & ",""Permission"":""G"""), "only V, M or A")
         Expect(Net.HttpStatusCode.Forbidden, Send("POST", "folderpermissions", f & ",""Permission"":"""""), "The Permission property is blank")
@@ -207,6 +208,7 @@ Public Class PermissionsTests
         Expect(Net.HttpStatusCode.Forbidden, Send("POST", "passwordlistpermissions", """PasswordListID"":""" & list & """,""Permission"":""V"",""ApplyPermissionsForUserID"":""nobody-here"""), "UserID of nobody-here was not found")
         Expect(Net.HttpStatusCode.Forbidden, Send("POST", "passwordlistpermissions", """PasswordListID"":""" & list & """,""Permission"":""V"",""ApplyPermissionsForSecurityGroupName"":""no such group"""), "SecurityGroupName of no such group was not found")
         Expect(Net.HttpStatusCode.BadRequest, Send("POST", "passwordlistpermissions", """PasswordListID"":""" & list & """,""Permission"":""V"",""ApplyPermissionsForSecurityGroupName"":""" & twinName & """"), "more than one Security Group")
+        Expect(Net.HttpStatusCode.BadRequest, Send("DELETE", "passwordlistpermissions", """PasswordListID"":""" & list & """,""ApplyPermissionsForSecurityGroupName"":""" & twinName & """"), "more than one Security Group")
         Expect(Net.HttpStatusCode.Forbidden, Send("POST", "passwordlistpermissions", """PasswordListID"":""" & list & """,""Permission"":""V"",""ApplyPermissionsForUserID"":""" & remoteUser & """"), "they both must be set to 'Internal'")
         Expect(Net.HttpStatusCode.Forbidden, Send("POST", "passwordlistpermissions", l & ",""Permission"":""X"""), "only V, M or A")
         Expect(Net.HttpStatusCode.Forbidden, Send("POST", "passwordlistpermissions", l & ",""Permission"":""V"",""ApplyPermissionsForSecurityGroupID"":""1"""), "not both")
@@ -227,6 +229,8 @@ Public Class PermissionsTests
     Public Sub PasswordPermissions_Refusals_LeaveTheRowsAsTheyWere()
         Dim user = FoldersTests.AddUser(), other = FoldersTests.AddUser(), remoteUser = FoldersTests.AddUser(6)
         Dim remoteGroup = CInt(Api.Exec("INSERT INTO [SecurityGroups] (SecurityGroupName, ADSecurityGroup, SiteID) VALUES (@n, 0, 6); SELECT SCOPE_IDENTITY()", "@n", Unique("Remote")))
+        Dim twinName = Unique("Twin")
+        FoldersTests.AddGroup(twinName) : FoldersTests.AddGroup(twinName)
         Dim list = FoldersTests.CreateList(Unique("List"))
         Dim password = AddPassword(list)
         Dim p = """PasswordID"":""" & password & """,""ApplyPermissionsForUserID"":""" & user & """"
@@ -238,6 +242,7 @@ Public Class PermissionsTests
         Expect(Net.HttpStatusCode.Forbidden, Send("POST", "passwordpermissions", """PasswordID"":""" & password & """,""Permission"":""V"",""ApplyPermissionsForUserID"":""nobody-here"""), "UserID of nobody-here was not found")
         Expect(Net.HttpStatusCode.Forbidden, Send("POST", "passwordpermissions", """PasswordID"":""" & password & """,""Permission"":""V"",""ApplyPermissionsForUserID"":""" & remoteUser & """"), "Site Location for the User Account does not match")
         Expect(Net.HttpStatusCode.Forbidden, Send("POST", "passwordpermissions", """PasswordID"":""" & password & """,""Permission"":""V"",""ApplyPermissionsForSecurityGroupID"":""" & remoteGroup & """"), "Site Location for the Security Group does not match")
+        Expect(Net.HttpStatusCode.BadRequest, Send("DELETE", "passwordpermissions", """PasswordID"":""" & password & """,""ApplyPermissionsForSecurityGroupName"":""" & twinName & """"), "more than one Security Group")
         ' Passwords take V or M only.
         Expect(Net.HttpStatusCode.Forbidden, Send("POST", "passwordpermissions", """PasswordID"":""" & password & """,""Permission"":""A"",""ApplyPermissionsForUserID"":""" & other & """"), "only V or M")
         Expect(Net.HttpStatusCode.NotFound, Send("POST", "passwordpermissions", """PasswordID"":""999999"",""Permission"":""V"",""ApplyPermissionsForUserID"":""" & other & """"), "PasswordID '999999' Not Found")
