@@ -304,6 +304,8 @@ Public Class HostsTests
         Dim privateList = AddList("RDM P " & u, "\", "rdmP" & u, True)
         Dim emptyList = AddList("RDM E " & u, "\", "rdmE" & u)
         AddPassword(listA, "one", "user")
+        ' A list with an empty key is passed over.
+        Api.Exec("UPDATE [PasswordLists] SET APIKey = '' WHERE PasswordListID = @id", "@id", AddList("RDM Z " & u, "\", ""))
 
         Assert.Equal("Invalid Key", CStr(JObject.Parse(Api.Body(RdmGet("api/remotedesktopmanager?ReturnKeyType=1", "wrong" & u)))("APIKeyType")))
         ' The key may also come in the query string.

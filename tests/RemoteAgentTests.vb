@@ -277,6 +277,8 @@ Public Class RemoteAgentTests
             If handedOut Then Assert.Equal(False, row("RunNow"))
         Next
         Assert.Equal(True, Api.Exec("SELECT DiscoveryInProgress FROM [SiteLocations] WHERE SiteID = @s", "@s", agent.SiteID))
+        ' A job in progress is not handed out again by the next poll.
+        Assert.Empty(JArray.Parse(agent.Decrypt(Api.Send("GET", "api/RemoteAgentDiscovery/DiscoveryJobs?id=" & agent.SiteID, Nothing, agent.Checksum()))))
     End Sub
 
     <Fact>
@@ -496,8 +498,8 @@ Public Class RemoteAgentTests
         Dim mac = Insert("Hosts", New Dictionary(Of String, Object) From {{"HostName", "mac" & u}, {"HostType", "Mac"}, {"OperatingSystem", "Mac OS X"}, {"SiteID", agent.SiteID}, {"Folder", False}})
 
         Dim r = agent.PostResults("accountdiscovery", job, {
-            New With {.HostID = CStr(win), .HostName = "win" & u, .OperatingSystem = "Windows Server 2016", .UserName = "admin", .NewTitle = "win admin", .AccountTypeID = "7", .NewDescription = "", .Results = "New account"},
-            New With {.HostID = CStr(mac), .HostName = "mac" & u, .OperatingSystem = "Mac OS X", .UserName = "admin", .NewTitle = "mac admin", .AccountTypeID = "7", .NewDescription = "", .Results = "New account"}})
+            New With {.HostID = CStr(mac), .HostName = "mac" & u, .OperatingSystem = "Mac OS X", .UserName = "admin", .NewTitle = "mac admin", .AccountTypeID = "7", .NewDescription = "", .Results = "New account"},
+            New With {.HostID = CStr(win), .HostName = "win" & u, .OperatingSystem = "Windows Server 2016", .UserName = "admin", .NewTitle = "win admin", .AccountTypeID = "7", .NewDescription = "", .Results = "New account"}})
         Assert.Equal(HttpStatusCode.OK, r.StatusCode)
 
         Dim added = Api.Query("SELECT * FROM [Passwords] WHERE PasswordListID = @l ORDER BY Title", "@l", list)
@@ -508,6 +510,8 @@ Public Class RemoteAgentTests
         Dim macValue = Passwordstate.Crypto.AES_Decrypt(CType(macPassword("Password"), Byte())).Split("¿"c)(1)
         Assert.Equal(12, winValue.Length)
         Assert.NotEqual(winValue, macValue)
+        ' The next heartbeat is due at the account's heartbeat time of day.
+        Assert.Equal(TimeSpan.Parse(CStr(winPassword("HeartbeatSchedule"))), CDate(winPassword("NextAgentSchedule")).TimeOfDay)
 
         ' The reset-enabled account is queued for the agent to reset with that password.
         Dim queued = Api.Query("SELECT * FROM [ResetTasksQueue] WHERE PasswordID = @p", "@p", winPassword("PasswordID"))
