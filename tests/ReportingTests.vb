@@ -25,6 +25,8 @@ Public Class ReportData
         For Each u In {U1, U2}
             Api.Exec("INSERT INTO [SecurityGroupsMembership] (SecurityGroupID, UserID) VALUES (@g, @u)", "@g", Group, "@u", u)
         Next
+        ' A user account policy (Email Temporary Pin Code) covers U2 alone, whose own option stays in force.
+        Api.Exec("INSERT INTO [UserAccountPoliciesACL] (UserAccountPolicyID, UserID, SecurityGroupID) VALUES (@p, @u, 0)", "@p", Id("INSERT INTO [UserAccountPolicies] (AuthenticationOption, Enabled, OrderIndex) VALUES ('10', 1, 1)"), "@u", U2)
         Api.Exec("INSERT INTO [SecurityAdmins] (UserID, SecurityGroupID, Roles) VALUES (@u, 0, @r)", "@u", U1, "@r", "Yes" & String.Concat(Enumerable.Repeat(":No", 44)))
         Api.Exec("INSERT INTO [SecurityAdmins] (UserID, SecurityGroupID, Roles) VALUES ('', @g, @r)", "@g", Group, "@r", "No" & String.Concat(Enumerable.Repeat(":Yes", 44)))
 
