@@ -298,9 +298,9 @@ Public Class HostsController
         MyCommand.Parameters.AddWithValue("SiteID", SiteID)
 
         Dim MyDate As DateTime = New DateTime()
-        ' The schedule is now plus the heartbeat offsets. For example, at 10:00 with heartbeat
-        ' 14:30 it becomes 00:30 the next day.
-        MyDate = Common.GetCurrentDateTime.AddHours(MyHeartbeatHour).AddMinutes(MyHeartbeatMinute)
+        ' The schedule is the heartbeat time of day, today or, when it has passed, tomorrow. For
+        ' example, at 10:00 with heartbeat 14:30 it becomes 14:30 today.
+        MyDate = Common.GetCurrentDateTime.Date.AddHours(MyHeartbeatHour).AddMinutes(MyHeartbeatMinute)
         If MyDate < Common.GetCurrentDateTime Then
             MyDate = MyDate.AddHours(24)
         End If
