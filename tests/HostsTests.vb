@@ -68,10 +68,12 @@ Public Class HostsTests
                 Assert.Equal({"web" & u & "@Internal"}, names("HostName=" & u & "&DatabaseServerType=Oracle,MySQL"))
                 Assert.Empty(names("HostName=" & u & "&HostType=Router"))
 
-                Dim stored = Api.Query("SELECT HostName, SiteID, NextAgentSchedule FROM [Hosts] WHERE HostName LIKE @n ORDER BY HostName", "@n", "%" & u)
+                Dim stored = Api.Query("SELECT HostName, SiteID, NextAgentSchedule, HeartbeatHour, HeartbeatMinute FROM [Hosts] WHERE HostName LIKE @n ORDER BY HostName", "@n", "%" & u)
                 Assert.Equal(2, stored.Rows.Count)
                 Assert.Equal(siteID, CInt(stored.Rows(0)("SiteID")))
                 Assert.NotEqual(DBNull.Value, stored.Rows(0)("NextAgentSchedule"))
+                ' The first heartbeat falls at the host's heartbeat time of day.
+                Assert.Equal(New TimeSpan(CInt(stored.Rows(0)("HeartbeatHour")), CInt(stored.Rows(0)("HeartbeatMinute")), 0), CDate(stored.Rows(0)("NextAgentSchedule")).TimeOfDay)
                 Assert.Equal(DBNull.Value, stored.Rows(1)("NextAgentSchedule"))
             End Sub)
     End Sub
