@@ -80,6 +80,8 @@ Partial Public Class Common
                 If reader.HasRows Then
                     Do While reader.Read()
 
+                        If IsDBNull(reader("UserID")) Then Continue Do
+
                         QueueEmail("Password Access Expired - Password Changed", CStr(reader("UserID")), reader("EmailAddress").ToString, reader("FirstName").ToString, PasswordList, Title, "", "", "", "", "", "", "Passwordstate", "Web API")
 
                         EventDetails = "The Web API (WebAPI) removed " + reader("FirstName").ToString & " " & reader("Surname").ToString & "'s access to the Password called '" & Title & "' (" & PasswordList & ")."
@@ -252,7 +254,7 @@ Partial Public Class Common
     Public Shared Sub DeleteAuditRecordsForPassword(ByVal PasswordID As Integer)
         Dim strSQL As String = ""
 
-        Dim connection As New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+        Using connection As New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
 
         strSQL = "UPDATE [Auditing] SET PasswordID = NULL WHERE PasswordID = ?"
         Dim command As New OleDbCommand(strSQL, connection)
@@ -262,6 +264,7 @@ Partial Public Class Common
         connection.Close()
         command.Dispose()
         connection.Dispose()
+        End Using
     End Sub
     #End Region
 
@@ -410,7 +413,7 @@ Partial Public Class Common
     Public Shared Sub DeleteRecordedSessions(ByVal SiteID As String)
         Dim strSQL As String = ""
 
-        Dim connection As New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+        Using connection As New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
 
         strSQL = "DELETE FROM [SessionRecordings] WHERE (MarkedForDeletion = 1) AND (SiteID = ?)"
         Dim command As New OleDbCommand(strSQL, connection)
@@ -420,6 +423,7 @@ Partial Public Class Common
         connection.Close()
         command.Dispose()
         connection.Dispose()
+        End Using
     End Sub
     #End Region
 
@@ -496,7 +500,7 @@ Partial Public Class Common
                     For i As Integer = 0 To CInt(Qty) - 1
                         returnPassword = RandomPassword.Generate(CBool(reader("PG_IncludeAlphaSpecial")), CBool(reader("PG_IncludeWordPhrases")), CInt(reader("PG_MinLength")), CInt(reader("PG_MaxLength")), CBool(reader("PG_LowerCaseChars")), CBool(reader("PG_UpperCaseChars")), CBool(reader("PG_NumericChars")), CBool(reader("PG_HigherAlphaRatio")), CBool(reader("PG_AmbiguousChars")), CBool(reader("PG_SpecialChars")), CStr(reader("PG_SpecialCharsText")), CBool(reader("PG_BracketChars")), CStr(reader("PG_BracketCharsText")), CInt(reader("PG_NumberOfWords")), CInt(reader("PG_MaximumWordLength")), CStr(reader("PG_PrefixAppendWords")), CStr(reader("PG_SeparateWordsWith")), PasswordListID, reader("PG_ExcludeChars").ToString(), CBool(reader("PG_GeneratePattern")), reader("PG_Pattern").ToString())
 
-                        If Array.IndexOf(strArray, returnPassword) = -1 Then
+                        If returnPassword = "" OrElse Array.IndexOf(strArray, returnPassword) = -1 Then
                             strArray(i) = returnPassword
 
                             Dim result As New GeneratePassword

@@ -68,10 +68,12 @@ Public Class HostsTests
                 Assert.Equal({"web" & u & "@Internal"}, names("HostName=" & u & "&DatabaseServerType=Oracle,MySQL"))
                 Assert.Empty(names("HostName=" & u & "&HostType=Router"))
 
-                Dim stored = Api.Query("SELECT HostName, SiteID, NextAgentSchedule FROM [Hosts] WHERE HostName LIKE @n ORDER BY HostName", "@n", "%" & u)
+                Dim stored = Api.Query("SELECT HostName, SiteID, NextAgentSchedule, HeartbeatHour, HeartbeatMinute FROM [Hosts] WHERE HostName LIKE @n ORDER BY HostName", "@n", "%" & u)
                 Assert.Equal(2, stored.Rows.Count)
                 Assert.Equal(siteID, CInt(stored.Rows(0)("SiteID")))
                 Assert.NotEqual(DBNull.Value, stored.Rows(0)("NextAgentSchedule"))
+                ' The first heartbeat falls at the host's heartbeat time of day.
+                Assert.Equal(New TimeSpan(CInt(stored.Rows(0)("HeartbeatHour")), CInt(stored.Rows(0)("HeartbeatMinute")), 0), CDate(stored.Rows(0)("NextAgentSchedule")).TimeOfDay)
                 Assert.Equal(DBNull.Value, stored.Rows(1)("NextAgentSchedule"))
             End Sub)
     End Sub
@@ -124,6 +126,13 @@ Public Class HostsTests
                 Assert.Equal(HttpStatusCode.BadRequest, dup.StatusCode)
                 Assert.Contains("The Host Name 'win" & u & "' already exists", Api.Body(dup))
                 Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Hosts] WHERE HostName LIKE @n", "@n", "win" & u & "%")))
+                ' Posted again with an empty port and no SQL instance, the Linux host is a duplicate too.
+                Assert.Equal(HttpStatusCode.BadRequest, PostHost(New With {.HostName = "lin" & u, .HostType = "Linux", .OperatingSystem = "Debian " & u, .RemoteConnectionPortNumber = "", .Tag = "", .Title = ""}).StatusCode)
+
+                ' A host without a Title still joins the folder its name matches.
+                Dim r3 = PostHost(New With {.HostName = "lin" & u & "b", .HostType = "Linux", .OperatingSystem = "Linux", .RemoteConnectionPortNumber = "", .Tag = ""})
+                Assert.Equal(HttpStatusCode.Created, r3.StatusCode)
+                Assert.Equal({byType}, Folders(CInt(JObject.Parse(Api.Body(r3))("HostID"))).Intersect(mine))
             End Sub)
     End Sub
 
@@ -297,6 +306,8 @@ Public Class HostsTests
         Dim privateList = AddList("RDM P " & u, "\", "rdmP" & u, True)
         Dim emptyList = AddList("RDM E " & u, "\", "rdmE" & u)
         AddPassword(listA, "one", "user")
+        ' A list with an empty key is passed over.
+        Api.Exec("UPDATE [PasswordLists] SET APIKey = '' WHERE PasswordListID = @id", "@id", AddList("RDM Z " & u, "\", ""))
 
         Assert.Equal("Invalid Key", CStr(JObject.Parse(Api.Body(RdmGet("api/remotedesktopmanager?ReturnKeyType=1", "wrong" & u)))("APIKeyType")))
         ' The key may also come in the query string.
@@ -395,6 +406,7 @@ Public Class HostsTests
         Assert.Equal(HttpStatusCode.Unauthorized, PostSessionKey("nobody" & u, passwordID, "rskey" & u).StatusCode)
         Assert.Contains("APIKey not specified", Api.Body(PostSessionKey(userID, passwordID, Nothing)))
         Assert.Contains("UserID not specified", Api.Body(PostSessionKey(Nothing, passwordID, "rskey" & u)))
+        Assert.Equal(HttpStatusCode.NotFound, PostSessionKey(userID, 0, "rskey" & u).StatusCode)
 
         ' A stored field whose inner PasswordID is another password's is a data integrity error.
         Api.Exec("UPDATE [Passwords] SET GenericField2 = @v WHERE PasswordID = @p", "@v", Passwordstate.Crypto.ToHexString(Passwordstate.Crypto.AES_Encrypt("0¿KEY")), "@p", passwordID)

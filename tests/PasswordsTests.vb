@@ -59,8 +59,8 @@ Public Class PasswordsTests
 
     <Fact>
     Public Sub AddPassword_StoresEncryptedValueAndHistory()
-        Dim list = MakeList()
-        Dim first = AddPassword(list, New With {.Title = "Router", .UserName = "admin", .Password = "Blue-Ocean-42", .GenericField1 = "green"})
+        Dim list = MakeList("SiteID = 1")
+        Dim first = AddPassword(list, New With {.Title = "Router", .UserName = "admin", .Password = "Blue-Ocean-42", .GenericField1 = "green", .HeartbeatSchedule = "2:30"})
         Dim second = AddPassword(list, New With {.Title = "Switch", .GeneratePassword = True})
         Dim firstID = CInt(first("PasswordID"))
         Dim secondID = CInt(second("PasswordID"))
@@ -71,6 +71,7 @@ Public Class PasswordsTests
         Assert.Equal(firstID & "¿Blue-Ocean-42", StoredPassword(firstID))
         Assert.Equal(secondID & "¿" & CStr(second("Password")), StoredPassword(secondID))
         Assert.Equal(list.ID, CInt(Api.Exec("SELECT PasswordListID FROM [Passwords] WHERE PasswordID = @id", "@id", firstID)))
+        Assert.Equal(New TimeSpan(2, 30, 0), CDate(Api.Exec("SELECT NextAgentSchedule FROM [Passwords] WHERE PasswordID = @id", "@id", firstID)).TimeOfDay)
         Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [PasswordHistory] WHERE PasswordID = @id", "@id", secondID)))
         Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE PasswordID = @id AND Activity = 'Password Added'", "@id", firstID)))
 
@@ -158,9 +159,12 @@ Public Class PasswordsTests
 
     <Fact>
     Public Sub UpdatePassword_KeepsOldValueInHistory()
-        Dim list = MakeList()
+        Dim list = MakeList("SiteID = 1")
         Dim first = CInt(AddPassword(list, New With {.Title = "Db", .UserName = "sa", .Password = "Old-Value-11"})("PasswordID"))
         Dim second = CInt(AddPassword(list, New With {.Title = "Ftp", .Password = "Old-Value-22"})("PasswordID"))
+        ' Access that ends on a password change goes, also that of a group without members.
+        Dim group = CInt(Api.Exec("INSERT INTO [SecurityGroups] (SecurityGroupName, ADSecurityGroup) VALUES (@n, 0); SELECT SCOPE_IDENTITY()", "@n", list.Name))
+        Api.Exec("INSERT INTO [PasswordsACL] (PasswordID, SecurityGroupID, Permissions, AccessExpiresOnPasswordChange) VALUES (@p, @g, 'V', 1)", "@p", first, "@g", group)
 
         Dim response = Api.Send("PUT", "api/passwords", "{""PasswordID"":""" & first & """,""Password"":""New-Value-11"",""Notes"":""rotated""}", Key(list))
         Dim text = Api.Body(response)
@@ -173,10 +177,20 @@ Public Class PasswordsTests
         Dim history = Api.Query("SELECT Password FROM [PasswordHistory] WHERE PasswordID = @id ORDER BY PasswordHistoryID", "@id", first)
         Assert.Equal(2, history.Rows.Count)
         Assert.Equal(first & "¿Old-Value-11", Passwordstate.Crypto.AES_Decrypt(DirectCast(history.Rows(0)(0), Byte())))
+        Assert.Equal(0, CInt(Api.Exec("SELECT COUNT(*) FROM [PasswordsACL] WHERE PasswordID = @id", "@id", first)))
+
+        ' A password left out of the answer is still kept in history; a heartbeat time is a time of day.
+        Assert.Equal(Net.HttpStatusCode.OK, Api.Send("PUT", "api/passwords?ExcludePassword=true", "{""PasswordID"":""" & first & """,""Password"":""New-Value-12"",""HeartbeatSchedule"":""2:30""}", Key(list)).StatusCode)
+        Assert.Equal(first & "¿New-Value-12", Passwordstate.Crypto.AES_Decrypt(DirectCast(Api.Exec("SELECT Password FROM [PasswordHistory] WHERE PasswordID = @id ORDER BY PasswordHistoryID DESC", "@id", first), Byte())))
+        Assert.Equal(New TimeSpan(2, 30, 0), CDate(Api.Exec("SELECT NextAgentSchedule FROM [Passwords] WHERE PasswordID = @id", "@id", first)).TimeOfDay)
+
+        ' The validation flag alone is stored, and a later change of other fields keeps it.
+        Api.Send("PUT", "api/passwords", "{""PasswordID"":""" & second & """,""ValidatewithPrivAccount"":true}", Key(list))
 
         Dim generated = JArray.Parse(Api.Body(Api.Send("PUT", "api/passwords", "{""PasswordID"":""" & second & """,""GeneratePassword"":true}", Key(list))))(0)
         Assert.NotEqual("Old-Value-22", CStr(generated("Password")))
         Assert.Equal(second & "¿" & CStr(generated("Password")), StoredPassword(second))
+        Assert.True(CBool(Api.Exec("SELECT ValidatewithPrivAccount FROM [Passwords] WHERE PasswordID = @id", "@id", second)))
 
         ' A password that does not exist is refused.
         Assert.Equal(Net.HttpStatusCode.NotFound, Api.Send("PUT", "api/passwords", "{""PasswordID"":""999999"",""Title"":""x""}", Key(list)).StatusCode)
@@ -205,7 +219,7 @@ Public Class PasswordsTests
     Public Sub SearchPasswords_InOneListAndInAll()
         Dim list = MakeList()
         Dim word = "srch" & Guid.NewGuid().ToString("N").Substring(0, 8)
-        Dim a = CInt(AddPassword(list, New With {.Title = word & " one", .UserName = "carol", .Password = "Search-Pass-1"})("PasswordID"))
+        Dim a = CInt(AddPassword(list, New With {.Title = word & " one's", .UserName = "carol", .Password = "Search-Pass-1"})("PasswordID"))
         Dim b = CInt(AddPassword(list, New With {.Title = word & " two", .UserName = "dave", .Password = "Search-Pass-2"})("PasswordID"))
         AddPassword(list, New With {.Title = "unrelated", .Password = "Search-Pass-3"})
 
@@ -216,6 +230,7 @@ Public Class PasswordsTests
         Assert.Equal({a, b}, rows.Select(Function(r) CInt(r("PasswordID"))).OrderBy(Function(i) i).ToArray())
         Assert.Equal("Search-Pass-1", CStr(ById(rows, a)("Password")))
         Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE PasswordID = @id AND Activity = 'Password Retrieved'", "@id", a)))
+        Assert.Equal(a, CInt(JArray.Parse(Api.Body(Api.Send("GET", "api/searchpasswords/" & list.ID & "?Search=one's", Nothing, Key(list)))).Single()("PasswordID")))
 
         Dim system = New Dictionary(Of String, String) From {{"APIKey", Api.SystemKey}}
         Dim everywhere = JArray.Parse(Api.Body(Api.Send("GET", "api/searchpasswords?Search=" & word, Nothing, system)))
@@ -415,6 +430,17 @@ Public Class PasswordsTests
         Dim none = Api.Send("GET", "api/searchpasswords/" & list.ID & "?UserName=erin&Description=" & word & "-desc&AndOr=AND", Nothing, Key(list))
         Assert.Equal(Net.HttpStatusCode.NotFound, none.StatusCode)
         Assert.Contains("return zero results", Api.Body(none))
+        ' A search of every list leaves out the rows of a list that shuts out the caller's address.
+        Dim fenced = MakeList()
+        AddPassword(fenced, New With {.Title = word & " c", .Password = "Crit-Pass-3"})
+        Api.Exec("UPDATE [PasswordLists] SET APIAllowedIPRanges = @r WHERE PasswordListID = @id", "@r", Passwordstate.Crypto.AES_Encrypt("203.0.113.*"), "@id", fenced.ID)
+        Api.Exec("UPDATE [SystemSettings] SET XForwardedAddresses = @x", "@x", Passwordstate.Crypto.AES_Encrypt("10.255.255.1"))
+        Try
+            Dim everywhere = Api.Send("GET", "api/searchpasswords?Title=" & word, Nothing, New Dictionary(Of String, String) From {{"APIKey", Api.SystemKey}, {"X-Forwarded-For", "198.51.100.9"}})
+            Assert.Equal({a, b}, JArray.Parse(Api.Body(everywhere)).Select(Function(r) CInt(r("PasswordID"))).OrderBy(Function(i) i).ToArray())
+        Finally
+            Api.Exec("UPDATE [SystemSettings] SET XForwardedAddresses = NULL")
+        End Try
 
         Dim hidden = JArray.Parse(Api.Body(Api.Send("GET", "api/searchpasswords/" & list.ID & "?Search=" & word & "&ExcludePassword=true", Nothing, Key(list))))
         Assert.Equal(2, hidden.Count)
