@@ -13,10 +13,10 @@ Public Class APIKey
     Public Property Folder() As Boolean
 
     ''' <summary>
-    ''' db reads and writes the private _APIKey field. It is the only property with its own backing
+    ''' APIKey reads and writes the private _APIKey field. It is the only property with its own backing
     ''' field.
     ''' </summary>
-    Public Property db() As String
+    Public Property APIKey() As String
         Get
             Return _APIKey
         End Get

@@ -71,7 +71,7 @@ Public Class APIKeysController
           thisAPIKey.Description = thisReader("Description").ToString()
           thisAPIKey.TreePath = thisReader("TreePath").ToString()
           thisAPIKey.Folder = CBool(thisReader("Folder").ToString())
-          thisAPIKey.db = Common.ExtractPasswordValue("PasswordLists", "PasswordListID", CStr(thisReader("PasswordListID")), "APIKey", AES_Decrypt(Common.CheckNullByte(thisReader("APIKey"))))
+          thisAPIKey.APIKey = Common.ExtractPasswordValue("PasswordLists", "PasswordListID", CStr(thisReader("PasswordListID")), "APIKey", AES_Decrypt(Common.CheckNullByte(thisReader("APIKey"))))
           If thisReader("Folder").ToString() = "False" Then
             Dim authorisedAPICalls As String() = Common.ExtractPasswordValue("PasswordLists", "PasswordListID", CStr(thisReader("PasswordListID")), "AuthorisedAPICalls", AES_Decrypt(Common.CheckNullByte(thisReader("AuthorisedAPICalls")))).Split(":"c)
             thisAPIKey.RetrievePasswords = authorisedAPICalls(0)

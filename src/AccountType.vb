@@ -6,7 +6,7 @@ Public Class AccountType
     ''' <summary>
     ''' Reads and writes _AccountType, and no other member touches that field.
     ''' </summary>
-    Public Property dd As String
+    Public Property AccountType As String
         Get
             Return _AccountType
         End Get

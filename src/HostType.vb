@@ -1,9 +1,9 @@
 ''' <summary>
-''' Data holder: HostTypeID defaults to 0 and dc to Nothing until set.
+''' Data holder: HostTypeID defaults to 0 and HostType to Nothing until set.
 ''' </summary>
 Public Class HostType
 
     Public Property HostTypeID As Integer
-    Public Property dc As String
+    Public Property HostType As String
 
 End Class

@@ -524,7 +524,7 @@ Public Class RemoteAgentController
         Do While objDataReader.Read()
           Dim AgentReturnValue As New AccountType()
           AgentReturnValue.AccountTypeID = objDataReader("AccountTypeID").ToString()
-          AgentReturnValue.dd = objDataReader("AccountType").ToString()
+          AgentReturnValue.AccountType = objDataReader("AccountType").ToString()
           ReturnValue.Add(AgentReturnValue)
         Loop
       End If
@@ -568,7 +568,7 @@ Public Class RemoteAgentController
         Do While objDataReader.Read()
           Dim AgentReturnValue As New HostType()
           AgentReturnValue.HostTypeID = CInt(objDataReader("HostTypeID").ToString())
-          AgentReturnValue.dc = objDataReader("HostType").ToString()
+          AgentReturnValue.HostType = objDataReader("HostType").ToString()
           ReturnValue.Add(AgentReturnValue)
         Loop
       End If

@@ -171,13 +171,13 @@ Public Class RemoteAgentTests
         Dim accountTypes = {CInt(Api.Exec("INSERT INTO [AccountTypes] (AccountType, Managed) VALUES (@n, 1); SELECT SCOPE_IDENTITY()", "@n", "Managed" & u)),
                             CInt(Api.Exec("INSERT INTO [AccountTypes] (AccountType, Managed) VALUES (@n, 1); SELECT SCOPE_IDENTITY()", "@n", "Managed2" & u))}
         Api.Exec("INSERT INTO [AccountTypes] (AccountType, Managed) VALUES (@n, 0)", "@n", "Unmanaged" & u)
-        Dim sentTypes = agent.GetData("AccountTypes").Where(Function(t) CStr(t("dd")).EndsWith(u)).ToList()
-        Assert.Equal({"Managed" & u, "Managed2" & u}, sentTypes.Select(Function(t) CStr(t("dd"))))
+        Dim sentTypes = agent.GetData("AccountTypes").Where(Function(t) CStr(t("AccountType")).EndsWith(u)).ToList()
+        Assert.Equal({"Managed" & u, "Managed2" & u}, sentTypes.Select(Function(t) CStr(t("AccountType"))))
         Assert.Equal(accountTypes.Select(Function(i) CStr(i)), sentTypes.Select(Function(t) CStr(t("AccountTypeID"))))
         Dim hostType = CInt(Api.Exec("INSERT INTO [HostTypes] (HostType, Inbuilt) VALUES (@n, 1); SELECT SCOPE_IDENTITY()", "@n", "Type" & u))
         Api.Exec("INSERT INTO [HostTypes] (HostType, Inbuilt) VALUES (@n, 1)", "@n", "Type2" & u)
         Api.Exec("INSERT INTO [HostTypes] (HostType, Inbuilt) VALUES (@n, 0)", "@n", "Custom" & u)
-        Assert.Equal({"Type" & u, "Type2" & u}, agent.GetData("HostTypes").Select(Function(t) CStr(t("dc"))).Where(Function(n) n.EndsWith(u)))
+        Assert.Equal({"Type" & u, "Type2" & u}, agent.GetData("HostTypes").Select(Function(t) CStr(t("HostType"))).Where(Function(n) n.EndsWith(u)))
         Api.Exec("INSERT INTO [OperatingSystems] (OperatingSystem, HostTypeID, ADAttribute, Inbuilt) VALUES (@n, @t, 'operatingSystem', 1)", "@n", "OS" & u, "@t", hostType)
         Api.Exec("INSERT INTO [OperatingSystems] (OperatingSystem, HostTypeID, ADAttribute, Inbuilt) VALUES (@n, @t, '', 1)", "@n", "OS2" & u, "@t", hostType)
         Api.Exec("INSERT INTO [OperatingSystems] (OperatingSystem, HostTypeID, Inbuilt) VALUES (@n, @t, 0)", "@n", "CustomOS" & u, "@t", hostType)
