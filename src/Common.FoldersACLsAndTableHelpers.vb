@@ -98,7 +98,7 @@ Partial Public Class Common
         objCommand.Parameters.AddWithValue("ManualFolderPermissions", PropagatePermissions)
         objCommand.Parameters.AddWithValue("SiteID", SiteID)
         objConnection.Open()
-        FolderID = CInt(CLng(objCommand.ExecuteScalar()))
+        FolderID = CInt(objCommand.ExecuteScalar())
         objConnection.Close()
         objCommand.Dispose()
         objConnection.Dispose()
@@ -113,7 +113,7 @@ Partial Public Class Common
         objCommand2.Dispose()
         objConnection2.Dispose()
 
-        AddAuditing("Folder Added", "Web API Account (" & "WebAPI" & ") added a new Folder called '" & FolderName & "'.", FolderID, 0, 2, "", "WebAPI", "Web API", "Account")
+        AddAuditing("Folder Added", "Web API Account (WebAPI) added a new Folder called '" & FolderName & "'.", FolderID, 0, SystemEnums.LogType.WebAPI, "", "WebAPI", "Web API", "Account")
 
         Return FolderID
     End Function
