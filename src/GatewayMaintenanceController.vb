@@ -23,7 +23,6 @@ Public Class GatewayMaintenanceController
 
         Dim TSQL As String = ""
         Dim _RecordedSessions As New List(Of RecordedSession)
-        Dim _ID As String = id
 
         Using SQLConn As New SqlConnection(ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
             SQLConn.Open()
@@ -33,7 +32,7 @@ Public Class GatewayMaintenanceController
             TSQL += "FROM [SessionRecordings] WHERE (MarkedForDeletion = 1) AND (SiteID = @SiteID) "
 
             SQLCmd = New SqlCommand(TSQL, SQLConn)
-            SQLCmd.Parameters.AddWithValue("@SiteID", _ID)
+            SQLCmd.Parameters.AddWithValue("@SiteID", id)
 
 
             Dim SQLReader As SqlDataReader = SQLCmd.ExecuteReader()
@@ -52,7 +51,7 @@ Public Class GatewayMaintenanceController
 
         End Using
 
-        Common.DeleteRecordedSessions(_ID) 
+        Common.DeleteRecordedSessions(id) 
 
         Dim ReturnJSON = JsonConvert.SerializeObject(_RecordedSessions)
         Return New HttpResponseMessage(HttpStatusCode.OK) With {.Content = New StringContent(ReturnJSON)}
