@@ -102,12 +102,7 @@ Public Class HostsController
             End If
 
 
-            If MyHost.RemoteConnectionPortNumber = "" Then
-                Select Case MyHost.HostType
-                    Case "Linux", "Router", "Switch", "Unix" : MyHost.RemoteConnectionPortNumber = "22"
-                    Case "Windows" : MyHost.RemoteConnectionPortNumber = "3389"
-                End Select
-            End If
+            MyHost.RemoteConnectionPortNumber = DefaultedPortNumber(MyHost.HostType, MyHost.RemoteConnectionPortNumber)
 
             ' A host counts as a duplicate only if the name, port, site and SQL instance all
             ' match. The same name on a different port or site is accepted.
@@ -172,6 +167,25 @@ Public Class HostsController
         Return ReturnValue
     End Function
 
+
+    ' An empty port takes the usual default for the host type: 22 for SSH-type hosts and 3389
+    ' for Windows. Post applies it before its duplicate check, so the check and the insert use
+    ' the same port.
+    Private Shared Function DefaultedPortNumber(ByVal HostType As String, ByVal RemoteConnectionPortNumber As String) As String
+        If RemoteConnectionPortNumber = "" Then
+
+            Select Case HostType
+                Case "Linux" : RemoteConnectionPortNumber = "22"
+                Case "Router" : RemoteConnectionPortNumber = "22"
+                Case "Switch" : RemoteConnectionPortNumber = "22"
+                Case "Unix" : RemoteConnectionPortNumber = "22"
+                Case "Windows" : RemoteConnectionPortNumber = "3389"
+            End Select
+
+        End If
+
+        Return RemoteConnectionPortNumber
+    End Function
 
     Public Shared Function AddHost(ByVal HostName As String, ByVal HostType As String, ByVal OperatingSystem As String, ByVal DatabaseServerType As String, ByVal SQLInstanceName As String, ByVal DatabasePortNumber As String, ByVal RemoteConnectionType As String,
                                    ByVal RemoteConnectionPortNumber As String, ByVal RemoteConnectionParameters As String, ByVal Tag As String, ByVal SiteID As String, ByVal InternalIP As String, ByVal ExternalIP As String, ByVal MACAddress As String,
@@ -268,20 +282,7 @@ Public Class HostsController
 
         MyCommand.Parameters.AddWithValue("RemoteConnectionType", RemoteConnectionType)
 
-        ' An empty port takes the usual default for the host type: 22 for SSH-type hosts and 3389
-        ' for Windows. Nothing is rejected earlier in Post, but an empty string reaches this
-        ' point.
-        If RemoteConnectionPortNumber = "" Then
-
-            Select Case HostType
-                Case "Linux" : RemoteConnectionPortNumber = "22"
-                Case "Router" : RemoteConnectionPortNumber = "22"
-                Case "Switch" : RemoteConnectionPortNumber = "22"
-                Case "Unix" : RemoteConnectionPortNumber = "22"
-                Case "Windows" : RemoteConnectionPortNumber = "3389"
-            End Select
-
-        End If
+        RemoteConnectionPortNumber = DefaultedPortNumber(HostType, RemoteConnectionPortNumber)
 
         MyCommand.Parameters.AddWithValue("RemoteConnectionPortNumber", RemoteConnectionPortNumber)
 
