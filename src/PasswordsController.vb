@@ -2273,6 +2273,15 @@ CheckReadPasswordAuditing:
                         End If
                     End If
 
+                    ' check to see if API Key Settings allow Deleting a Password
+                    If CBool(Common.QueryAPIKeySettings(SQLreader("PasswordListID")).Split(":")(0)) = False Then
+
+                        ' Set Error Message Text and write it to screen:
+                        Dim ErrorMessage As String = String.Format("The API Key Settings for the Password List with ID '{0}' prevents Deleting of Passwords for this Password List.", SQLreader("PasswordListID").ToString)
+                        Common.ShowHttpResponseMessage(HttpStatusCode.Forbidden, ErrorMessage, True)
+
+                    End If
+
                     ' check if APIReason is mandatory for this Password List
                     If SQLreader("APIReasonRequired").ToString = "True" And MyReason = "" Then
 

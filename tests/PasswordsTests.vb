@@ -213,6 +213,14 @@ Public Class PasswordsTests
 
         ' A password that does not exist is refused.
         Assert.Equal(Net.HttpStatusCode.NotFound, Api.Send("DELETE", "api/passwords/999999?MoveToRecycleBin=false", Nothing, Key(list)).StatusCode)
+
+        ' A list whose API key settings prevent deleting keeps its password.
+        Dim kept = MakeList(apiCalls:="False:True:True:True:False:False")
+        Dim keptID = CInt(AddPassword(kept, New With {.Title = "Kept box", .Password = "Keep-Me-3"})("PasswordID"))
+        Dim refused = Api.Send("DELETE", "api/passwords/" & keptID & "?MoveToRecycleBin=false", Nothing, Key(kept))
+        Assert.Equal(Net.HttpStatusCode.Forbidden, refused.StatusCode)
+        Assert.Contains("prevents Deleting of Passwords", Api.Body(refused))
+        Assert.Equal(False, CBool(Api.Exec("SELECT Deleted FROM [Passwords] WHERE PasswordID = @id", "@id", keptID)))
     End Sub
 
     <Fact>
