@@ -98,6 +98,8 @@ Public Class PasswordsTests
         Assert.Equal("", CStr(JArray.Parse(Api.Body(Api.Send("GET", "api/passwords/" & first & "?ExcludePassword=true", Nothing, Key(list))))(0)("Password")))
         Dim sha = BitConverter.ToString(Security.Cryptography.SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes("Sea-Shell-77"))).Replace("-", "")
         Assert.Equal(sha, CStr(JArray.Parse(Api.Body(Api.Send("GET", "api/passwords/" & first & "?HashType=SHA256", Nothing, Key(list))))(0)("Password")), ignoreCase:=True)
+        ' An HMAC type gives the hash of its own algorithm: 64 hex digits for HMACSHA256.
+        Assert.Matches("^[0-9a-f]{64}$", CStr(JArray.Parse(Api.Body(Api.Send("GET", "api/passwords/" & first & "?HashType=HMACSHA256", Nothing, Key(list))))(0)("Password")))
         Dim audit = CStr(Api.Exec("SELECT Description FROM [Auditing] WHERE PasswordID = @id AND Activity = 'Password Retrieved' ORDER BY AuditID", "@id", first))
         Assert.Contains("Reason = ticket 4711.", audit)
 
