@@ -94,10 +94,14 @@ Public Class RemoteSessionKeyController
             strSQL = strSQL & "INNER JOIN [PasswordLists] ON PasswordLists.PasswordListID = Passwords.PasswordListID "
             strSQL = strSQL & "INNER JOIN [PasswordListColumnSettings] ON PasswordListColumnSettings.PasswordListID = Passwords.PasswordListID "
             strSQL = strSQL & "WHERE (PasswordID = @PasswordID) "
+            ' only a password that the user may see, through the user's or a group's rights on its list or on the password itself
+            strSQL = strSQL & "AND (Passwords.PasswordListID IN (SELECT PasswordListID FROM [PasswordListsACL] WHERE (UserID = @UserID) OR SecurityGroupID IN (SELECT SecurityGroupID FROM [SecurityGroupsMembership] WHERE (UserID = @UserID))) "
+            strSQL = strSQL & "OR Passwords.PasswordID IN (SELECT PasswordID FROM [PasswordsACL] WHERE (UserID = @UserID) OR SecurityGroupID IN (SELECT SecurityGroupID FROM [SecurityGroupsMembership] WHERE (UserID = @UserID)))) "
 
             Dim myReader As SqlDataReader
             Dim myPasswordCommand As New SqlCommand(strSQL, MyConnection)
             myPasswordCommand.Parameters.AddWithValue("@PasswordID", strPasswordID)
+            myPasswordCommand.Parameters.AddWithValue("@UserID", strUserID)
             myReader = myPasswordCommand.ExecuteReader()
 
             If myReader.HasRows Then

@@ -365,6 +365,7 @@ Public Class HostsTests
         Dim listID = AddList("RSK " & field & " " & u, "\", "rsk" & field & u)
         Api.Exec("INSERT INTO [PasswordListColumnSettings] (PasswordListID, GenericField" & field & "_Settings) VALUES (@l, @s)", "@l", listID, "@s", "Key;1;Private Key;0;0;0;0;" & encrypted.ToString())
         Dim passwordID = AddPassword(listID, "ssh " & field, "root")
+        Api.Exec("INSERT INTO [PasswordListsACL] (PasswordListID, UserID, Permissions) VALUES (@l, @u, 'V')", "@l", listID, "@u", userID)
         Dim value = If(encrypted, Passwordstate.Crypto.ToHexString(Passwordstate.Crypto.AES_Encrypt(passwordID & "¿" & privateKey)), privateKey)
         Api.Exec("UPDATE [Passwords] SET GenericField" & field & " = @v WHERE PasswordID = @p", "@v", value, "@p", passwordID)
         Return passwordID
@@ -392,6 +393,14 @@ Public Class HostsTests
         Assert.Equal(HttpStatusCode.OK, r2.StatusCode)
         Assert.Equal("-----KEY TWO " & u, CStr(JObject.Parse(Api.Body(r2))("Key")))
         Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Passwords] WHERE PasswordID = @p AND GenericField4 = @v", "@p", second, "@v", "-----KEY TWO " & u)))
+
+        ' Rights through a security group on the password itself serve as well as the user's own on its list.
+        Api.Exec("DELETE FROM [PasswordListsACL] WHERE UserID = @u", "@u", userID)
+        Dim group = CInt(Api.Exec("INSERT INTO [SecurityGroups] (SecurityGroupName) VALUES (@n); SELECT SCOPE_IDENTITY()", "@n", "rsk group " & u))
+        Api.Exec("INSERT INTO [SecurityGroupsMembership] (SecurityGroupID, UserID) VALUES (@g, @u)", "@g", group, "@u", userID)
+        Api.Exec("INSERT INTO [PasswordsACL] (PasswordID, SecurityGroupID, Permissions) VALUES (@p, @g, 'V')", "@p", first, "@g", group)
+        Assert.Equal(HttpStatusCode.OK, PostSessionKey(userID, first, "rskey" & u).StatusCode)
+        Assert.Equal(HttpStatusCode.NotFound, PostSessionKey(userID, second, "rskey" & u).StatusCode)
     End Sub
 
     <Fact>
@@ -407,6 +416,9 @@ Public Class HostsTests
         Assert.Contains("APIKey not specified", Api.Body(PostSessionKey(userID, passwordID, Nothing)))
         Assert.Contains("UserID not specified", Api.Body(PostSessionKey(Nothing, passwordID, "rskey" & u)))
         Assert.Equal(HttpStatusCode.NotFound, PostSessionKey(userID, 0, "rskey" & u).StatusCode)
+        ' Another user's valid key does not reach a password that only this user may see.
+        Api.Exec("INSERT INTO [UserAccounts] (UserID, RemoteSessionAPIKey) VALUES (@u, @k)", "@u", "other" & userID, "@k", Passwordstate.Crypto.AES_Encrypt("other" & userID & "¿" & "otherkey" & u))
+        Assert.Equal(HttpStatusCode.NotFound, PostSessionKey("other" & userID, passwordID, "otherkey" & u).StatusCode)
 
         ' A stored field whose inner PasswordID is another password's is a data integrity error.
         Api.Exec("UPDATE [Passwords] SET GenericField2 = @v WHERE PasswordID = @p", "@v", Passwordstate.Crypto.ToHexString(Passwordstate.Crypto.AES_Encrypt("0¿KEY")), "@p", passwordID)
