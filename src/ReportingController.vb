@@ -17,8 +17,6 @@ Partial Public Class ReportingController
     ''' </summary>
     Public Function GetReport(ByVal id As String, Optional ByVal UserID As String = "", Optional ByVal SiteID As String = "", Optional ByVal Duration As String = "", Optional ByVal PasswordListIDs As String = "", Optional ByVal SecurityGroupName As String = "", Optional ByVal QueryExpiredPasswords As String = "") As Net.Http.HttpResponseMessage
 
-        ' Cleared only when the Platform header is present, so calls carrying that header skip
-        ' both the IP range check and the audit entry.
         Dim AddAPIAccessToAuditing As Boolean = True
 
         ' A request without a Platform header counts as an anonymous API call and is refused when
@@ -40,16 +38,9 @@ Partial Public Class ReportingController
             Common.ShowHttpResponseMessage(HttpStatusCode.Unauthorized, "An error has occurred trying to validate the Reporting API Key. Please check the API Key value has been specified and is correct.", True)
         End If
 
-        ' The Platform header also exempts the call from the Allowed IP Ranges check below.
-        If Request.Headers.Contains("Platform") Then
-            AddAPIAccessToAuditing = False
-        Else
-
-            ' If Admin has enabled the Allowed IP Ranges feature, then we need to validate all API calls
-            If Not SystemSettings.ValidIPAddress Then
-                Common.ShowHttpResponseMessage(HttpStatusCode.Forbidden, String.Format("IP Address was not authorized to access the API (Allowed IP Ranges feature)."), True)
-            End If
-
+        ' If Admin has enabled the Allowed IP Ranges feature, then we need to validate all API calls
+        If Not SystemSettings.ValidIPAddress Then
+            Common.ShowHttpResponseMessage(HttpStatusCode.Forbidden, String.Format("IP Address was not authorized to access the API (Allowed IP Ranges feature)."), True)
         End If
 
         Dim Reason As String = ""

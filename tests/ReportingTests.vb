@@ -268,6 +268,19 @@ Public Class ReportingTests
         Dim unknown = GetReport(99, "", ok)
         Assert.Equal(HttpStatusCode.OK, unknown.StatusCode)
         Assert.Equal("[]", Api.Body(unknown))
+
+        ' The Platform header skips neither the audit entry nor the Allowed IP Ranges check. The ranges
+        ' are written without a refresh, so the check in the action is the first to read them.
+        Dim reason = D.T & "platform"
+        Assert.Equal(HttpStatusCode.OK, GetReport(6, "", New Dictionary(Of String, String) From {{"APIKey", Key}, {"Platform", "test"}, {"Reason", reason}}).StatusCode)
+        Assert.Equal(1, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing] WHERE Activity = 'Reporting' AND Description LIKE @d", "@d", "%Reason = " & reason & ".")))
+        Api.Exec("UPDATE [SystemSettings] SET APIAllowedIPRanges = @r, XForwardedAddresses = @x", "@r", Passwordstate.Crypto.AES_Encrypt("192.0.2.*"), "@x", Passwordstate.Crypto.AES_Encrypt("198.51.100.1"))
+        Try
+            Assert.Equal(HttpStatusCode.Forbidden, GetReport(6, "", New Dictionary(Of String, String) From {{"APIKey", Key}, {"Platform", "test"}, {"X-Forwarded-For", "203.0.113.9"}}).StatusCode)
+        Finally
+            Api.Exec("UPDATE [SystemSettings] SET APIAllowedIPRanges = NULL, XForwardedAddresses = NULL")
+            GetReport(99, "", ok)
+        End Try
     End Sub
 
     ''' <summary>The home page (HomeController.Index) answers with its view.</summary>
