@@ -430,6 +430,9 @@ Public Class RandomPassword
             _chars = PASSWORD_CHARS_SPECIALCHARS
         End If
 
+        ' a character type with no characters to draw from (none given, or all excluded) adds nothing
+        If _chars = "" Then Return ""
+
         ' create a local char array containing the chosen set of chars
         Dim charset As Char()() = New Char()() {_chars.ToCharArray()}
 

@@ -120,6 +120,7 @@ Public Class GeneratePasswordTests
     <Fact>
     Public Sub GeneratePasswordWebTier_ByGeneratorAndByUserSettings()
         Dim pattern = AddGenerator("PG_GeneratePattern", True, "PG_Pattern", "uullnns", "PG_SpecialCharsText", "!#", "PG_BracketChars", True, "PG_BracketCharsText", "[]")
+        Dim noSymbols = AddGenerator("PG_GeneratePattern", True, "PG_Pattern", "ulsn")
         Dim user = "gendom\u" & Guid.NewGuid().ToString("N").Substring(0, 12)
         Api.Exec("INSERT INTO [UserAccounts] (UserID, FirstName, Surname, PG_MinLength, PG_MaxLength, PG_UpperCaseChars, PG_NumericChars, PG_SpecialChars, PG_SpecialCharsText) VALUES (@u, 'Gen', 'User', 8, 10, 0, 0, 1, @s)", "@u", user, "@s", "%&")
         Dim auditsBefore = CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing]"))
@@ -129,6 +130,8 @@ Public Class GeneratePasswordTests
                     ' GetRandomPassword(PasswordGeneratorID): upper, upper, lower, lower, number, number, special or bracket.
                     Dim p = Passwords(Api.Send("GET", "api/generatepasswordwebtier?PasswordGeneratorID=" & pattern, headers:=key)).Single()
                     Assert.Matches("^[" & Upper & "]{2}[" & Lower & "]{2}[" & Digits & "]{2}[!#\[\]]$", p)
+                    ' A symbol in the pattern with no symbols to draw from adds nothing.
+                    Assert.Matches("^[" & Upper & "][" & Lower & "][" & Digits & "]$", Passwords(Api.Send("GET", "api/generatepasswordwebtier?PasswordGeneratorID=" & noSymbols, headers:=key)).Single())
 
                     ' GetUserPassword(id): the user's own settings, the id's "-" standing for "\".
                     Dim own = Passwords(Api.Send("GET", "api/generatepasswordwebtier/" & user.Replace("\", "-"), headers:=key)).Single()
@@ -139,7 +142,7 @@ Public Class GeneratePasswordTests
             Assert.Equal(auditsBefore, CInt(Api.Exec("SELECT COUNT(*) FROM [Auditing]")))
             Assert.Equal(8, CInt(Api.Exec("SELECT PG_MinLength FROM [UserAccounts] WHERE UserID = @u", "@u", user)))
         Finally
-            Api.Exec("DELETE FROM [PasswordGenerators] WHERE PasswordGeneratorID = @id", "@id", pattern)
+            Api.Exec("DELETE FROM [PasswordGenerators] WHERE PasswordGeneratorID IN (@id, @id2)", "@id", pattern, "@id2", noSymbols)
             Api.Exec("DELETE FROM [UserAccounts] WHERE UserID = @u", "@u", user)
         End Try
     End Sub
