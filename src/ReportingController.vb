@@ -17,8 +17,6 @@ Partial Public Class ReportingController
     ''' </summary>
     Public Function GetReport(ByVal id As String, Optional ByVal UserID As String = "", Optional ByVal SiteID As String = "", Optional ByVal Duration As String = "", Optional ByVal PasswordListIDs As String = "", Optional ByVal SecurityGroupName As String = "", Optional ByVal QueryExpiredPasswords As String = "") As Net.Http.HttpResponseMessage
 
-        Dim AddAPIAccessToAuditing As Boolean = True
-
         ' A request without a Platform header counts as an anonymous API call and is refused when
         ' that is disabled in the system settings.
         If Not Request.Headers.Contains("Platform") AndAlso Not SystemSettings.AnonAPIAllowed Then
@@ -281,17 +279,13 @@ Partial Public Class ReportingController
         End Select
 
         ' ReportDescriptions is still empty here when id matched no Case.
-        If AddAPIAccessToAuditing Then
+        Dim AuditDescription As String = "The Web API (WebAPI) run the report '" & ReportDescriptions & "'."
 
-            Dim AuditDescription As String = "The Web API (WebAPI) run the report '" & ReportDescriptions & "'."
-
-            If Reason <> "" Then
-                AuditDescription = AuditDescription & " Reason = " & Reason & "."
-            End If
-
-            Common.AddAuditing("Reporting", AuditDescription, 0, 0, PasswordstateEnums.AuditActivity.RunReport, "", "WebAPI", "Web API", "Account")
-
+        If Reason <> "" Then
+            AuditDescription = AuditDescription & " Reason = " & Reason & "."
         End If
+
+        Common.AddAuditing("Reporting", AuditDescription, 0, 0, PasswordstateEnums.AuditActivity.RunReport, "", "WebAPI", "Web API", "Account")
 
         ' Convert DataTable to JSON
         Dim jsonmodel As String = JsonConvert.SerializeObject(dt, New JsonConverter() {New IsoDateTimeConverter() With {.DateTimeFormat = "yyyy-MM-dd HH:mm:ss"}})
